@@ -1,0 +1,204 @@
+// Stand-in for SQL Server: turns the T-SQL that the product's statements use into SQLite SQL.
+// Only what the jobs' statements need: N'..' literals, TOP n, '+' joining strings, ISNULL,
+// SCOPE_IDENTITY(), Left( and Right( (join words in SQLite), the prefixes dbo. and CHXD. (the station login's
+// default schema, so its tables are the database's own) and WITH (NOLOCK); GetDate, Len, Left, Right and Charindex are
+// SQLite functions registered below. String literals are never changed.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Text;
+using Mono.Data.Sqlite;
+
+namespace SqlStandIn
+{
+    public static class TSql
+    {
+        private enum Kind { Literal, Word, Number, Space, Symbol }
+
+        private struct Token
+        {
+            public Kind Kind;
+            public string Text;
+            public Token(Kind kind, string text) { Kind = kind; Text = text; }
+            public bool Is(string word) => string.Equals(Text, word, StringComparison.OrdinalIgnoreCase);
+        }
+
+        private static bool registered;
+
+        /// <summary>Registers the T-SQL functions; SQLite binds them to connections opened after this.</summary>
+        public static void RegisterFunctions()
+        {
+            if (registered) return;
+            registered = true;
+            SqliteFunction.RegisterFunction(typeof(GetDateFunction));
+            SqliteFunction.RegisterFunction(typeof(LenFunction));
+            SqliteFunction.RegisterFunction(typeof(LeftFunction));
+            SqliteFunction.RegisterFunction(typeof(RightFunction));
+            SqliteFunction.RegisterFunction(typeof(CharindexFunction));
+        }
+
+        public static string ToSqlite(string sql)
+        {
+            List<Token> tokens = Tokenize(sql ?? "");
+            var output = new List<Token>();
+            var limits = new Stack<KeyValuePair<int, string>>();
+            int depth = 0;
+            for (int i = 0; i < tokens.Count; i++)
+            {
+                Token t = tokens[i];
+                if (t.Kind == Kind.Word && t.Is("N") && i + 1 < tokens.Count && tokens[i + 1].Kind == Kind.Literal) continue;
+                if (t.Kind == Kind.Word && (t.Is("dbo") || t.Is("CHXD")) && i + 1 < tokens.Count && tokens[i + 1].Text == ".") { i++; continue; }
+                if (t.Kind == Kind.Word && t.Is("SCOPE_IDENTITY")) t.Text = "last_insert_rowid";
+                if (t.Kind == Kind.Word && t.Is("ISNULL")) t.Text = "IFNULL";
+                if (t.Kind == Kind.Word && (t.Is("Left") || t.Is("Right")) && i + 1 < tokens.Count && tokens[i + 1].Text == "(") t.Text = "TSql" + t.Text;
+                if (t.Kind == Kind.Word && t.Is("WITH") && Next(tokens, i, out int open) && tokens[open].Text == "("
+                    && Next(tokens, open, out int hint) && tokens[hint].Is("NOLOCK") && Next(tokens, hint, out int close) && tokens[close].Text == ")")
+                {
+                    i = close;
+                    continue;
+                }
+                if (t.Kind == Kind.Word && t.Is("TOP") && Next(tokens, i, out int n))
+                {
+                    string count = tokens[n].Text;
+                    int last = n;
+                    if (count == "(" && Next(tokens, n, out int inner) && Next(tokens, inner, out int shut))
+                    {
+                        count = tokens[inner].Text;
+                        last = shut;
+                    }
+                    limits.Push(new KeyValuePair<int, string>(depth, count));
+                    i = last;
+                    continue;
+                }
+                if (t.Text == "+" && (Previous(output) == Kind.Literal || (Next(tokens, i, out int after) && (tokens[after].Kind == Kind.Literal
+                    || (tokens[after].Is("N") && after + 1 < tokens.Count && tokens[after + 1].Kind == Kind.Literal)))))
+                    t.Text = "||";
+                if (t.Text == "(") depth++;
+                if (t.Text == ")" || t.Text == ";")
+                {
+                    while (limits.Count > 0 && limits.Peek().Key == depth) output.Add(new Token(Kind.Word, " LIMIT " + limits.Pop().Value));
+                    if (t.Text == ")") depth--;
+                }
+                output.Add(t);
+            }
+            while (limits.Count > 0) output.Add(new Token(Kind.Word, " LIMIT " + limits.Pop().Value));
+            var sb = new StringBuilder();
+            foreach (Token t in output) sb.Append(t.Text);
+            return sb.ToString();
+        }
+
+        private static bool Next(List<Token> tokens, int i, out int next)
+        {
+            for (next = i + 1; next < tokens.Count; next++)
+                if (tokens[next].Kind != Kind.Space) return true;
+            return false;
+        }
+
+        private static Kind Previous(List<Token> output)
+        {
+            for (int i = output.Count - 1; i >= 0; i--)
+                if (output[i].Kind != Kind.Space) return output[i].Kind;
+            return Kind.Space;
+        }
+
+        private static List<Token> Tokenize(string sql)
+        {
+            var tokens = new List<Token>();
+            int i = 0;
+            while (i < sql.Length)
+            {
+                char c = sql[i];
+                int start = i;
+                Kind kind;
+                if (c == '\'')
+                {
+                    i++;
+                    while (i < sql.Length)
+                    {
+                        if (sql[i] == '\'' && i + 1 < sql.Length && sql[i + 1] == '\'') i += 2;
+                        else if (sql[i] == '\'') { i++; break; }
+                        else i++;
+                    }
+                    kind = Kind.Literal;
+                }
+                else if (c == '[')
+                {
+                    while (i < sql.Length && sql[i] != ']') i++;
+                    i++;
+                    kind = Kind.Word;
+                }
+                else if (char.IsLetter(c) || c == '_' || c == '@' || c == '#')
+                {
+                    while (i < sql.Length && (char.IsLetterOrDigit(sql[i]) || sql[i] == '_' || sql[i] == '@' || sql[i] == '#' || sql[i] == '$')) i++;
+                    kind = Kind.Word;
+                }
+                else if (char.IsDigit(c))
+                {
+                    while (i < sql.Length && (char.IsDigit(sql[i]) || sql[i] == '.')) i++;
+                    kind = Kind.Number;
+                }
+                else if (char.IsWhiteSpace(c))
+                {
+                    while (i < sql.Length && char.IsWhiteSpace(sql[i])) i++;
+                    kind = Kind.Space;
+                }
+                else
+                {
+                    i++;
+                    kind = Kind.Symbol;
+                }
+                tokens.Add(new Token(kind, sql.Substring(start, Math.Min(i, sql.Length) - start)));
+            }
+            return tokens;
+        }
+
+        private static string Text(object value) => value == null || value is DBNull ? null : Convert.ToString(value, CultureInfo.InvariantCulture);
+
+        [SqliteFunction(Name = "GetDate", Arguments = 0, FuncType = FunctionType.Scalar)]
+        private sealed class GetDateFunction : SqliteFunction
+        {
+            public override object Invoke(object[] args) => DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture);
+        }
+
+        [SqliteFunction(Name = "Len", Arguments = 1, FuncType = FunctionType.Scalar)]
+        private sealed class LenFunction : SqliteFunction
+        {
+            public override object Invoke(object[] args) => Text(args[0])?.TrimEnd(' ').Length;
+        }
+
+        [SqliteFunction(Name = "TSqlLeft", Arguments = 2, FuncType = FunctionType.Scalar)]
+        private sealed class LeftFunction : SqliteFunction
+        {
+            public override object Invoke(object[] args)
+            {
+                string s = Text(args[0]);
+                if (s == null || args[1] is DBNull) return null;
+                int n = Math.Max(0, Convert.ToInt32(args[1]));
+                return n >= s.Length ? s : s.Substring(0, n);
+            }
+        }
+
+        [SqliteFunction(Name = "TSqlRight", Arguments = 2, FuncType = FunctionType.Scalar)]
+        private sealed class RightFunction : SqliteFunction
+        {
+            public override object Invoke(object[] args)
+            {
+                string s = Text(args[0]);
+                if (s == null || args[1] is DBNull) return null;
+                int n = Math.Max(0, Convert.ToInt32(args[1]));
+                return n >= s.Length ? s : s.Substring(s.Length - n);
+            }
+        }
+
+        [SqliteFunction(Name = "Charindex", Arguments = 2, FuncType = FunctionType.Scalar)]
+        private sealed class CharindexFunction : SqliteFunction
+        {
+            public override object Invoke(object[] args)
+            {
+                string find = Text(args[0]), within = Text(args[1]);
+                if (find == null || within == null) return null;
+                return within.IndexOf(find, StringComparison.OrdinalIgnoreCase) + 1;
+            }
+        }
+    }
+}
