@@ -15,6 +15,7 @@ Public Module WebServiceUtility
 		Bearer
 		Oauth
 		Digest
+		None
 	End Enum
 
 	'method: WebRequestMethods.POST or WebReqestMethods.GET

@@ -20,6 +20,13 @@ Public Class RSA
 
     End Sub
 
+    ''' <summary>A PEM public key, as the callers that pass one argument give it.</summary>
+    Public Sub New(ByVal key As String)
+
+        Me.New(key, RSA_PEM.PEM_TYPE.PUBLIC)
+
+    End Sub
+
     Public Sub New(ByVal pem As String, ByVal [type] As RSA_PEM.PEM_TYPE)
 
         rsaProvider = RSA_PEM.FromPEM(pem, [type]).GetRSA()

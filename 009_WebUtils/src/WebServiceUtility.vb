@@ -31,6 +31,9 @@ Public Module WebServiceUtility
         Bearer
         Oauth
         Digest
+        None
+        Username
+        Token
     End Enum
 
 

@@ -4,8 +4,6 @@ Imports ADODB
 Imports JALBEZA
 Imports JALBEZA.localsetting
 Imports JALBEZA.databasesys
-Imports BOSB.userinfo
-Imports BOSB.accesslog
 Imports System.Data.SqlClient
 Imports System.Configuration
 

@@ -393,6 +393,9 @@ Public Module mdef
     Public Function getPageStr(ByRef param As String) As String
         getPageStr = Current.Request(param)
     End Function
+    Public Function ReqFrmItem(ByRef item As String) As String
+        Return Current.Request.Form(item)
+    End Function
     Public Function ExtractQueryParam(ByVal querystring As String, ByVal param As String) As String
         Dim i, j As Integer
         Dim s As String
@@ -636,13 +639,13 @@ Public Module mdef
         Return ReplaceNumX(FormatNumber(value, prec, , TriState.True))
     End Function
 
-    Public Function FMN(ByVal s As Double, ByRef n As Short) As String
+    Public Function FMN(ByVal s As Double, Optional ByRef n As Short = 0) As String
         Return ReplaceNumX(FormatNumber(s, CInt(n), , TriState.True))
     End Function
     Public Function RemNumSepr(ByVal num As String) As String
         RemNumSepr = Replace(num, " ", "")
     End Function
-    Public Function FMNull(ByVal s As Object, ByRef n As Integer) As String
+    Public Function FMNull(ByVal s As Object, Optional ByRef n As Integer = 0) As String
         If IsNumeric(s) Then FMNull = ReplaceNumX(FormatNumber(s, CInt(n), , TriState.True, )) Else FMNull = ""
     End Function
     Public Function FMNullF(ByVal s As Object, ByRef n As Integer, ByRef mulp As Integer) As String

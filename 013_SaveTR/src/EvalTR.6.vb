@@ -92,7 +92,7 @@ Partial Public Module EvalTR
             If Not isErr Then
                 strURL = readSysParamOrCached(RS, "PORTAL_URL_CHECKQUOTA", useCache)
                 log &= "<br><textarea>" & strURL & " - " & token & " : " & jObjReq.ToString() & "</textarea>"
-                res = WebServiceUtility.WebServiceRequest(WebServiceUtility.WebRequestMethods.Post, strURL, jObjReq.ToString(), WebServiceUtility.AuthenticationSchemes.Basic, token, "application/json", timeout, Nothing)
+                res = WebServiceUtility.WebServiceRequest(WebServiceUtility.WebRequestMethods.Post, strURL, jObjReq.ToString(), WebServiceUtility.AuthenticationSchemes.Bearer, token, "application/json", timeout, Nothing)
                 log &= "<br><textarea>" & res & "</textarea>"
                 oRes = JObject.Parse(res)
 
@@ -312,7 +312,7 @@ Partial Public Module EvalTR
 
             Dim res As String
             log &= "<br><textarea>" & strURL & ": " & jOReq.ToString() & "</textarea>"
-            res = WebServiceUtility.WebServiceRequest(WebServiceUtility.WebRequestMethods.Put, strURL, jOReq.ToString(), WebServiceUtility.AuthenticationSchemes.Basic, token, "application/json", timeout, Nothing)
+            res = WebServiceUtility.WebServiceRequest(WebServiceUtility.WebRequestMethods.Put, strURL, jOReq.ToString(), WebServiceUtility.AuthenticationSchemes.Bearer, token, "application/json", timeout, Nothing)
             log &= "<br><textarea>" & res & "</textarea>"
             jORes = JObject.Parse(res)
             resCode = jORes.Property("code").Value.ToString()
@@ -395,7 +395,7 @@ Partial Public Module EvalTR
             Dim res As String
 
             res = WebServiceUtility.WebServiceRequest(WebServiceUtility.WebRequestMethods.Delete _
-                                                      , strURL, strURL, WebServiceUtility.AuthenticationSchemes.Basic _
+                                                      , strURL, strURL, WebServiceUtility.AuthenticationSchemes.Bearer _
                                                       , token, "application/json", timeout, Nothing)
             jORes = JsonConvert.DeserializeObject(Of ResPortal)(res)
 

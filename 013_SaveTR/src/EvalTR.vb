@@ -2,7 +2,6 @@ Imports BOSG.mdef
 Imports JALBEZA
 Imports JALBEZA.localsetting
 Imports ADODB
-Imports BOSB
 
 Partial Public Module EvalTR
 

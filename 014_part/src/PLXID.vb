@@ -1,10 +1,9 @@
 Imports ADODB
 Imports BOSG
 
-Imports NorsavanBase.BUtils
+Imports BosBase.BUtils
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports SharedModels.Model
 Imports WebUtils.WebServiceUtility
 
 Public Module PLXID

@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Globalization;
 using VALLENEX.Utilities;
 using JALBEZA;
-using dbsys;
 using VALLENEX.Model;
 using System.Linq;
 

@@ -17,7 +17,7 @@ namespace VALLENEX
         private static void Main(string[] args)
         {
             ADODB.Connection cnn = new ADODB.Connection();
-            String constr = "Provider=SQLOledb;Server=10.59.254.33;Database=SAMPLE_DB;User ID=SAMPLE_USER;Password=<password>";
+            String constr = System.Configuration.ConfigurationManager.ConnectionStrings["ZaltalioSqlCon"].ConnectionString;
             cnn.Open(constr, "", "", -1);
             RS.ActiveConnection = cnn;
             Console.WriteLine("DB Connected");
@@ -36,7 +36,7 @@ namespace VALLENEX
             EGASTT TMLagacy = new EGASTT("212063", "25100701-1" ,cnn, JALBEZA.localsetting.DateTimeParse(ref trDate), new decimal(123123123) );
             Console.WriteLine(TMLagacy.createZaltalioTransaction(TrType, 1, cusCode, LstPrZaltalio, "000012345", "","", "", "", sb, "1", "2", 0, "2", "", null, true));
             Console.WriteLine(sb.ToString());
-            Console.ReadKey();
+            if (!Console.IsInputRedirected) Console.ReadKey();
         }
 
         private static String EscapeSql(String value)

@@ -7,8 +7,6 @@ using System.Security.Cryptography;
 using System.IO.Compression;
 using System.Reflection;
 using ADODB;
-using VALLENEX.Correspondences;
-using VALLENEX.Object;
 using VALLENEX.Utilities;
 using BosBase;
 
@@ -24,7 +22,7 @@ namespace VALLENEX
                 {
                     // COMPANY is resolved first because the company-level version lookup and the
                     // company query below depend on it.
-                    COMPANY = this.getCompanyIdByPosId(POS, RS);
+                    COMPANY = getCompanyIdByPosId(POS, RS);
                     string strSQL = "Select C, N From EINVInfo";
                     RS.Open(strSQL, Missing.Value, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified);
                     while (!RS.EOF)

@@ -92,7 +92,7 @@ namespace VALLENEX
                                 // The null check reads "Remarks" but the value is read from
                                 // "REMARKS". This only works if field lookup ignores case.
                                 invDes = recordset.Fields["Remarks"].Value is DBNull ? "" : recordset.Fields["REMARKS"].Value.ToString();
-                                invDate = recordset.Fields["InvDate"].Value is DBNull ? "" : WebUtils.DateTimeStrVN(recordset.Fields["InvDate"].Value.ToString());
+                                invDate = recordset.Fields["InvDate"].Value is DBNull ? "" : VALLENEX.Utilities.WebUtils.DateTimeStrVN(recordset.Fields["InvDate"].Value.ToString());
                                 invType = "1";
                                 compName = CompName;
                                 compAddr = CompAddr;
@@ -101,7 +101,7 @@ namespace VALLENEX
                                 locationAddr = posAddr;
                                 docNo = recordset.Fields["DocNo"].Value is DBNull ? "" : COMPANYC + "." + recordset.Fields["DocNo"].Value.ToString();
                                 compParent = CompParent;
-                                docDate = recordset.Fields["DocDate"].Value is DBNull ? "" : WebUtils.DateTimeStrVN(recordset.Fields["DOCDATE"].Value.ToString());
+                                docDate = recordset.Fields["DocDate"].Value is DBNull ? "" : VALLENEX.Utilities.WebUtils.DateTimeStrVN(recordset.Fields["DOCDATE"].Value.ToString());
                                 invFlag = "1";
                                 shift = WSHIFT;
                                 email = recordset.Fields["email"].Value is DBNull ? "" : recordset.Fields["email"].Value.ToString();
@@ -114,7 +114,7 @@ namespace VALLENEX
                                 // InvDate is expected to be a whole number. A non-numeric value
                                 // throws here and ends up as errorCode 30.
                                 invDateNum = recordset.Fields["InvDate"].Value is DBNull ? 0 : long.Parse(recordset.Fields["InvDate"].Value.ToString());
-                                invkey_h = recordset.Fields["InvKey"].Value is DBNull ? "" : WebUtils.EINVEncode(long.Parse(recordset.Fields["INVKEY"].Value.ToString()));
+                                invkey_h = recordset.Fields["InvKey"].Value is DBNull ? "" : VALLENEX.Utilities.WebUtils.EINVEncode(long.Parse(recordset.Fields["INVKEY"].Value.ToString()));
                                 // The trailing "*" on the encoded key is added only for TT78. The
                                 // same rule is applied again when the key is re-read after a read
                                 // failure.

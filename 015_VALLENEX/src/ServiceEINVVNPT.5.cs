@@ -26,7 +26,7 @@ namespace VALLENEX
                 if (!RS.EOF)
                 {                    
                     long invDate = RS.Fields["INVDATE"].Value is DBNull ? 0 : long.Parse(RS.Fields["INVDATE"].Value.ToString());
-                    strInvKey = RS.Fields["INVKEY"].Value is DBNull ? "" : WebUtils.EINVEncode(long.Parse(RS.Fields["INVKEY"].Value.ToString()));
+                    strInvKey = RS.Fields["INVKEY"].Value is DBNull ? "" : VALLENEX.Utilities.WebUtils.EINVEncode(long.Parse(RS.Fields["INVKEY"].Value.ToString()));
                 }
                 else
                 {

@@ -4,7 +4,6 @@ using System;
 using System.Collections.Generic;
 using System.Text;
 using VALLENEX.Model;
-using static JALBEZA.JALBEZA;
 namespace VALLENEX
 {
     public partial class ServiceEINVVNPT

@@ -16,9 +16,9 @@ namespace VALLENEX
             GetMCCQThueByFkeys,
             UpdateCus,
             /// <summary>
-            /// Explicit 10 leaves 9 unassigned; the implicit members above run 2 through 8, so
-            /// UpdateCus is 8.
+            /// The implicit members above run 2 through 8, so UpdateCus is 8 and UpdateInvoice 9.
             /// </summary>
+            UpdateInvoice,
             AdjustInvoiceAction = 10
         }
 

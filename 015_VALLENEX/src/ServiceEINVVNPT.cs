@@ -15,6 +15,8 @@ namespace VALLENEX
         public string COMPANYC;
         public string WSHIFT;
         private Recordset recordset = null;
+        private Recordset RS => recordset;
+        private string B => Batch;
         private int einvLength;
         private string einvPattern;
         private string einvSeri;

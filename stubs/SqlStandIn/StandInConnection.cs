@@ -78,7 +78,8 @@ namespace SqlStandIn
             {
                 TSql.RegisterFunctions();
                 bool isNew = !File.Exists(file);
-                Inner = new SqliteConnection("Data Source=" + file + ";Version=3;DefaultTimeout=30");
+                // Journal Mode is set on every open (Mono.Data.Sqlite's default, Delete, would need the file to itself).
+                Inner = new SqliteConnection("Data Source=" + file + ";Version=3;DefaultTimeout=30;Journal Mode=WAL");
                 Inner.Open();
                 using (var cmd = Inner.CreateCommand())
                 {
@@ -89,11 +90,6 @@ namespace SqlStandIn
                     }
                     cmd.CommandText = "PRAGMA busy_timeout = 30000";
                     cmd.ExecuteNonQuery();
-                    if (isNew)
-                    {
-                        cmd.CommandText = "PRAGMA journal_mode = WAL";
-                        cmd.ExecuteNonQuery();
-                    }
                     if (isNew)
                     {
                         try

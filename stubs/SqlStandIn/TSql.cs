@@ -1,5 +1,5 @@
 // Stand-in for SQL Server: turns the T-SQL that the product's statements use into SQLite SQL.
-// Only what the jobs' statements need: N'..' literals, TOP n, '+' joining strings, ISNULL,
+// Only what the jobs' statements need: N'..' literals, TOP n, OUTPUT inserted.X of a sequence table (RETURNING rowid), '+' joining strings, ISNULL,
 // SCOPE_IDENTITY(), Left( and Right( (join words in SQLite), the prefixes dbo. and CHXD. (the station login's
 // default schema, so its tables are the database's own) and WITH (NOLOCK); GetDate, Len, Left, Right and Charindex are
 // SQLite functions registered below. String literals are never changed.
@@ -42,6 +42,7 @@ namespace SqlStandIn
             List<Token> tokens = Tokenize(sql ?? "");
             var output = new List<Token>();
             var limits = new Stack<KeyValuePair<int, string>>();
+            string returning = null;
             int depth = 0;
             for (int i = 0; i < tokens.Count; i++)
             {
@@ -55,6 +56,13 @@ namespace SqlStandIn
                     && Next(tokens, open, out int hint) && tokens[hint].Is("NOLOCK") && Next(tokens, hint, out int close) && tokens[close].Text == ")")
                 {
                     i = close;
+                    continue;
+                }
+                if (t.Kind == Kind.Word && t.Is("OUTPUT") && Next(tokens, i, out int ins) && tokens[ins].Is("inserted")
+                    && Next(tokens, ins, out int dot) && tokens[dot].Text == "." && Next(tokens, dot, out int col))
+                {
+                    returning = " RETURNING rowid AS " + tokens[col].Text;
+                    i = col;
                     continue;
                 }
                 if (t.Kind == Kind.Word && t.Is("TOP") && Next(tokens, i, out int n))
@@ -78,10 +86,12 @@ namespace SqlStandIn
                 {
                     while (limits.Count > 0 && limits.Peek().Key == depth) output.Add(new Token(Kind.Word, " LIMIT " + limits.Pop().Value));
                     if (t.Text == ")") depth--;
+                    if (t.Text == ";" && returning != null) { output.Add(new Token(Kind.Word, returning)); returning = null; }
                 }
                 output.Add(t);
             }
             while (limits.Count > 0) output.Add(new Token(Kind.Word, " LIMIT " + limits.Pop().Value));
+            if (returning != null) output.Add(new Token(Kind.Word, returning));
             var sb = new StringBuilder();
             foreach (Token t in output) sb.Append(t.Text);
             return sb.ToString();

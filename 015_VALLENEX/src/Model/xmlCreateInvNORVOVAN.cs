@@ -60,6 +60,7 @@ namespace VALLENEX.Model
             xmlWriterSettings.OmitXmlDeclaration = true;
             xmlWriterSettings.NewLineOnAttributes = true;
             xmlWriterSettings.Indent = true;
+            xmlWriterSettings.NewLineChars = "\r\n";
 
             using (XmlWriter w = XmlWriter.Create(strXmlInv, xmlWriterSettings))
             {

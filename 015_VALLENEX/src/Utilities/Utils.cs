@@ -78,15 +78,15 @@ namespace VALLENEX.Utilities
             }
         }
 
-        public static string getSQLVal(Recordset RS, string qry)
+        public static string getSQLVal(Recordset RS, string qry, string defaultValue = "null")
         {
-            string RES = "null";
+            string RES = defaultValue;
             try
             {
                 RS.Open(qry);
                 if (!RS.EOF)
                 {
-                    RES = (RS.Fields[0].Value is DBNull) ? "null" : (RS.Fields[0].Value.ToString());
+                    RES = (RS.Fields[0].Value is DBNull) ? defaultValue : (RS.Fields[0].Value.ToString());
                 }
                 return RES;
             }
@@ -104,15 +104,15 @@ namespace VALLENEX.Utilities
             return RES;
         }
 
-        public static string getSQLValDefault(Recordset RS, string qry)
+        public static string getSQLValDefault(Recordset RS, string qry, string defaultValue = "")
         {
-            string RES = "";
+            string RES = defaultValue;
             try
             {
                 RS.Open(qry);
                 if (!RS.EOF)
                 {
-                    RES = (RS.Fields[0].Value is DBNull) ? "" : (RS.Fields[0].Value.ToString());
+                    RES = (RS.Fields[0].Value is DBNull) ? defaultValue : (RS.Fields[0].Value.ToString());
                 }
             }
             catch
@@ -602,8 +602,8 @@ namespace VALLENEX.Utilities
                         britetorId,
                         bSX,
                         PLXSCKey);
-                    whole = JObject.FromObject(new f<long, string, string, string, string>(
-                        localsetting.SQLgetDate(), System.DateTime.Now.ToString("dd-MM-yyyy HH:mm:ss"), britetorId, bSX, (EncryptRSASHA(encryptData, ref RS)))).ToString();
+                    whole = JObject.FromObject(new {
+                        requestId = localsetting.SQLgetDate(), requestDate = System.DateTime.Now.ToString("dd-MM-yyyy HH:mm:ss"), britetorId = britetorId, licensePlate = bSX, checkSum = (EncryptRSASHA(encryptData, ref RS)) }).ToString();
                     log += string.Format("\r\nGetVehicleTypeFromBRITETOR ({0}): {1}", url, whole);
 
                     webrespond = WebUtils.webRequest(url, (whole), token, "POST", "application/json", timeout, ref err);
@@ -668,9 +668,9 @@ namespace VALLENEX.Utilities
                         RSAKTM = "";
                     }
                 }
-                var RSAKEY = new WebUtils.RSA(
+                var RSAKEY = new global::WebUtils.RSA(
                             RSA_PUBLIC_KEY,
-                            WebUtils.RSA_PEM.PEM_TYPE.PUBLIC);
+                            global::WebUtils.RSA_PEM.PEM_TYPE.PUBLIC);
 
                 return RSAKEY.Encode(hash);
             }

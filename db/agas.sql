@@ -1,0 +1,5 @@
+-- Schema of the pump automation (AGAS) database, only the tables and columns that the jobs touch.
+-- Plain SQL, run by the SQL Server stand-in on a new database (like every file of db/).
+
+-- Payments of pump transactions (014 PayLogRepository): T is the payment kind, TrType the document type.
+CREATE TABLE Paylog (POSId NVARCHAR(50), WSId NVARCHAR(50), productid NVARCHAR(50), pumpid NVARCHAR(50), TxnId NVARCHAR(50) COLLATE NOCASE, PayAmt DECIMAL(18,4), PayQty DECIMAL(18,4), PayPrice DECIMAL(18,4), PumpTranType NVARCHAR(10), TrType NVARCHAR(10), SysU NVARCHAR(50), CustCode NVARCHAR(50), ResultType NVARCHAR(10), SysD DATETIME, T NVARCHAR(10), licenseid NVARCHAR(50), CardNumber NVARCHAR(50), PayRequestId NVARCHAR(50), Terminalid NVARCHAR(50), MerchantId NVARCHAR(50), OrderCode NVARCHAR(50), OrderId NVARCHAR(50), TaxNumber NVARCHAR(20), PLXIDType NVARCHAR(10), var5 NVARCHAR(200), CreditCust NVARCHAR(50), PayInfo NVARCHAR(2000), SendBritetorStatus NVARCHAR(10), SendBritetorMsg NVARCHAR(2000), PayState NVARCHAR(10), SendNotifyStatus NVARCHAR(10), EINV NVARCHAR(50), ZaltalioRef NVARCHAR(50));

@@ -1,0 +1,131 @@
+// Stand-in for the ESC credit service (006 WebUtility.ESC): its form protocol answering
+// "$OK:<value>$" or "$ERR<code>$ message", and the JSON credit check CUSTARCHECK.
+// - Handshake (COMPANYID, POSID, TKSK): TKSK must be the MD5 of "<POS.C>_<POS.K1>" from the POS table;
+//   the answer is a new session key (MKSK).
+// - Transaction (OPNAME=T, OPTYPE I/U, TranB, TranLines "I;Cust;CArea;RefI;waterID;I1..I10;Amt;DispAmt||…",
+//   OrderI, CreditI) needs a key issued to that POS; it is kept in Transactions (one per company/POS/batch).
+// - CUSTARCHECK finds the customer's contract in v_Cust2POS (customer by v_Customer.PLXID, POS by POS.C,
+//   date in range, role = CreditArea when given) and checks the lines' total against the contract's
+//   limit in CreditLimits less what posted transactions already use.
+// Accounts (Users) and limits (CreditLimits) are the service's own data: a test or a run sets them.
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.Collections.Specialized;
+using System.Globalization;
+using System.Linq;
+using System.Security.Cryptography;
+using System.Text;
+using System.Web;
+using Newtonsoft.Json.Linq;
+
+namespace ServicesStandIn
+{
+    public sealed class EscTransaction
+    {
+        public string Company, Pos, OpType, TCode, OrderI, CreditI;
+        public long Batch;
+        public List<string[]> Lines = new List<string[]>();
+        public decimal Amount => Lines.Sum(l => Esc.Number(l[15]));
+    }
+
+    public static class Esc
+    {
+        public static readonly ConcurrentDictionary<string, string> Users = new ConcurrentDictionary<string, string>();
+        public static readonly ConcurrentDictionary<string, decimal> CreditLimits = new ConcurrentDictionary<string, decimal>();
+        public static readonly ConcurrentDictionary<string, EscTransaction> Transactions = new ConcurrentDictionary<string, EscTransaction>();
+        private static readonly ConcurrentDictionary<string, string> Sessions = new ConcurrentDictionary<string, string>();
+
+        private const int LineFields = 17;
+
+        [Route("POST", "/esc")]
+        public static Reply Form(Request r)
+        {
+            NameValueCollection f = HttpUtility.ParseQueryString(r.Body ?? "");
+            string company = f["COMPANYID"], pos = f["POSID"];
+            if (string.IsNullOrEmpty(company) || string.IsNullOrEmpty(pos)) return Err("100", "Thiếu COMPANYID/POSID");
+            if (f["OPNAME"] == null)
+            {
+                List<object[]> rows = Query("Select K1 From POS Where C=?", pos);
+                if (rows.Count == 0 || Md5(pos + "_" + rows[0][0]) != f["TKSK"]) return Err("301", "TKSK không hợp lệ");
+                string key = Guid.NewGuid().ToString("N");
+                Sessions[key] = company + "|" + pos;
+                return Reply.Text("$OK:" + key + "$");
+            }
+            if (f["MKSK"] == null || !Sessions.TryGetValue(f["MKSK"], out string owner) || owner != company + "|" + pos) return Err("302", "MKSK không hợp lệ");
+            if (f["OPNAME"] != "T") return Err("400", "OPNAME không hỗ trợ: " + f["OPNAME"]);
+            if (!long.TryParse(f["TranB"], out long batch)) return Err("401", "TranB không hợp lệ");
+            var tr = new EscTransaction { Company = company, Pos = pos, Batch = batch, OpType = f["OPTYPE"], TCode = f["TCode"], OrderI = f["OrderI"], CreditI = f["CreditI"] };
+            foreach (string line in (f["TranLines"] ?? "").Split(new[] { "||" }, StringSplitOptions.None))
+            {
+                string[] fields = line.Split(';');
+                if (fields.Length != LineFields || !decimal.TryParse(fields[15], NumberStyles.Float, CultureInfo.InvariantCulture, out _))
+                    return Err("402", "Dòng giao dịch sai định dạng: " + line);
+                tr.Lines.Add(fields);
+            }
+            string id = company + "|" + pos + "|" + batch;
+            if (tr.OpType == "I" && !Transactions.TryAdd(id, tr)) return Err("403", "Giao dịch đã có: " + batch);
+            if (tr.OpType == "U")
+            {
+                if (!Transactions.ContainsKey(id)) return Err("404", "Không có giao dịch để sửa: " + batch);
+                Transactions[id] = tr;
+            }
+            else if (tr.OpType != "I") return Err("400", "OPTYPE không hỗ trợ: " + tr.OpType);
+            return Reply.Text("$OK:" + tr.Lines.Count + "$");
+        }
+
+        [Route("POST", "/esc/custarcheck")]
+        public static Reply CustARCheck(Request r)
+        {
+            JObject q = JObject.Parse(r.Body);
+            if (!Users.TryGetValue((string)q["authUsr"] ?? "", out string pwd) || pwd != (string)q["AuthPwd"])
+                return Reply.Json(Check("1", "Sai tài khoản xác thực ESC").ToString());
+            string area = (string)q["CreditArea"] ?? "";
+            long.TryParse((string)q["TRXDate"], out long date);
+            List<object[]> rows = Query("Select CP.I, CP.Role From v_Cust2POS CP Inner Join v_Customer C On CP.Cust=C.I Inner Join POS On CP.POS=POS.I "
+                + "Where C.PLXID=? And POS.C=? And CP.DateFrom<=? And CP.DateTo+86399>=? And (?='' Or ?='-1' Or CP.Role=?) Order By CP.I",
+                (string)q["PLXID"], (string)q["POSCode"], date, date, area, area, area);
+            if (rows.Count == 0) return Reply.Json(Check("2", "Khách không có hợp đồng hiệu lực").ToString());
+            string contract = Convert.ToString(rows[0][0], CultureInfo.InvariantCulture);
+            if (!CreditLimits.TryGetValue(contract, out decimal limit)) return Reply.Json(Check("3", "Hợp đồng chưa có hạn mức: " + contract).ToString());
+            decimal used = Transactions.Values.Where(t => t.OrderI == contract).Sum(t => t.Amount);
+            decimal amount = (q["TRXLines"] as JArray ?? new JArray()).Sum(l => Number((string)l["SubTotal"]));
+            JObject res = Check(used + amount > limit ? "4" : "0", used + amount > limit ? "Vượt hạn mức công nợ" : "OK");
+            res["ContractI"] = contract;
+            res["CreditArea"] = Convert.ToString(rows[0][1], CultureInfo.InvariantCulture);
+            res["CLimit"] = limit;
+            res["CUsed"] = used;
+            return Reply.Json(res.ToString());
+        }
+
+        private static JObject Check(string status, string description) =>
+            new JObject { ["ResponseStatus"] = status, ["StatusDescription"] = description };
+
+        private static Reply Err(string code, string msg) => Reply.Text("$ERR" + code + "$ " + msg);
+
+        internal static decimal Number(string s) =>
+            decimal.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, out decimal d) ? d : 0;
+
+        private static string Md5(string s) =>
+            string.Concat(MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(s)).Select(b => b.ToString("x2")));
+
+        /// <summary>Runs a query on Server.Database with "?" markers bound by position; rows as value arrays.</summary>
+        internal static List<object[]> Query(string sql, params object[] values)
+        {
+            ADODB.Connection conn = Server.OpenDatabase();
+            try
+            {
+                var cmd = new ADODB.Command { ActiveConnection = conn, CommandText = sql };
+                foreach (object v in values)
+                    cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 0, v ?? DBNull.Value));
+                object none = Type.Missing;
+                ADODB.Recordset rs = cmd.Execute(out _, ref none);
+                var rows = new List<object[]>();
+                for (; rs.State != 0 && !rs.EOF; rs.MoveNext())
+                    rows.Add(Enumerable.Range(0, rs.Fields.Count).Select(i => rs.Fields[i].Value).ToArray());
+                return rows;
+            }
+            finally { conn.Close(); }
+        }
+    }
+}
