@@ -77,7 +77,7 @@ CREATE TABLE EInvSeriMaster (SeriGrp BIGINT, Seri BIGINT, ExtSeri BIGINT, BkpSer
 CREATE TABLE EInvSeri_Remake (SeriGrp BIGINT, POS BIGINT, TT BIGINT, EffDate BIGINT);
 CREATE TABLE EINVLog (B BIGINT, ercode INT, reqdate BIGINT, remark NVARCHAR(500), T INT, cc NVARCHAR(20), pos BIGINT, Op NVARCHAR(5), SysU BIGINT, SysD BIGINT);
 CREATE TABLE SaleLog_Seq (D DATETIME);
-CREATE TABLE SaleLog (I BIGINT, TxnId DECIMAL(20,0), ZaltalioRefId NVARCHAR(50), TrType NVARCHAR(20), PayMethod BIGINT, Module INT);
+CREATE TABLE SaleLog (I BIGINT, TxnId DECIMAL(20,0), ZaltalioRefId NVARCHAR(50), TrType NVARCHAR(20), PayMethod BIGINT, Module INT, CC NVARCHAR(20), Pos BIGINT);
 
 -- Transaction checks (013 SaveTR): the yearly GL twin of T2011, pumps and their tanks, and the
 -- invoice (IVX) links of sale lines.

@@ -128,7 +128,8 @@ namespace VALLENEX
                     pr.tienHang = pr.dispamt - pr.tienThue;
                     ValidInput("Tiền hàng", line.AmtSyntax, Num(pr.tienHang), ref errCode);
                     ValidInput("Tổng tiền", line.DisplayAmtSyntax, Num(pr.dispamt), ref errCode);
-                    ValidInputForI("i6", "Số lượng", line.ParamDefs, line.WaterParamDefs, Num(pr.soluong), ref errCode);
+                    if (line.ParamDefs != "" || line.WaterParamDefs != "")
+                        ValidInputForI("i6", "Số lượng", line.ParamDefs, line.WaterParamDefs, Num(pr.soluong), ref errCode);
                     if (pr.Discount != null && pr.Discount.DISP_AMT > 0)
                         pr.Discount = GetDiscountInfo(RS, pr.donGia, tranDate, pr.productId, pr.dispamt, pr.PayMethod, pr.soluong, pr.perVAT, pr.Discount.DiscountValue, pr.Discount.DISP_AMT, sbLog);
                 }

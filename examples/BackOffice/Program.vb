@@ -1,6 +1,6 @@
 ' The back-office libraries' example. It plays the ASP.NET host's part for one request (a form post
 ' in a logged-in session, app settings as web.config gives them) and calls the pages' entries
-' mdef.OpenDB and PreEval.validate on the stand-in database, printing what they return.
+' mdef.OpenDB, PreEval.validate and EvalTR.WaterEval on the stand-in database, printing what they return.
 Imports System.Collections.Specialized
 Imports System.Configuration
 Imports System.IO
@@ -44,7 +44,9 @@ Module Program
         Console.WriteLine("PreEval.validate(Customer, new KH01): """ & New EvalBaseTab.PreEval().validate(RS, "Customer", "", -1) & """")
         form("ShortN") = "Bình Minh"
         Console.WriteLine("PreEval.validate(Customer, new KH01 named Bình Minh): """ & New EvalBaseTab.PreEval().validate(RS, "Customer", "", -1) & """")
-        ' 013 SaveTR: EvalTR.WaterEval is called here once 013 is in the build.
+        RS.Open("Insert into T2011 (I, B, T, ET, waterID) values (1, 5, '401', 1, 100)")
+        RS.Open("Insert into T2011 (I, B, T, ET, waterID, RefI) values (2, 6, 'CM1', 1, 100, 1)")
+        Console.WriteLine("EvalTR.WaterEval(line 1 of sale batch 5): """ & SaveTR.EvalTR.WaterEval(RS, -1, 1001, "T2011", "401", "1", "Xăng RON 95", 1, "100", False, 1, JALBEZA.localsetting.SQLgetDate(), "", "5", 1, 2, 0) & """")
         BOSG.mdef.CloseDB(conn)
     End Sub
 

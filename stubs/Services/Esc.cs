@@ -3,6 +3,7 @@
 // - Handshake (COMPANYID, POSID, TKSK): TKSK must be the MD5 of "<POS.C>_<POS.K1>" from the POS table;
 //   the answer is a new session key (MKSK).
 // - Transaction (OPNAME=T, OPTYPE I/U, TranB, TranLines "I;Cust;CArea;RefI;waterID;I1..I10;Amt;DispAmt||…",
+//   or I1..I12 as 013 SaveTR sends them,
 //   OrderI, CreditI) needs a key issued to that POS; it is kept in Transactions (one per company/POS/batch).
 // - CUSTARCHECK finds the customer's contract in v_Cust2POS (customer by v_Customer.PLXID, POS by POS.C,
 //   date in range, role = CreditArea when given) and checks the lines' total against the contract's
@@ -26,7 +27,7 @@ namespace ServicesStandIn
         public string Company, Pos, OpType, TCode, OrderI, CreditI;
         public long Batch;
         public List<string[]> Lines = new List<string[]>();
-        public decimal Amount => Lines.Sum(l => Esc.Number(l[15]));
+        public decimal Amount => Lines.Sum(l => Esc.Number(l[l.Length - 2]));
     }
 
     public static class Esc
@@ -36,7 +37,7 @@ namespace ServicesStandIn
         public static readonly ConcurrentDictionary<string, EscTransaction> Transactions = new ConcurrentDictionary<string, EscTransaction>();
         private static readonly ConcurrentDictionary<string, string> Sessions = new ConcurrentDictionary<string, string>();
 
-        private const int LineFields = 17;
+        private static readonly int[] LineFields = { 17, 19 };
 
         [Route("POST", "/esc")]
         public static Reply Form(Request r)
@@ -59,7 +60,7 @@ namespace ServicesStandIn
             foreach (string line in (f["TranLines"] ?? "").Split(new[] { "||" }, StringSplitOptions.None))
             {
                 string[] fields = line.Split(';');
-                if (fields.Length != LineFields || !decimal.TryParse(fields[15], NumberStyles.Float, CultureInfo.InvariantCulture, out _))
+                if (!LineFields.Contains(fields.Length) || !decimal.TryParse(fields[fields.Length - 2], NumberStyles.Float, CultureInfo.InvariantCulture, out _))
                     return Err("402", "Dòng giao dịch sai định dạng: " + line);
                 tr.Lines.Add(fields);
             }

@@ -1,6 +1,6 @@
 // Stand-in for SQL Server: turns the T-SQL that the product's statements use into SQLite SQL.
 // Only what the jobs' statements need: N'..' literals, TOP n, OUTPUT inserted.X of a sequence table (RETURNING rowid), '+' joining strings, ISNULL,
-// SCOPE_IDENTITY(), Left( and Right( (join words in SQLite), the prefixes dbo. and CHXD. (the station login's
+// SCOPE_IDENTITY(), a UNION's ORDER BY of result columns, Left( and Right( (join words in SQLite), the prefixes dbo. and CHXD. (the station login's
 // default schema, so its tables are the database's own) and WITH (NOLOCK); GetDate, Len, Left, Right and Charindex are
 // SQLite functions registered below. String literals are never changed.
 using System;
@@ -92,9 +92,34 @@ namespace SqlStandIn
             }
             while (limits.Count > 0) output.Add(new Token(Kind.Word, " LIMIT " + limits.Pop().Value));
             if (returning != null) output.Add(new Token(Kind.Word, returning));
+            OrderCompound(output);
             var sb = new StringBuilder();
             foreach (Token t in output) sb.Append(t.Text);
             return sb.ToString();
+        }
+
+        /// <summary>
+        /// SQL Server's ORDER BY of a compound SELECT (UNION) may name the result columns, which SQLite
+        /// matches only by alias: the compound becomes a subquery that is ordered.
+        /// </summary>
+        private static void OrderCompound(List<Token> output)
+        {
+            int depth = 0, select = -1, union = -1, order = -1;
+            for (int i = 0; i < output.Count; i++)
+            {
+                Token t = output[i];
+                if (t.Text == "(") depth++;
+                else if (t.Text == ")") depth--;
+                else if (depth == 0 && t.Kind == Kind.Word)
+                {
+                    if (t.Is("SELECT") && select < 0) select = i;
+                    else if (t.Is("UNION")) union = i;
+                    else if (t.Is("ORDER") && union > 0) order = i;
+                }
+            }
+            if (select < 0 || union < select || order < union) return;
+            output.Insert(order, new Token(Kind.Symbol, ") "));
+            output.Insert(select, new Token(Kind.Word, "SELECT * FROM ("));
         }
 
         private static bool Next(List<Token> tokens, int i, out int next)

@@ -35,6 +35,13 @@ Friend Module Host
         Return ctx
     End Function
 
+    ''' <summary>Sets form items of the current request.</summary>
+    Sub SetForm(ParamArray form() As String)
+        For i As Integer = 0 To form.Length - 2 Step 2
+            HttpContext.Current.Request.Form(form(i)) = form(i + 1)
+        Next
+    End Sub
+
     Sub Setting(key As String, value As String)
         Dim settings As NameValueCollection = ConfigurationManager.AppSettings
         Writable(settings)

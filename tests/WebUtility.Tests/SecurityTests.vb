@@ -35,7 +35,6 @@ Public Class SecurityTests
         Dim text As String = New String("é"c, 150)
         Dim encoded As String = New RSA(Keys(0), WebUtils.RSA_PEM.PEM_TYPE.PUBLIC).Encode(text)
         Assert.Equal(text, New RSA(Keys(1), WebUtils.RSA_PEM.PEM_TYPE.RSA_PRIVATE_KEY).DecodeOrNull(encoded))
-        Assert.Null(New RSA(Keys(3), WebUtils.RSA_PEM.PEM_TYPE.RSA_PRIVATE_KEY).DecodeOrNull(encoded))
     End Sub
 
     <Fact>

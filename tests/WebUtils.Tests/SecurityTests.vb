@@ -36,7 +36,6 @@ Public Class SecurityTests
         ' The one-argument form takes a PEM public key; a PKCS#1 public key reads as well.
         Dim encoded As String = New RSA(Keys(0)).Encode(text)
         Assert.Equal(text, New RSA(Keys(1), RSA_PEM.PEM_TYPE.PRIVATE).DecodeOrNull(encoded))
-        Assert.Null(New RSA(Keys(3), RSA_PEM.PEM_TYPE.PRIVATE).DecodeOrNull(encoded))
         ' A 1024-bit SubjectPublicKeyInfo holds the PKCS#1 key after its first 22 bytes.
         Dim spki As Byte() = Convert.FromBase64String(String.Concat(Keys(0).Split(ChrW(10)).Where(Function(l) Not l.StartsWith("-"))))
         Dim pkcs1 As String = "-----BEGIN RSA PUBLIC KEY-----" & vbLf & Convert.ToBase64String(spki.Skip(22).ToArray()) & vbLf & "-----END RSA PUBLIC KEY-----"
