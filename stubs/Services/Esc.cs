@@ -47,7 +47,7 @@ namespace ServicesStandIn
             if (string.IsNullOrEmpty(company) || string.IsNullOrEmpty(pos)) return Err("100", "Thiếu COMPANYID/POSID");
             if (f["OPNAME"] == null)
             {
-                List<object[]> rows = Query("Select K1 From POS Where C=?", pos);
+                List<object[]> rows = Server.Query("Select K1 From POS Where C=?", pos);
                 if (rows.Count == 0 || Md5(pos + "_" + rows[0][0]) != f["TKSK"]) return Err("301", "TKSK không hợp lệ");
                 string key = Guid.NewGuid().ToString("N");
                 Sessions[key] = company + "|" + pos;
@@ -83,7 +83,7 @@ namespace ServicesStandIn
                 return Reply.Json(Check("1", "Sai tài khoản xác thực ESC").ToString());
             string area = (string)q["CreditArea"] ?? "";
             long.TryParse((string)q["TRXDate"], out long date);
-            List<object[]> rows = Query("Select CP.I, CP.Role From v_Cust2POS CP Inner Join v_Customer C On CP.Cust=C.I Inner Join POS On CP.POS=POS.I "
+            List<object[]> rows = Server.Query("Select CP.I, CP.Role From v_Cust2POS CP Inner Join v_Customer C On CP.Cust=C.I Inner Join POS On CP.POS=POS.I "
                 + "Where C.PLXID=? And POS.C=? And CP.DateFrom<=? And CP.DateTo+86399>=? And (?='' Or ?='-1' Or CP.Role=?) Order By CP.I",
                 (string)q["PLXID"], (string)q["POSCode"], date, date, area, area, area);
             if (rows.Count == 0) return Reply.Json(Check("2", "Khách không có hợp đồng hiệu lực").ToString());
@@ -109,24 +109,5 @@ namespace ServicesStandIn
 
         private static string Md5(string s) =>
             string.Concat(MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(s)).Select(b => b.ToString("x2")));
-
-        /// <summary>Runs a query on Server.Database with "?" markers bound by position; rows as value arrays.</summary>
-        internal static List<object[]> Query(string sql, params object[] values)
-        {
-            ADODB.Connection conn = Server.OpenDatabase();
-            try
-            {
-                var cmd = new ADODB.Command { ActiveConnection = conn, CommandText = sql };
-                foreach (object v in values)
-                    cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 0, v ?? DBNull.Value));
-                object none = Type.Missing;
-                ADODB.Recordset rs = cmd.Execute(out _, ref none);
-                var rows = new List<object[]>();
-                for (; rs.State != 0 && !rs.EOF; rs.MoveNext())
-                    rows.Add(Enumerable.Range(0, rs.Fields.Count).Select(i => rs.Fields[i].Value).ToArray());
-                return rows;
-            }
-            finally { conn.Close(); }
-        }
     }
 }

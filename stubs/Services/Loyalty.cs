@@ -164,21 +164,22 @@ namespace ServicesStandIn
         private static string Now() => DateTime.Now.ToString("dd-MM-yyyy HH:mm:ss");
 
         /// <summary>checkSum decodes, with the stored private key, to the lower-case SHA-256 hex of signed.</summary>
-        private static bool ChecksumValid(string signed, string checkSum)
+        internal static bool ChecksumValid(string signed, string checkSum)
         {
-            string stored;
-            ADODB.Connection conn = Server.OpenDatabase();
-            var rs = new ADODB.Recordset { ActiveConnection = conn };
-            rs.Open("Select TEMPFILE From MD.RPTTEMPS Where C='SyncBRITETORAppPrivateKey'");
-            stored = rs.EOF ? "" : rs.Fields[0].Value as string;
-            rs.Close();
-            conn.Close();
-            string pem = BosBase.BUtils.AyDeCompress(ref stored);
-            if (string.IsNullOrEmpty(pem) || string.IsNullOrEmpty(checkSum)) return false;
+            string pem = StoredText("SyncBRITETORAppPrivateKey");
+            if (pem == "" || string.IsNullOrEmpty(checkSum)) return false;
             string hash;
             using (SHA256 sha = SHA256.Create())
                 hash = string.Concat(sha.ComputeHash(Encoding.UTF8.GetBytes(signed)).Select(b => b.ToString("x2")));
             return new WebUtils.RSA(pem, WebUtils.RSA_PEM.PEM_TYPE.PRIVATE).DecodeOrNull(checkSum) == hash;
+        }
+
+        /// <summary>The text stored compressed in MD.RPTTEMPS under C of Server.Database, or "".</summary>
+        internal static string StoredText(string c)
+        {
+            List<object[]> rows = Server.Query("Select TEMPFILE From MD.RPTTEMPS Where C=?", c);
+            string stored = rows.Count == 0 ? "" : rows[0][0] as string;
+            return BosBase.BUtils.AyDeCompress(ref stored);
         }
     }
 }

@@ -7,6 +7,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
@@ -122,12 +123,24 @@ namespace ServicesStandIn
             ctx.Response.Close();
         }
 
-        /// <summary>Opens the stand-in database named by Database.</summary>
-        public static ADODB.Connection OpenDatabase()
+        /// <summary>Runs a query on Server.Database with "?" markers bound by position; rows as value arrays.</summary>
+        public static List<object[]> Query(string sql, params object[] values)
         {
             var conn = new ADODB.Connection();
             conn.Open(Database ?? throw new InvalidOperationException("Server.Database is not set"));
-            return conn;
+            try
+            {
+                var cmd = new ADODB.Command { ActiveConnection = conn, CommandText = sql };
+                foreach (object v in values)
+                    cmd.Parameters.Append(cmd.CreateParameter("", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, 0, v ?? DBNull.Value));
+                object none = Type.Missing;
+                ADODB.Recordset rs = cmd.Execute(out _, ref none);
+                var rows = new List<object[]>();
+                for (; rs.State != 0 && !rs.EOF; rs.MoveNext())
+                    rows.Add(Enumerable.Range(0, rs.Fields.Count).Select(i => rs.Fields[i].Value).ToArray());
+                return rows;
+            }
+            finally { conn.Close(); }
         }
 
         public static void Main(string[] args)

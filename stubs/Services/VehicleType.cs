@@ -8,9 +8,6 @@
 // bad checkSum.
 using System;
 using System.Collections.Concurrent;
-using System.Linq;
-using System.Security.Cryptography;
-using System.Text;
 using Newtonsoft.Json.Linq;
 
 namespace ServicesStandIn
@@ -27,32 +24,12 @@ namespace ServicesStandIn
                 return Reply.Json(new JObject { ["statusCode"] = "401", ["message"] = "Unauthorized" }.ToString(), 401);
             JObject q = JObject.Parse(r.Body);
             string plate = (string)q["licensePlate"] ?? "";
-            if (!ChecksumValid(string.Join("|", (string)q["requestId"], (string)q["requestDate"], (string)q["britetorId"], plate), (string)q["checkSum"]))
+            string signed = string.Join("|", (string)q["requestId"], (string)q["requestDate"], (string)q["britetorId"], plate, Loyalty.StoredText("KTM_BRITETOR_SCKEY_GEN"));
+            if (!Loyalty.ChecksumValid(signed, (string)q["checkSum"]))
                 return Reply.Json(new JObject { ["statusCode"] = "02", ["message"] = "checkSum invalid" }.ToString());
             return Vehicles.TryGetValue(plate, out int type)
                 ? Reply.Json(new JObject { ["statusCode"] = "00", ["message"] = "OK", ["vehicleType"] = type }.ToString())
                 : Reply.Json(new JObject { ["statusCode"] = "01", ["message"] = "vehicle " + plate + " not found" }.ToString());
-        }
-
-        private static bool ChecksumValid(string signed, string checkSum)
-        {
-            ADODB.Connection conn = Server.OpenDatabase();
-            var rs = new ADODB.Recordset { ActiveConnection = conn };
-            rs.Open("Select C, TEMPFILE From MD.RPTTEMPS Where C In ('SyncBRITETORAppPrivateKey', 'KTM_BRITETOR_SCKEY_GEN')");
-            string pem = "", key = "";
-            for (; !rs.EOF; rs.MoveNext())
-            {
-                string text = rs.Fields[1].Value as string;
-                if ((string)rs.Fields[0].Value == "KTM_BRITETOR_SCKEY_GEN") key = BosBase.BUtils.AyDeCompress(ref text);
-                else pem = BosBase.BUtils.AyDeCompress(ref text);
-            }
-            rs.Close();
-            conn.Close();
-            if (pem == "" || string.IsNullOrEmpty(checkSum)) return false;
-            string hash;
-            using (SHA256 sha = SHA256.Create())
-                hash = string.Concat(sha.ComputeHash(Encoding.UTF8.GetBytes(signed + "|" + key)).Select(b => b.ToString("x2")));
-            return new WebUtils.RSA(pem, WebUtils.RSA_PEM.PEM_TYPE.PRIVATE).DecodeOrNull(checkSum) == hash;
         }
     }
 }
