@@ -31,8 +31,8 @@ Public Class CustCreditTests
     End Function
 
     Private Shared Function NewCompany(ParamArray rows() As String) As String
-        NewRequest()
-        Dim company As String = NewSchema()
+        SaleRequest()
+        Dim company As String = NewSchema("savetr_")
         Dim conn As ADODB.Connection = Nothing
         BOSG.mdef.OpenDBUSR(conn, company)
         Insert(New ADODB.Recordset With {.ActiveConnection = conn}, rows)
@@ -79,7 +79,7 @@ Public Class CustCreditTests
 
     <Fact>
     Public Sub InSessionModeChecksTheSaleThroughBeforeUpdateEval()
-        Dim RS = OpenPage({"elmCode1", "1", "src1", "KH01 - Công ty A", "waterMaxLines1", "2", "i1_0__1", "P95 - Xăng RON 95", "i1_6__1", "10"},
+        Dim RS = OpenSalePage({"elmCode1", "1", "src1", "KH01 - Công ty A", "waterMaxLines1", "2", "i1_0__1", "P95 - Xăng RON 95", "i1_6__1", "10"},
                           CreditRows("1", 600000))
         Dim area As String = "2"
         Dim followup As String = ""

@@ -9,7 +9,7 @@ Public Class EscPortalTests
     ''' <summary>A page of station 1 (CH01, key K1) whose sysparams point ESC and Portal at the services stand-in.</summary>
     Private Shared Function ServicesPage(form() As String, ParamArray rows() As String) As ADODB.Recordset
         Dim url As String = Server.Start()
-        Dim RS = OpenPage(form, rows)
+        Dim RS = OpenSalePage(form, rows)
         Server.Database = "Provider=SQLOledb;Server=127.0.0.1;Database=" & CStr(HttpContext.Current.Session("U_Schema"))
         Portal.Users("portal") = "pw"
         For Each p As String() In {({"ESC_URL", url & "/esc"}), ({"ESC_BTIMEOUT", "5000"}), ({"ESC_AR_CLEAR_MODE", "1"}), ({"ESC_GL_TCODES", "GL1"}),

@@ -12,7 +12,7 @@ Public Class EvalTRTests
 
     <Fact>
     Public Sub WaterEvalRefusesALineOfABillThatHasChildTransactions()
-        Dim RS = OpenPage({},
+        Dim RS = OpenSalePage({},
             "Insert into T2011 (I, B, T, ET, waterID) values (1, 5, '401', 1, 100)",
             "Insert into T2011 (I, B, T, ET, waterID, RefI) values (2, 6, 'CM1', 1, 100, 1)",
             "Insert into T2011 (I, B, T, ET, waterID) values (3, 7, '401', 1, 100)")
@@ -23,7 +23,7 @@ Public Class EvalTRTests
 
     <Fact>
     Public Sub WaterEvalChecksTheSalePriceAgainstThePriceList()
-        Dim RS = OpenPage({"elmCode1", "1", "i1_8__1", "50", "i1_7__1", "23500"},
+        Dim RS = OpenSalePage({"elmCode1", "1", "i1_8__1", "50", "i1_7__1", "23500"},
             "Insert into TPrice (I, waterID, I7, I8, I9) values (50, 100, 23000, 22000, 24000)")
         Assert.Equal("", Water(RS, "401", "", calledBy:=1))
         Assert.Equal("401^at line number: 1);", Water(RS, "401", "", "101", calledBy:=1))
@@ -37,7 +37,7 @@ Public Class EvalTRTests
 
     <Fact>
     Public Sub WaterEvalOnAShiftTakesOnlyGoodsOfTheShiftsPumpsOrLines()
-        Dim RS = OpenPage({},
+        Dim RS = OpenSalePage({},
             "Insert into T2011 (I, T, ET, WShift, waterID) values (10, 'WS1', 1, 3, 20)",
             "Insert into T2011 (I, T, ET, WShift, waterID) values (11, 'WS1', 2, 3, 300)",
             "Insert into Pump (I, C, Tank) values (20, 'P1', 30)",
@@ -50,7 +50,7 @@ Public Class EvalTRTests
 
     <Fact>
     Public Sub WaterEvalRefusesTakingMoreThanTheStockUnlessTheUserMayGoNegative()
-        Dim RS = OpenPage({"i1_6__1", "60"},
+        Dim RS = OpenSalePage({"i1_6__1", "60"},
             "Insert into T2011 (I, dstId, waterID, D, Dir, I6, InvLevel) values (1, 1, 100, " & Ay("1/2/2011 08:00") & ", -1, '50', 3)",
             "Insert into T2011 (I, dstId, waterID, D, Dir, I6, InvLevel) values (2, 1, 100, " & Ay("2/3/2011 08:00") & ", -1, '50', 3)")
         Assert.StartsWith("SI_NEG^Xăng (line: 1, tồn kho: 50", Water(RS, "412", "", inventoryCheck:=True))
@@ -74,7 +74,7 @@ Public Class EvalTRTests
 
     ' A sale of a pump product on shift 3 of station 1; the device's address in TDHSETTINGS.
     Private Shared Function SalePage(deviceConnect As String, ParamArray form() As String) As ADODB.Recordset
-        Return OpenPage({"elmCode1", "1", "waterMaxLines1", "2", "i1_0__1", "P95 - Xăng RON 95"}.Concat(form).ToArray(),
+        Return OpenSalePage({"elmCode1", "1", "waterMaxLines1", "2", "i1_0__1", "P95 - Xăng RON 95"}.Concat(form).ToArray(),
             "Insert into WShift (I, POS, WDate, CloseDate) values (3, 1, " & Ay("1/3/2011 06:00") & ", NULL)",
             "Insert into WShift (I, POS, WDate, CloseDate) values (2, 1, " & Ay("28/2/2011 18:00") & ", " & Ay("1/3/2011 06:00") & ")",
             "Insert into BOS.TT (I, C) values (401, '401')",
@@ -127,7 +127,7 @@ Public Class EvalTRTests
 
     <Fact>
     Public Sub DeleteEvalReopensTheShiftAndRefusesBillsWithChildTransactions()
-        Dim RS = OpenPage({"elmCode1", "1"},
+        Dim RS = OpenSalePage({"elmCode1", "1"},
             "Insert into T2011 (I, B, T, ET, E, WShift, waterID) values (1, 5, '491', 1, '1', 3, 100)",
             "Insert into T2011 (I, B, T, ET, E, WShift, waterID) values (2, 6, '491', 1, '1', 3, 100)",
             "Insert into T2011 (I, B, T, ET, waterID, RefI) values (3, 9, 'CM1', 1, 100, 2)")
@@ -140,7 +140,7 @@ Public Class EvalTRTests
 
     <Fact>
     Public Sub DeleteEvalOfASaleWithAPumpLogDeletesTheLog()
-        Dim RS = OpenPage({"elmCode1", "1"},
+        Dim RS = OpenSalePage({"elmCode1", "1"},
             "Insert into BOS.TT (I, C) values (401, '401')",
             "Insert into BOS.TTE (I, C) values (1, '1')",
             "Insert into BOS.T2E (T, E, InvLevel) values (401, 1, 3)",
@@ -154,7 +154,7 @@ Public Class EvalTRTests
 
     <Fact>
     Public Sub DeleteEvalRefusesASaleAlreadyInvoiced()
-        Dim RS = OpenPage({},
+        Dim RS = OpenSalePage({},
             "Insert into T2011 (I, B, T, ET, waterID) values (1, 5, '412', 1, 100)",
             "Insert into IVXLinks (TRXI, IVB) values (1, 77)")
         Assert.Equal("IVX_LOCKED^(IVX #77) Không cho phép xóa;", EvalTR.DeleteEval(RS, "T2011", "412", "", "5", ""))
