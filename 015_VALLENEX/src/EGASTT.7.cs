@@ -63,7 +63,8 @@ namespace VALLENEX
                 string msg = "";
                 if (wsId == "") return err(2, "Giao dịch không nằm trong ngày giờ đóng mở ca/ Không tìm thấy ca tại ZALTALIO.");
                 if (!ServiceEINVVNPT.WShiftIsOpening(wsId, RS, tranDate, ref msg)) return err(2, msg);
-                Unit = Utils.getSQLValDefault(RS, "Select Top 1 U2Staff.U From U2Staff Inner Join WShift On U2Staff.S=WShift.WMan Where WShift.I=" + wsId, "0");
+                Recordset staff = OpenQuery("Select Top 1 U2Staff.U From U2Staff Inner Join WShift On U2Staff.S=WShift.WMan Where WShift.I=?", long.Parse(wsId));
+                Unit = staff.State != 0 && !staff.EOF && !(staff.Fields[0].Value is DBNull) ? staff.Fields[0].Value.ToString() : "0";
 
                 string[] taxParts = (taxOrQHNSCode ?? "").Split('|');
                 string taxCode = taxParts[0].Trim(), qhns = taxParts.Length > 1 ? taxParts[1].Trim() : "";
@@ -78,23 +79,21 @@ namespace VALLENEX
                 if (string.IsNullOrEmpty(cust) && (trType == "VOX" || trType == "416")) return err(3, "Tên khách hàng trống");
 
                 var entries = new List<TranEntry>();
-                RS.Open("Select TT.I TT, TTE.C E, T2E.Integration ET, T2E.Dir, T2E.FinVal Fin, W.C WaterClass, " +
+                Recordset types = OpenQuery("Select TT.I TT, TTE.C E, T2E.Integration ET, T2E.Dir, T2E.FinVal Fin, W.C WaterClass, " +
                     "Coalesce(TTE.AmtSyntax, 'N,>1,>,>,>,>') AmtSyntax, Coalesce(TTE.DisplayAmtSyntax, 'N,>1,>,>,>,>') DisplayAmtSyntax, " +
                     "Coalesce(TTE.waterparamDefs, '') waterparamDefs, Coalesce(W.ParamDefs, '') ParamDefs From BOS.TT Inner Join BOS.T2E On TT.I=T2E.T " +
                     "Inner Join BOS.TTE On TTE.I=T2E.E Left Join BOS.AY W On W.I=Coalesce(T2E.WaterClass2, TTE.WaterClass) " +
-                    "Where TT.C='" + SqlText(trType) + "' Order By T2E.C");
-                while (!RS.EOF)
+                    "Where TT.C=? Order By T2E.C", trType);
+                for (Fields f = types.Fields; !types.EOF; types.MoveNext())
                 {
                     entries.Add(new TranEntry
                     {
-                        TT = Utils.StrNull(RS.Fields["TT"].Value), E = Utils.StrNull(RS.Fields["E"].Value), ET = (int)Utils.CLngNull(RS.Fields["ET"].Value),
-                        Dir = Utils.StrNull(RS.Fields["Dir"].Value), Fin = Utils.StrNull(RS.Fields["Fin"].Value), WaterClass = Utils.StrNull(RS.Fields["WaterClass"].Value),
-                        AmtSyntax = Utils.StrNull(RS.Fields["AmtSyntax"].Value), DisplayAmtSyntax = Utils.StrNull(RS.Fields["DisplayAmtSyntax"].Value),
-                        WaterParamDefs = Utils.StrNull(RS.Fields["waterparamDefs"].Value), ParamDefs = Utils.StrNull(RS.Fields["ParamDefs"].Value)
+                        TT = Utils.StrNull(f["TT"].Value), E = Utils.StrNull(f["E"].Value), ET = (int)Utils.CLngNull(f["ET"].Value),
+                        Dir = Utils.StrNull(f["Dir"].Value), Fin = Utils.StrNull(f["Fin"].Value), WaterClass = Utils.StrNull(f["WaterClass"].Value),
+                        AmtSyntax = Utils.StrNull(f["AmtSyntax"].Value), DisplayAmtSyntax = Utils.StrNull(f["DisplayAmtSyntax"].Value),
+                        WaterParamDefs = Utils.StrNull(f["waterparamDefs"].Value), ParamDefs = Utils.StrNull(f["ParamDefs"].Value)
                     });
-                    RS.MoveNext();
                 }
-                RS.Close();
                 TranEntry header = entries.FirstOrDefault(e => e.ET == 3), line = entries.FirstOrDefault(e => e.ET == 1);
                 if (header == null || line == null) return err(4, "Chưa khai báo loại giao dịch " + trType);
 
@@ -104,19 +103,14 @@ namespace VALLENEX
                 string errCode = "";
                 foreach (PrZaltalio pr in listPrZaltalio)
                 {
-                    RS.Open("Select Top 1 I, i1, i3, i4, i7 From TPrice Where T='PC1' And Fin=1 And srcID=-1 And waterID=" + long.Parse(pr.productId) +
-                        " And D<=" + tranDate + " And (i10 Is Null Or i10>=" + tranDate + ") Order By D Desc");
-                    if (RS.EOF)
-                    {
-                        RS.Close();
-                        return err(6, "Không có giá hàng hóa");
-                    }
-                    pr.priceID = Utils.StrNull(RS.Fields["I"].Value);
-                    pr.giaTrThue = Utils.DecimNull(RS.Fields["i1"].Value);
-                    pr.perVAT = Utils.DecimNull(RS.Fields["i3"].Value);
-                    pr.thueBVMT = Utils.DecimNull(RS.Fields["i4"].Value);
-                    decimal price = Utils.DecimNull(RS.Fields["i7"].Value);
-                    RS.Close();
+                    Recordset prices = OpenQuery("Select Top 1 I, i1, i3, i4, i7 From TPrice Where T='PC1' And Fin=1 And srcID=-1 And waterID=?" +
+                        " And D<=? And (i10 Is Null Or i10>=?) Order By D Desc", long.Parse(pr.productId), tranDate, tranDate);
+                    if (prices.EOF) return err(6, "Không có giá hàng hóa");
+                    pr.priceID = Utils.StrNull(prices.Fields["I"].Value);
+                    pr.giaTrThue = Utils.DecimNull(prices.Fields["i1"].Value);
+                    pr.perVAT = Utils.DecimNull(prices.Fields["i3"].Value);
+                    pr.thueBVMT = Utils.DecimNull(prices.Fields["i4"].Value);
+                    decimal price = Utils.DecimNull(prices.Fields["i7"].Value);
                     if (pr.donGia != decimal.Zero)
                         pr.giaTrThue = Math.Round(pr.donGia / (1 + pr.perVAT) - pr.thueBVMT, 2, MidpointRounding.AwayFromZero);
                     else
@@ -207,6 +201,16 @@ namespace VALLENEX
             {
                 if (RS.State != 0) RS.Close();
             }
+        }
+
+        /// <summary>Runs sql on the document's connection with its "?" markers bound to values in order.</summary>
+        private Recordset OpenQuery(string sql, params object[] values)
+        {
+            var cmd = new Command { ActiveConnection = conn, CommandType = CommandTypeEnum.adCmdText, CommandText = sql };
+            foreach (object v in values)
+                cmd.Parameters.Append(cmd.CreateParameter("", DataTypeEnum.adVarWChar, ParameterDirectionEnum.adParamInput, 0, v));
+            object none = Type.Missing;
+            return cmd.Execute(out _, ref none);
         }
 
         private static string Num(decimal d) => d.ToString(CultureInfo.InvariantCulture);
