@@ -15,7 +15,7 @@ namespace ADODB
         public Parameters Parameters { get; } = new Parameters();
 
         public Parameter CreateParameter(string Name = "", DataTypeEnum Type = 0, ParameterDirectionEnum Direction = ParameterDirectionEnum.adParamInput, int Size = 0, object Value = null) =>
-            new Parameter { Name = Name, Type = Type, Direction = Direction, Size = Size, Value = Value };
+            new Parameter { Value = Value };
 
         public Recordset Execute(out object RecordsAffected, [Optional] ref object Parameters, int Options = -1)
         {
@@ -36,16 +36,11 @@ namespace ADODB
     public class Parameters
     {
         internal readonly List<Parameter> Items = new List<Parameter>();
-        public int Count => Items.Count;
         public void Append(object Object) => Items.Add((Parameter)Object);
     }
 
     public class Parameter
     {
-        public string Name { get; set; }
-        public DataTypeEnum Type { get; set; }
-        public ParameterDirectionEnum Direction { get; set; }
-        public int Size { get; set; }
         public object Value { get; set; }
     }
 

@@ -25,7 +25,6 @@ namespace ADODB
         public int State => state;
         public Fields Fields { get; }
         public bool EOF => Position >= Rows.Count;
-        public bool BOF => Position < 0 || Rows.Count == 0;
 
         public Field this[object index] => Fields[index];
 
@@ -71,8 +70,6 @@ namespace ADODB
             if (EOF) throw new InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.");
             Position++;
         }
-
-        public void MoveFirst() => Position = 0;
 
         /// <summary>The rows from the current one on, as [field, row]; the recordset is at EOF after.</summary>
         public object GetRows()
@@ -139,7 +136,7 @@ namespace ADODB
         {
             get
             {
-                if (rs.EOF || rs.Position < 0) throw new InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.");
+                if (rs.EOF) throw new InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted.");
                 return rs.Rows[rs.Position][ordinal] ?? DBNull.Value;
             }
         }
