@@ -5,6 +5,10 @@
 // - Transaction (OPNAME=T, OPTYPE I/U, TranB, TranLines "I;Cust;CArea;RefI;waterID;I1..I10;Amt;DispAmt||…",
 //   or I1..I12 as 013 SaveTR sends them,
 //   OrderI, CreditI) needs a key issued to that POS; it is kept in Transactions (one per company/POS/batch).
+// - ARTOTAL, ARDUEDATE, ARQTY (P=) and ARQTYGRP answer from the company's posted lines of Cust and CArea up to TranD,
+//   each less the lines posted against it (RefI): the amount owed (DispAmt); the oldest line past its due date (I10) plus
+//   CGraceperiod days as "D||due||amount||N" or nothing; the quantity (I6) owed, of product (waterID) P if given;
+//   "product:quantity" pairs joined by ';' (the caller sums them by the products' groups).
 // - CUSTARCHECK finds the customer's contract in v_Cust2POS (customer by v_Customer.PLXID, POS by POS.C,
 //   date in range, role = CreditArea when given) and checks the lines' total against the contract's
 //   limit in CreditLimits less what posted transactions already use.
@@ -24,8 +28,8 @@ namespace ServicesStandIn
 {
     public sealed class EscTransaction
     {
-        public string Company, Pos, OpType, TCode, OrderI, CreditI;
-        public long Batch;
+        public string Company, Pos, OpType, TCode, OrderI, CreditI, N;
+        public long Batch, D;
         public List<string[]> Lines = new List<string[]>();
         public decimal Amount => Lines.Sum(l => Esc.Number(l[l.Length - 2]));
     }
@@ -54,9 +58,10 @@ namespace ServicesStandIn
                 return Reply.Text("$OK:" + key + "$");
             }
             if (f["MKSK"] == null || !Sessions.TryGetValue(f["MKSK"], out string owner) || owner != company + "|" + pos) return Err("302", "MKSK không hợp lệ");
-            if (f["OPNAME"] != "T") return Err("400", "OPNAME không hỗ trợ: " + f["OPNAME"]);
+            if (f["OPNAME"] != "T") return Ar(company, f);
             if (!long.TryParse(f["TranB"], out long batch)) return Err("401", "TranB không hợp lệ");
-            var tr = new EscTransaction { Company = company, Pos = pos, Batch = batch, OpType = f["OPTYPE"], TCode = f["TCode"], OrderI = f["OrderI"], CreditI = f["CreditI"] };
+            long.TryParse(f["TranD"], out long date);
+            var tr = new EscTransaction { Company = company, Pos = pos, Batch = batch, D = date, N = f["TranN"], OpType = f["OPTYPE"], TCode = f["TCode"], OrderI = f["OrderI"], CreditI = f["CreditI"] };
             foreach (string line in (f["TranLines"] ?? "").Split(new[] { "||" }, StringSplitOptions.None))
             {
                 string[] fields = line.Split(';');
@@ -73,6 +78,29 @@ namespace ServicesStandIn
             }
             else if (tr.OpType != "I") return Err("400", "OPTYPE không hỗ trợ: " + tr.OpType);
             return Reply.Text("$OK:" + tr.Lines.Count + "$");
+        }
+
+        private static Reply Ar(string company, NameValueCollection f)
+        {
+            if (!long.TryParse(f["TranD"], out long date)) return Err("401", "TranD không hợp lệ");
+            var posted = Transactions.Values.Where(t => t.Company == company && t.D <= date).SelectMany(t => t.Lines.Select(l => new { t, l })).ToList();
+            ILookup<string, decimal> paid = posted.Where(p => p.l[3] != "" && p.l[3] != "0").ToLookup(p => p.l[3], p => Number(p.l[p.l.Length - 1]));
+            var owed = posted.Where(p => (p.l[3] == "" || p.l[3] == "0") && p.l[1] == f["Cust"] && Number(p.l[2]) == Number(f["CArea"]))
+                .Select(p => new { p.t, p.l, Due = Number(p.l[p.l.Length - 1]) - paid[p.l[0]].Sum() }).Where(p => p.Due > 0).ToList();
+            switch (f["OPNAME"])
+            {
+                case "ARTOTAL":
+                    return Ok(Text(owed.Sum(p => p.Due)));
+                case "ARDUEDATE":
+                    long before = Packed(Day(date).AddDays(-(double)Number(f["CGraceperiod"])));
+                    var late = owed.Where(p => p.l[14] != "" && Number(p.l[14]) < before).OrderBy(p => p.t.D).FirstOrDefault();
+                    return Ok(late == null ? "" : late.t.D + "||" + late.l[14] + "||" + Text(late.Due) + "||" + late.t.N);
+                case "ARQTY":
+                    return Ok(Text(owed.Where(p => f["P"] == null || p.l[4] == f["P"]).Sum(p => Number(p.l[10]))));
+                case "ARQTYGRP":
+                    return Ok(string.Join(";", owed.Where(p => p.l[4] != "").GroupBy(p => p.l[4]).Select(g => g.Key + ":" + Text(g.Sum(p => Number(p.l[10]))))));
+            }
+            return Err("400", "OPNAME không hỗ trợ: " + f["OPNAME"]);
         }
 
         [Route("POST", "/esc/custarcheck")]
@@ -103,6 +131,15 @@ namespace ServicesStandIn
             new JObject { ["ResponseStatus"] = status, ["StatusDescription"] = description };
 
         private static Reply Err(string code, string msg) => Reply.Text("$ERR" + code + "$ " + msg);
+
+        private static Reply Ok(string value) => Reply.Text("$OK:" + value + "$");
+
+        private static string Text(decimal d) => d.ToString("0.######", CultureInfo.InvariantCulture);
+
+        // The product's packed date-time (JALBEZA localsetting: (year-1976)*Yfactor + month*MFactor + day*DFactor + seconds), to the day.
+        private static DateTime Day(long v) => new DateTime((int)(v / 35942400) + 1976, (int)(v % 35942400 / 2764800), (int)(v % 2764800 / 86400));
+
+        private static long Packed(DateTime d) => (d.Year - 1976) * 35942400L + d.Month * 2764800L + d.Day * 86400L;
 
         internal static decimal Number(string s) =>
             decimal.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, out decimal d) ? d : 0;

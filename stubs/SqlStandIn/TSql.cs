@@ -1,6 +1,7 @@
 // Stand-in for SQL Server: turns the T-SQL that the product's statements use into SQLite SQL.
 // Only what the jobs' statements need: N'..' literals, TOP n, OUTPUT inserted.X of a sequence table (RETURNING rowid), '+' joining strings, ISNULL,
-// SCOPE_IDENTITY(), a UNION's ORDER BY of result columns, Left( and Right( (join words in SQLite), the prefixes dbo. and CHXD. (the station login's
+// SCOPE_IDENTITY(), a UNION's ORDER BY of result columns, Left( and Right( (join words in SQLite; cast to TEXT so that, as SQL Server
+// converts the text, a comparison with a number such as Left(Acct,5)=131 matches), the prefixes dbo. and CHXD. (the station login's
 // default schema, so its tables are the database's own) and WITH (NOLOCK); GetDate, Len, Left, Right and Charindex are
 // SQLite functions registered below. String literals are never changed.
 using System;
@@ -42,6 +43,7 @@ namespace SqlStandIn
             List<Token> tokens = Tokenize(sql ?? "");
             var output = new List<Token>();
             var limits = new Stack<KeyValuePair<int, string>>();
+            var casts = new Stack<int>();
             string returning = null;
             int depth = 0;
             for (int i = 0; i < tokens.Count; i++)
@@ -51,7 +53,11 @@ namespace SqlStandIn
                 if (t.Kind == Kind.Word && (t.Is("dbo") || t.Is("CHXD")) && i + 1 < tokens.Count && tokens[i + 1].Text == ".") { i++; continue; }
                 if (t.Kind == Kind.Word && t.Is("SCOPE_IDENTITY")) t.Text = "last_insert_rowid";
                 if (t.Kind == Kind.Word && t.Is("ISNULL")) t.Text = "IFNULL";
-                if (t.Kind == Kind.Word && (t.Is("Left") || t.Is("Right")) && i + 1 < tokens.Count && tokens[i + 1].Text == "(") t.Text = "TSql" + t.Text;
+                if (t.Kind == Kind.Word && (t.Is("Left") || t.Is("Right")) && i + 1 < tokens.Count && tokens[i + 1].Text == "(")
+                {
+                    t.Text = "CAST(TSql" + t.Text;
+                    casts.Push(depth + 1);
+                }
                 if (t.Kind == Kind.Word && t.Is("WITH") && Next(tokens, i, out int open) && tokens[open].Text == "("
                     && Next(tokens, open, out int hint) && tokens[hint].Is("NOLOCK") && Next(tokens, hint, out int close) && tokens[close].Text == ")")
                 {
@@ -89,6 +95,11 @@ namespace SqlStandIn
                     if (t.Text == ";" && returning != null) { output.Add(new Token(Kind.Word, returning)); returning = null; }
                 }
                 output.Add(t);
+                if (t.Text == ")" && casts.Count > 0 && casts.Peek() == depth + 1)
+                {
+                    casts.Pop();
+                    output.Add(new Token(Kind.Word, " AS TEXT)"));
+                }
             }
             while (limits.Count > 0) output.Add(new Token(Kind.Word, " LIMIT " + limits.Pop().Value));
             if (returning != null) output.Add(new Token(Kind.Word, returning));

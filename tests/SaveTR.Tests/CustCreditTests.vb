@@ -1,5 +1,6 @@
 Imports System.Web
 Imports Newtonsoft.Json.Linq
+Imports ServicesStandIn
 Imports Xunit
 
 Public Class CustCreditTests
@@ -75,6 +76,46 @@ Public Class CustCreditTests
         Assert.Equal("-1", CStr(Service(company, "1000", pwd:="wrong")("ResponseStatus")))
         Assert.Equal("-2", CStr(Service(company, "1000", pos:="CH99")("ResponseStatus")))
         Assert.Equal("-13", CStr(Service(company, "1000", plxid:="PLX8")("ResponseStatus")))
+    End Sub
+
+    ' The contract at level 1 (checked through ESC), limits 1,000,000 and 50 units, quantity limits of P95 (I 100, group 5 "G1")
+    ' as the extra row gives; the debt is sale HD050 (45 units, 600,000, due 15/2/2011), posted to the ESC stand-in by PutESC.
+    Private Shared Function EscContract(stopper As String, ParamArray extra() As String) As String
+        Dim url As String = Server.Start()
+        Dim company As String = NewCompany(CreditRows(stopper, 0).Concat({
+            "Update v_Cust2POS Set DLevel=1, QtyLimit=50",
+            "Insert into MD.sysparams (C, sysvalue) values ('ESC_URL', '" & url & "/esc')",
+            "Insert into MD.sysparams (C, sysvalue) values ('ESC_BTIMEOUT', '5000')",
+            "Insert into v_Pa (I, Grp1, C) values (100, 5, 'P95')",
+            "Insert into MD.PGrp1 (I, C, N) values (5, 'G1', 'Xăng')",
+            "Insert into T2011 (I, B, ET, T, TT, D, N, SrcID, waterID, I6, I9, I10, dstId, Amt, DispAmt) values (50, 1, 1, '401', 401, " & Ay("1/1/2011 08:00") &
+                ", 'HD050', 7, 100, '45', '2', '" & Ay("15/2/2011 00:00") & "', 1, 600000, 600000)"}).Concat(extra.Where(Function(x) x <> "")).ToArray())
+        Server.Database = "Provider=SQLOledb;Server=127.0.0.1;Database=" & company
+        Dim conn As ADODB.Connection = Nothing
+        BOSG.mdef.OpenDBUSR(conn, company)
+        Dim isError As Boolean, code As String = "", msg As String = ""
+        Assert.Equal("", EvalTR.PutESC(New ADODB.Recordset With {.ActiveConnection = conn}, "1", company, isError, code, msg, False, "401", 1))
+        conn.Close()
+        Return company
+    End Function
+
+    <Fact>
+    Public Sub ContractModePassesASaleWithinTheContractsLimitsThroughEsc()
+        Dim ok As JObject = Service(EscContract("3"), "300000")
+        Assert.Equal("0", CStr(ok("ResponseStatus")))
+        Assert.Equal("9", CStr(ok("ContractI")))
+    End Sub
+
+    <Theory>
+    <InlineData("1", "", "400001", "-21", "Khách vượt hạn mức công nợ theo hợp đồng (hạn mức tiền=")>
+    <InlineData("2", "Update v_Cust2POS Set CPeriodGrace=0", "1000", "-22", "Khách vượt số ngày nợ (due-date + grace) theo hợp đồng (Ctừ HD050 [1/1/2011 8:00] quá dudedate 15/2/2011 0:00, số tiền: 600000)")>
+    <InlineData("20", "", "1000", "-23", "Khách vượt hạn mức lượng tổng các mặt hàng theo hợp đồng (hạn mức lượng=")>
+    <InlineData("20", "Insert into v_Cust2POS_Items (FK, P, QtyLimit) values (3, 100, 50)", "1000", "-24", "Khách vượt hạn mức lượng mã hhóa P95 theo hợp đồng (hạn mức lượng=")>
+    <InlineData("20", "Insert into v_Cust2POS_PGrps (FK, GRP, QtyLimit) values (3, 5, 50)", "1000", "-24", "Khách vượt hạn mức lượng nhóm hhóa G1 (hạn mức lượng=")>
+    Public Sub ContractModeRefusesASaleOverTheContractsLimits(stopper As String, extra As String, subTotal As String, status As String, message As String)
+        Dim over As JObject = Service(EscContract(stopper, extra), subTotal)
+        Assert.Equal(status, CStr(over("ResponseStatus")))
+        Assert.StartsWith(message, CStr(over("StatusDescription")))
     End Sub
 
     <Fact>

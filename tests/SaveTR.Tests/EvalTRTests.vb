@@ -125,6 +125,21 @@ Public Class EvalTRTests
         Assert.Equal("Update T2011 Set U4 = -1 Where B=[=BATCH] And E=1 Œ¿", followup)
     End Sub
 
+    ' KM01 for customer KH01 with a local limit of 1,000,000 at station 1 and a debt of 600,000 on account 131.
+    <Fact>
+    Public Sub BeforeUpdateEvalRefusesAKM01OverTheLocalLimitAndPassesOneWithinIt()
+        Dim RS = OpenSalePage({"elmCode1", "1", "src1", "KH01 - Công ty A", "SrcClass1", "131"},
+            "Insert into Cust2POS (Cust, POS, Role, CLimit, CLimitGrace, CPeriodGrace, Stopper, RiskCategory, DateFrom, DateTo) values (7, 1, 2, 1000000, 0, 30, '1', 1, " & Ay("1/1/2011 00:00") & ", " & Ay("31/12/2011 00:00") & ")",
+            "Insert into v_Customer (I, C) values (7, 'KH01')",
+            "Insert into GL2011 (B, Sub, Acct, DstID, Fin, CnoDr, CnoCr) values (1, 7, '131', 1, 1, 600000, 0)")
+        Dim followup As String = ""
+        Assert.Equal("", EvalTR.BeforeUpdateEval(RS, "T2011", "KM01", "", False, 0L, followup, New Double() {0, 300000}, New Double() {0, 300000},
+                                                 New String() {"", "100"}, "", SaleDate, 0L, ""))
+        Assert.Equal("@;Khách vượt hạn mức công nợ tại cửa hàng (hạn mức check=" & BOSG.mdef.FMN(1000000) & ", công nợ=" & BOSG.mdef.FMN(600000) & "/ giao dịch = " & BOSG.mdef.FMN(400001) & ")",
+                     EvalTR.BeforeUpdateEval(RS, "T2011", "KM01", "", False, 0L, followup, New Double() {0, 400001}, New Double() {0, 400001},
+                                             New String() {"", "100"}, "", SaleDate, 0L, ""))
+    End Sub
+
     <Fact>
     Public Sub DeleteEvalReopensTheShiftAndRefusesBillsWithChildTransactions()
         Dim RS = OpenSalePage({"elmCode1", "1"},
