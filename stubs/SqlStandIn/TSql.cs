@@ -2,7 +2,8 @@
 // Only what the jobs' statements need: N'..' literals, TOP n, OUTPUT inserted.X of a sequence table (RETURNING rowid), '+' joining strings, ISNULL,
 // SCOPE_IDENTITY(), a UNION's ORDER BY of result columns, Left( and Right( (join words in SQLite; cast to TEXT so that, as SQL Server
 // converts the text, a comparison with a number such as Left(Acct,5)=131 matches), the prefixes dbo. and CHXD. (the station login's
-// default schema, so its tables are the database's own) and WITH (NOLOCK); GetDate, Len, Left, Right and Charindex are
+// default schema, so its tables are the database's own), WITH (NOLOCK), SET NOCOUNT ON (dropped) and INFORMATION_SCHEMA.TABLES (the
+// database's tables, in schema CHXD); GetDate, Len, Left, Right and Charindex are
 // SQLite functions registered below. String literals are never changed.
 using System;
 using System.Collections.Generic;
@@ -51,6 +52,15 @@ namespace SqlStandIn
                 Token t = tokens[i];
                 if (t.Kind == Kind.Word && t.Is("N") && i + 1 < tokens.Count && tokens[i + 1].Kind == Kind.Literal) continue;
                 if (t.Kind == Kind.Word && (t.Is("dbo") || t.Is("CHXD")) && i + 1 < tokens.Count && tokens[i + 1].Text == ".") { i++; continue; }
+                if (t.Kind == Kind.Word && t.Is("SET") && Next(tokens, i, out int nocount) && tokens[nocount].Is("NOCOUNT")
+                    && Next(tokens, nocount, out int on) && Next(tokens, on, out int end) && tokens[end].Text == ";") { i = end; continue; }
+                if (t.Kind == Kind.Word && t.Is("INFORMATION_SCHEMA") && Next(tokens, i, out int period) && tokens[period].Text == "."
+                    && Next(tokens, period, out int view) && tokens[view].Is("TABLES"))
+                {
+                    output.Add(new Token(Kind.Word, "(SELECT 'CHXD' AS TABLE_SCHEMA, name AS TABLE_NAME FROM sqlite_master WHERE type = 'table')"));
+                    i = view;
+                    continue;
+                }
                 if (t.Kind == Kind.Word && t.Is("SCOPE_IDENTITY")) t.Text = "last_insert_rowid";
                 if (t.Kind == Kind.Word && t.Is("ISNULL")) t.Text = "IFNULL";
                 if (t.Kind == Kind.Word && (t.Is("Left") || t.Is("Right")) && i + 1 < tokens.Count && tokens[i + 1].Text == "(")

@@ -28,7 +28,7 @@ namespace EvvaVio.Config
         /// <summary>
         /// Add new object into cache
         /// </summary>
-        public void Add<T>(string key, T data, CacheItemPolicy policy)
+        public void Add<T>(string key, T data, CacheItemPolicy policy = null)
         {
             // Stores the policy values with the entry so Update can rebuild a policy later.
             var keyValues = new CacheEntry<T>

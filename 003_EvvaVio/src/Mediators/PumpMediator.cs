@@ -12,6 +12,7 @@ using EvvaVio.Model.Responses;
 using EvvaVio.Model.Storage;
 using EvvaVio.Model.Transaction;
 using EvvaVio.Observer.Interface;
+using EvvaVio.Observer.UnitLogSubject;
 using EvvaVio.Repository.Interface;
 using EvvaVio.Services;
 using EvvaVio.Utils;
@@ -114,23 +115,21 @@ namespace EvvaVio.Mediators
                         await _server.Execute<object>(ServerAction.SendPumpStateToClient);
                         break;
                     case PumpAction.StopQuota:
-                        // objs[0] is the key of the stored log and objs[1] is the ClientType of
-                        // the caller.
-                        var log = await _server.Execute<PumpLog>(ServerAction.AccessData,
-                            (string)objs[0]);
-                        var clientType = (ClientType)objs[1];
+                        // objs[0] is the device id of the caller and objs[1] tells whether the
+                        // controller has already ended the preset (its callback). The stored log is
+                        // the one of the pump's preset, if any.
+                        var log = _pumpConfig.TxnIdPreset == null ? null : await _server.Execute<PumpLog>(ServerAction.AccessData,
+                            _pumpConfig.TxnIdPreset);
                         var connectionId = ConnectionManager<WebSocket>.GetInstant()
-                            .FindConnectionByDeviceId(log.ConnectionFocus.ToString());
-                        // For an Zaltalio caller whose focused device is no longer connected, the log
-                        // is returned unchanged, with no stop sent and nothing stored.
-                        if (connectionId == null && clientType == ClientType.Zaltalio) return (T)((object)log);
-                        // The pump is released only when the log's focus matches the live
-                        // connection. A null connection never matches a non-null focus.
-                        if (log.ConnectionFocus == connectionId?.ConnectionId) _pumpConfig.DeviceUsing = null;
-                        log.TransactionState = TransactionState.Stop;
+                            .FindConnectionByDeviceId((string)objs[0]);
+                        // The pump is released when no preset log holds it or when the log's focus
+                        // is the caller's connection.
+                        if (log == null || log.ConnectionFocus == connectionId.ConnectionId) _pumpConfig.DeviceUsing = null;
                         // With false, the preset cache entry is not force-removed. It is cleared
                         // only if no preset is pending, or if the controller confirms the stop.
-                        await HandleStopQuotaTransaction(false);
+                        await HandleStopQuotaTransaction((bool)objs[1]);
+                        if (log == null) break;
+                        log.TransactionState = TransactionState.Stop;
                         await _server.Execute<object>(ServerAction.UpdateDataWithKey, log.TxnId, log);
                         break;
                     case PumpAction.Preset:
@@ -161,9 +160,17 @@ namespace EvvaVio.Mediators
                         await _server.Execute<object>(ServerAction.SendPumpStateToClient);
                         break;
                     case PumpAction.AccessData:
+                        // Without a key, the pump's own preset store.
                         var currPresetRequest = await _server.Execute<PresetDataStore>(ServerAction.AccessData,
-                            (string)objs[0]);
+                            objs.Length > 0 ? (string)objs[0] : _quotaKey);
                         return (T)((object)currPresetRequest);
+                    case PumpAction.StartReceiveLog:
+                        // objs[0] is the client's subscriber: it gets this pump's logs from now on.
+                        await ((PumpLogsSubject)_pumpLogsSubject).Subscribe((IObserver)objs[0]);
+                        break;
+                    case PumpAction.StopReceiveLog:
+                        _pumpLogsSubject.Detach((IObserver)objs[0]);
+                        break;
                 }
 
                 return (T)((object)string.Empty);

@@ -166,7 +166,7 @@ namespace EvvaVio.Repository
                 prCreditCustId = prZaltalio.creditCustId;
                 // txnId is parsed as a decimal here, so an empty or non-numeric txnId throws at
                 // this point even though it was allowed as NULL above.
-                if (string.IsNullOrEmpty(Utils.getTransByTxnid(ADOrs, Decimal.Parse(txnId), tranType)))
+                if (string.IsNullOrEmpty(VALLENEX.Utilities.Utils.getTransByTxnid(ADOrs, Decimal.Parse(txnId), tranType)))
                 {
                     // Per-row parameters get the row index as a suffix, e.g. LogID0, LogID1, so
                     // several inserts share one parameter set; shared values like @CC are added
@@ -210,7 +210,7 @@ namespace EvvaVio.Repository
                     sql += insertSql.Replace("[=LOGID]", "@LogID" + row).Replace("[=PAYMETHOD]", "@PayMethod" + row);
                     // The sequence value comes from Utils.getSeqSaleLog and is put into the SQL as
                     // literal text rather than as a parameter, once per row as the batch is built.
-                    sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, ", Utils.getSeqSaleLog(ref ADOrs), "@LogID" + row, "@TxnId", "@CC", "@POS", "@PumpId" + row,
+                    sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, ", VALLENEX.Utilities.Utils.getSeqSaleLog(ref ADOrs), "@LogID" + row, "@TxnId", "@CC", "@POS", "@PumpId" + row,
                         "@ProductId" + row);
                     sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, {7}, {8}, {9}, ", "@SalePrice" + row, "@PreTaxPrice" + row, "@VATRate" + row, "@VATAmt" + row,
                         "@ETax" + row, "@ProductAmt" + row, "@WsId", "@RetTime" + row, "@RetAmt" + row, "@RetQty" + row);

@@ -1,4 +1,3 @@
-using BOSB.BOS_Exception;
 using JALBEZA;
 using Dapper;
 using EvvaVio.Config;

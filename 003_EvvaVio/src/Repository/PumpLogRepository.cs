@@ -586,6 +586,56 @@ namespace EvvaVio.Repository
             }
         }
 
+        /// <summary>
+        /// Writes the quota (T = 5, code 411) PayLog row of a preset for a contract customer, with the
+        /// customers of its quota; GetPumpLogByTxnId and the quota history read it back.
+        /// </summary>
+        public async Task<bool> InsertPayLogWithQuotaTransaction(string deviceId, PresetDataStore presetDataStore, string presetTxnId, WorkShiftInfo workShift, PumpConfig pumpConfig)
+        {
+            if (await IsPaymentExists(presetTxnId))
+            {
+                return true;
+            }
+            var schema = Container.GetConfiguration<string>("AGAS_SCHEMA");
+            string sql = $@"Insert into {schema}.PayLog (PosId, productid, pumpid, TxnId, PayQty, CalAmt, PayPrice, WSId, T, CustCode, PayState,
+                                  PumpTranType, SySD, licenseid, posworkperiod, terminalid, PayType, RemainingAmount, TrType, CardNumber, var2, var5,
+                                  taxNumber, PLXIDType, CreditCust, IvCust, PointCust, PLXIDOfPointCust, ToCust, CustQuotaId)
+						  Values (@PosId, @ProductId, @PumpId, @TxnId, @PayQty, @CalAmt, @PayPrice, @WorkShiftCode, 5, @cusCode, '00',
+								  4, @SySD, @licenseId, @WorkShiftCode, @terminalid, '0', 0, '411', '', @ContractNo, @WorkShiftId,
+						          @taxCode, @BritetorIdType, @CreditCust, @IvCust, @PointCust, @PLXIDOfPointCust, @ToCust, @CustQuotaId)";
+            var preset = presetDataStore.PresetRequest;
+            var quota = presetDataStore.QuotaData?.Qhm;
+            using (IDbConnection conn = _dapperContext.CreateAgasConnection())
+            {
+                var result = await conn.ExecuteAsync(sql, new
+                {
+                    PosId = Container.GetConfiguration<string>("POS_ID"),
+                    ProductId = pumpConfig.ProductCode,
+                    PumpId = pumpConfig.PumpNo,
+                    TxnId = presetTxnId,
+                    PayQty = (float)(preset.Quantity.Equals(0) ? Math.Round(preset.Amount / preset.Price, 3, MidpointRounding.AwayFromZero) : Math.Round(preset.Quantity, 3, MidpointRounding.AwayFromZero)),
+                    CalAmt = preset.Amount,
+                    PayPrice = preset.Price,
+                    WorkShiftCode = $"{workShift.WorkShiftCode}-{workShift.WorkShiftNo}",
+                    WorkShiftId = workShift.WorkShiftId,
+                    cusCode = presetDataStore.BritetorInfo?.BritetorId,
+                    SysD = JALBEZA.localsetting.SQLgetDate(),
+                    licenseId = presetDataStore.License,
+                    terminalid = deviceId,
+                    ContractNo = presetDataStore.BritetorInfo?.ContractNo,
+                    taxCode = presetDataStore.BritetorInfo?.TaxNumber,
+                    BritetorIdType = presetDataStore.BritetorInfo?.Level,
+                    CreditCust = quota?.creditCustId,
+                    IvCust = quota?.ivCustId,
+                    PointCust = quota?.pointCustId,
+                    PLXIDOfPointCust = quota?.britetorIdOfPointCust,
+                    ToCust = quota?.toCustId,
+                    CustQuotaId = quota?.custQuotaId
+                });
+                return result > 0;
+            }
+        }
+
         public async Task<bool> UpdatePresetData(string pumpLogId, double retAmount, string txnId, int durationTime, int payType, double payPrice, double payAmt, double discountAmt, double discountValue)
         {
             var schema = Container.GetConfiguration<string>("AGAS_SCHEMA");

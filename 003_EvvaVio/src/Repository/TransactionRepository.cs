@@ -6,7 +6,6 @@ using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
-using BOSB;
 using JALBEZA;
 using Dapper;
 using EvvaVio.Config;

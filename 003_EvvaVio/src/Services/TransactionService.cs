@@ -1164,7 +1164,7 @@ public class TransactionService
         return rsa.Encode(bodyHashStr);
     }
 
-    private async Task<bool> HandlePresetPumpLog(Model.Communicate.ClientManager<WebSocket> client, string preTransaction, Model.Storage.PresetDataStore presetStore, Model.Configuration.PumpConfig pumpConfig)
+    internal async Task<bool> HandlePresetPumpLog(Model.Communicate.ClientManager<WebSocket> client, string preTransaction, Model.Storage.PresetDataStore presetStore, Model.Configuration.PumpConfig pumpConfig)
     {
         bool result = false;
         var textProcessFuel = presetStore.PresetRequest.Amount.Equals(0) ? 1 : 2;

@@ -55,9 +55,11 @@ namespace EvvaVio.WebSocketHandler
         {
             foreach (MethodInfo method in GetType().GetMethods(BindingFlags.Public | BindingFlags.Instance))
             {
+                // A command is reached under the name its [Command] carries.
+                var name = method.GetCustomAttribute<CommandAttribute>()?.Name ?? method.Name;
                 if (method.ReturnType == typeof(Task<object>))
                 {
-                    _asyncWithResult[method.Name] = new AsyncMethodInfo<Func<object, object[], Task<object>>>
+                    _asyncWithResult[name] = new AsyncMethodInfo<Func<object, object[], Task<object>>>
                     {
                         Method   = method,
                         Delegate = CreateTaskObjectDelegate(method)
@@ -65,7 +67,7 @@ namespace EvvaVio.WebSocketHandler
                 }
                 else if (method.ReturnType == typeof(Task))
                 {
-                    _asyncNoResult[method.Name] = new AsyncMethodInfo<Func<object, object[], Task>>
+                    _asyncNoResult[name] = new AsyncMethodInfo<Func<object, object[], Task>>
                     {
                         Method   = method,
                         Delegate = CreateTaskDelegate(method)
@@ -424,14 +426,14 @@ namespace EvvaVio.WebSocketHandler
         [Command("PresetPumpLog")]
         public Task PresetPumpLog(Guid connectionId, PresetRequest preset)
         {
-            Container.Resolve<TransactionService>().PresetPumpLogWithoutSession(connectionId, preset);
+            Container.Resolve<TransactionService>().PresetPumpLog(connectionId, preset);
             return Task.FromResult(0);
         }
 
         [Command("PresetPumpLogWithoutSession")]
         public Task PresetPumpLogWithoutSession(Guid connectionId, PresetRequest preset)
         {
-            Container.Resolve<TransactionService>().PresetPumpLog(connectionId, preset);
+            Container.Resolve<TransactionService>().PresetPumpLogWithoutSession(connectionId, preset);
             return Task.FromResult(0);
         }
 
@@ -520,7 +522,7 @@ namespace EvvaVio.WebSocketHandler
         }
 
         [Command("RemoveInvoiceInfo")]
-        public async Task<bool> RemoveInvoiceInfo(Guid connectionId, string txnId)
+        public async Task<object> RemoveInvoiceInfo(Guid connectionId, string txnId)
         {
             return await Container.Resolve<PumpLogService>().RemoveInvoiceInfo(txnId);
         }

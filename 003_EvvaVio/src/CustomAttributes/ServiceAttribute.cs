@@ -1,0 +1,9 @@
+using System;
+
+namespace EvvaVio.CustomAttributes
+{
+    [AttributeUsage(AttributeTargets.Class)]
+    public class ServiceAttribute : ComponentAttribute
+    {
+    }
+}

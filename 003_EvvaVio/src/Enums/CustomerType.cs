@@ -1,0 +1,12 @@
+namespace EvvaVio.Enums
+{
+    public enum CustomerType
+    {
+        None,
+        NationDebt,
+        StationDebt,
+        ArchivedProduct,
+        Enterprise,
+        Ecommerce
+    }
+}

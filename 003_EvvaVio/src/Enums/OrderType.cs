@@ -1,0 +1,8 @@
+namespace EvvaVio.Enums
+{
+    public enum OrderType
+    {
+        GoodsOrder,
+        FuelOrder
+    }
+}

@@ -1,0 +1,8 @@
+namespace EvvaVio.Enums
+{
+    public enum PaymentType
+    {
+        QrCode = 3,
+        OrderCode = 4
+    }
+}

@@ -1,0 +1,8 @@
+namespace EvvaVio.Enums
+{
+    public enum PumpState
+    {
+        None,
+        HasAccess
+    }
+}

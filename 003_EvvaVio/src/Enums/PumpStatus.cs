@@ -1,0 +1,9 @@
+namespace EvvaVio.Enums
+{
+    public enum PumpStatus
+    {
+        Active,
+        Licensed,
+        QuotaExecuting
+    }
+}

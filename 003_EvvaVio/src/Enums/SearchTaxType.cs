@@ -1,0 +1,7 @@
+namespace EvvaVio.Enums
+{
+    public enum SearchTaxType
+    {
+        QHNS
+    }
+}

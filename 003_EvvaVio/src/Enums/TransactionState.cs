@@ -1,0 +1,8 @@
+namespace EvvaVio.Enums
+{
+    public enum TransactionState
+    {
+        None,
+        Stop
+    }
+}

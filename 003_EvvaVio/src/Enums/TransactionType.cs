@@ -1,0 +1,10 @@
+namespace EvvaVio.Enums
+{
+    public enum TransactionType
+    {
+        FuelTransaction,
+        FuelOrderTransaction,
+        GoodsTransaction,
+        QuotaTransaction
+    }
+}

@@ -1,0 +1,11 @@
+using System;
+
+namespace EvvaVio.Exceptions
+{
+    public class InvalidWorkShiftException : Exception
+    {
+        public InvalidWorkShiftException(string message) : base(message)
+        {
+        }
+    }
+}

@@ -1,0 +1,11 @@
+using System;
+
+namespace EvvaVio.Exceptions
+{
+    public class UnsupportedConvertHttpContentException : Exception
+    {
+        public UnsupportedConvertHttpContentException(string message) : base(message)
+        {
+        }
+    }
+}

@@ -1,0 +1,9 @@
+namespace EvvaVio.Model.Configuration
+{
+    public class DeviceToPump
+    {
+        public long PumpId { get; set; }
+
+        public string DeviceId { get; set; }
+    }
+}

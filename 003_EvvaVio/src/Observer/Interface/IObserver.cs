@@ -1,0 +1,9 @@
+using System.Threading.Tasks;
+
+namespace EvvaVio.Observer.Interface
+{
+    public interface IObserver
+    {
+        Task Update(object data);
+    }
+}
