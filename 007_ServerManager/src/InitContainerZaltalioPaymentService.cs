@@ -24,9 +24,9 @@ namespace ServerManager
             Container.Configuration["Agas_ESerial"] = SocketManager.dbConfig.A_ESERIAL;
             Container.Configuration["Agas_PSerial"] = SocketManager.dbConfig.A_PSERIAL;
             Container.Configuration["Agas_Host"] = SocketManager.dbConfig.A_HOSTIP;
-            Container.Configuration["URL_HD_AUTHEN"] = SocketManager.ktmConfig.KTM_HDB_URL_GET_TOKEN;
-            Container.Configuration["HD_ERECEIPT_SECRET_KEY"] = SocketManager.ktmConfig.KTM_HDB_E_RECEIPT_SECRET_KEY;
-            Container.Configuration["URL_HD_ERECEIPT"] = SocketManager.ktmConfig.KTM_HDB_E_RECEIPT_URL;
+            Container.Configuration["URL_HD_AUTHEN"] = SocketManager.ktmConfig.KTM_SOLRITO_URL_GET_TOKEN;
+            Container.Configuration["HD_ERECEIPT_SECRET_KEY"] = SocketManager.ktmConfig.KTM_SOLRITO_E_RECEIPT_SECRET_KEY;
+            Container.Configuration["URL_HD_ERECEIPT"] = SocketManager.ktmConfig.KTM_SOLRITO_E_RECEIPT_URL;
             Container.Configuration["IS_ACTIVE_LOYALTY"] =0;
             Container.Configuration["BANK_ID"] = "458196";
             Container.Configuration["BANK_NAME"] = "Ngân hàng Quân Đội MB";

@@ -3,7 +3,8 @@
 // as static methods marked [Route(method, path)]; the server finds them by reflection. Answers are
 // computed from the request and from the stand-in database named by Server.Database (a connection
 // string for the ADODB stand-in), never canned.
-// Start: mono ServicesStandIn.exe PORT [DATABASE-CONNECTION-STRING]; tests call Server.Start().
+// Start: mono ServicesStandIn.exe PORT [DATABASE-CONNECTION-STRING [STATION-CONFIG-JSON-FILE [HUB-PORT]]]
+// ("" skips one); tests call Server.Start() (and Hub.Start() for the payment hub's WebSocket).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -145,8 +146,10 @@ namespace ServicesStandIn
 
         public static void Main(string[] args)
         {
-            if (args.Length > 1) Database = args[1];
+            if (args.Length > 1 && args[1] != "") Database = args[1];
+            if (args.Length > 2 && args[2] != "") Station.Config = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(args[2]));
             Console.WriteLine(Start(args.Length > 0 ? int.Parse(args[0]) : 8090));
+            if (args.Length > 3) Console.WriteLine("ws://127.0.0.1:" + Hub.Start(int.Parse(args[3])));
             Thread.Sleep(Timeout.Infinite);
         }
     }

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Net.Http;
 using System.Net.WebSockets;
 using System.Threading.Tasks;
@@ -111,17 +112,18 @@ namespace EvvaVio.Utils
         }
 
         /// <summary>
-        /// Sends an e-receipt: a token for the account, then the receipt signed with the service's key.
+        /// Sends an e-receipt: a token for the account ({"access_token"}), then the receipt with its txnId and
+        /// total amount ("txnId|amount") signed with the service's key.
         /// </summary>
         public static async Task SendHdBankEReceipt(EReceipt eReceipt, string authUrl, string account, string eReceiptUrl, string rsaPrivateKey)
         {
             var auth = await HttpCall.CreateNewHttpCallWithSsl().AddUrl(authUrl).AddContent(account).CallAsync(HttpMethod.Post);
             var token = auth.GetSuccessContent<JObject>()["access_token"]?.ToString();
-            eReceipt.dataSignature = new WebUtils.RSA(rsaPrivateKey).Encode(eReceipt.txnId + eReceipt.totalAmount);
-            var response = await HttpCall.CreateNewHttpCallWithSsl().AddUrl(eReceiptUrl).AddToken(token).AddContent(eReceipt).CallAsync(HttpMethod.Post);
-            if (!response.IsSuccess)
+            eReceipt.dataSignature = new WebUtils.RSA(rsaPrivateKey).Encode(eReceipt.txnId + "|" + eReceipt.totalAmount.ToString("0.##", CultureInfo.InvariantCulture));
+            var response = (await HttpCall.CreateNewHttpCallWithSsl().AddUrl(eReceiptUrl).AddToken(token).AddContent(eReceipt).CallAsync(HttpMethod.Post)).GetSuccessContent<JObject>();
+            if (response?["code"]?.ToString() != "00")
             {
-                throw new HttpCallException(response.Message);
+                throw new HttpCallException(response?["message"]?.ToString());
             }
         }
     }

@@ -20,7 +20,7 @@ namespace Common.Model
         { }
     }
 
-    public class DbConfig
+    public partial class DbConfig
     {
         public string zaltalioServerIP { get; set; }
         public string zaltalioServerPort { get; set; }

@@ -1,5 +1,4 @@
 using ADODB;
-using BOSB;
 using JALBEZA;
 using Common.Model;
 using Newtonsoft.Json;

@@ -5,7 +5,6 @@ using System.Dynamic;
 using Common.Model;
 using Newtonsoft.Json;
 using Common.Utilities;
-using BOSB;
 using System.Net.Sockets;
 using JALBEZA;
 

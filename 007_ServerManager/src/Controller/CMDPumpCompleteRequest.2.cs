@@ -12,7 +12,7 @@ using VALLENEX.Utilities;
 
 namespace ServerManager.Controller
 {
-    public class CMDPumpCompleteRequest
+    public partial class CMDPumpCompleteRequest
     {
         public static void UpdateRetAmtToPaylog(List<PrZaltalio> lstPrZaltalio, Connection conn)
         {

@@ -1,8 +1,5 @@
 using System;
 using System.Linq;
-using Common.Classes;
-using Common.Constants;
-using Common.JsonRpc;
 using Common.Utilities;
 using ServerManager;
 using ServerManager.Models;

@@ -1,11 +1,7 @@
 using ADODB;
 using JALBEZA;
-using BOSS;
-using ClientApp.services;
 using Common.Utilities;
-using ServerManager.Business;
 using ServerManager.Controller;
-using ServerManager.Modules;
 using System;
 using System.Linq;
 using VALLENEX;

@@ -76,4 +76,34 @@ namespace VALLENEX.Model
         [Description("Xe máy")]
         Xe_may = 2
     }
+
+    /// <summary>
+    /// Vessel codes of the e-invoice's vehicle (licence type; plates 00XX00001..6), as Utils.BuildVehicleInfo sets them.
+    /// </summary>
+    public enum NORVOVAN_EnumVhc
+    {
+        TauDanhBat = 3,
+        TauMay = 4,
+        TauKeo = 5,
+        TauBo = 6,
+        TauLap = 7,
+        Tau = 8
+    }
+
+    /// <summary>
+    /// The buyer kind of a vessel's e-invoice: fishing (loyalty id type 1) or not.
+    /// </summary>
+    public enum NORVOVAN_EnumVhcType
+    {
+        NonFishing = 1,
+        Fishing = 3
+    }
+
+    /// <summary>
+    /// The drive type of a vessel's e-invoice.
+    /// </summary>
+    public enum NORVOVAN_EnumVhcCap
+    {
+        Ste = 2
+    }
 }

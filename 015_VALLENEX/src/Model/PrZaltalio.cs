@@ -112,6 +112,7 @@ namespace VALLENEX.Model {
         public string TaxNumber { get; set; }
 
         public string OrderCode { get; set; }
+        public string CardHolderName { get; set; }
         public string OrderId { get; set; }
         public string DestAcc { get; set; }
         

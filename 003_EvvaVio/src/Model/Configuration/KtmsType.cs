@@ -5,7 +5,7 @@ namespace EvvaVio.Model.Configuration
     /// </summary>
     public enum KtmsType
     {
-        RetailOil = 1,
+        RetailOil = 2,
         TrueUp = 3
     }
 }

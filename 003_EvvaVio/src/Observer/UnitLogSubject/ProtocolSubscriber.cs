@@ -20,10 +20,9 @@ namespace EvvaVio.Observer.UnitLogSubject
 
         public async Task Update(object data)
         {
-            // The subject passes itself rather than a list, so only callers that send a
-            // List<AgasPumpLog> reach the client.
-            if (data is not List<AgasPumpLog> ps) return;
-            await _clientWebSocket.AddMessage(ResponseBase.Ok("SendPumpLogCommand", ps));
+            // A pump's subject passes itself; its logs go to the hub. Any other payload is ignored.
+            if (data is not PumpLogsSubject subject) return;
+            await _clientWebSocket.AddMessage(ResponseBase.Ok("SendPumpLogCommand", subject.GetLogs()));
         }
     }
 }
