@@ -44,18 +44,35 @@ public sealed class Host : IDisposable
         Controller.Pumps[1] = new AgasPump { Price = 23000 };
         Controller.Pumps[2] = new AgasPump { Price = 21000 };
         var services = new Uri(Server.Start());
+        Server.Database = "Provider=SQLOLEDB;" + Zaltalio;
         HubPort = Hub.Start();
+        var einvoice = services + "einvoice/service.asmx";
         Execute(Zaltalio,
-            "Insert into POS (I, C, N, Grp, K1) values (1, 'S01', 'CHXD 01', 10, 'K1')",
-            "Insert into MD.P (I, C, N) values (5, '0800001', 'Xăng RON 95')",
+            "Insert into POS (I, C, N, Address, BusinessLocationCode, Grp, K1) values (63, '212063', 'CHXD 63', '1 Đường A', 'BL63', 10, 'K1')",
+            "Insert into WShift (I, C, Ca, POS, WDate, WStatus, WMan) values (7, 'CA1', 2, 63, " + (Now - 86400) + ", 0, '9')",
+            "Insert into U2Staff (U, S) values (42, '9')",
+            "Insert into Staff (I, N) values (9, 'Nguyễn Văn A')",
+            "Insert into MD.P (I, C, N, UoM) values (5, '0800001', 'Xăng RON 95', 1)",
+            "Insert into v_P (I, C, N, UoM) values (5, '0800001', 'Xăng RON 95', 1)",
+            "Insert into MD.UoM (I, N) values (1, 'Lít')",
             "Insert into Tank (I, P) values (1, 5)",
             "Insert into Pump (I, ShortN, Tank, TDHID, UseTDH, PStatus) values (1, 'V1', 1, 1, 1, 1), (2, 'V2', 1, 2, 1, 1)",
-            "Insert into WShift (I, C, Ca, POS, WDate, WStatus, WMan) values (7, 'CA1', 2, 1, " + (Now - 3600) + ", 0, '9')",
-            "Insert into U2Staff (U, S) values (42, '9')",
-            "Insert into Staff (I, N) values (9, 'Nguyễn Văn A')");
+            "Insert into TPrice (I, T, D, Fin, srcID, dstID, waterID, I1, I3, I4, I7) values (9, 'PC1', " + (Now - 43200) + ", 1, -1, -1, 5, 18000, 0.1, 2000, 22000)",
+            "Insert into BOS.TT (I, C, CreditArea) values (1, '411', 5), (2, 'TT2', 5), (3, '412', 5)",
+            "Insert into BOS.TTE (I, C) values (10, '401'), (11, '4011')",
+            "Insert into BOS.T2E (T, E, C, Integration, Dir, FinVal) values (1, 10, '1', 3, 1, 1), (1, 11, '2', 1, 1, 1), (2, 10, '1', 3, 1, 1), (2, 11, '2', 1, 1, 1), (3, 10, '1', 3, 1, 1), (3, 11, '2', 1, 1, 1)",
+            "Insert into MD.Company (I, C, N, Address) values (212, '212', 'Công ty Xăng dầu', 'Hà Nội')",
+            "Insert into EINVInfo (C, N) values ('einv_user', 'seller_" + Guid.NewGuid().ToString("N") + "'), ('einv_upass', '" + BosBase.BUtils.TBTEncrypt("pw") + "'), ('einv_acctn', 'acct'), " +
+            "('einv_acctp', '" + BosBase.BUtils.TBTEncrypt("apw") + "'), ('einv_url', '" + einvoice + "'), ('einv_url1', '" + einvoice + "'), ('einv_url2', '" + einvoice + "'), ('einv_taxcode', '0100000001'), ('einv_len', '7')",
+            "Insert into MD.EInvLinks (API, URL, EInvVersion) values (3, '" + einvoice + "', 1)",
+            "Insert into InvMaster (I, C, N) values (1, 'AA/25E', '1/001')",
+            "Insert into EInvSeriGrp (I, Status) values (1, 0)",
+            "Insert into EInvSeriMaster (SeriGrp, Seri, EffDate) values (1, 1, 0)",
+            "Insert into EInvSeri_Remake (SeriGrp, POS, TT, EffDate) values (1, 63, 1, 0)");
+        Execute(Agas, "Insert into P (I, C, N) values (5, '0800001', 'Xăng RON 95')");
         Station.Config = JObject.FromObject(new
         {
-            POSID = "1", POSC = "S01", POSNAME = "CHXD 01", POSADD = "1 Đường A", COMCODE = "C01", COMNAME = "Công ty A", COMADD = "2 Đường B",
+            POSID = "63", POSC = "212063", POSNAME = "CHXD 63", POSADD = "1 Đường A", COMCODE = "C01", COMNAME = "Công ty A", COMADD = "2 Đường B",
             E_PROVIDER = "Provider=SQLOLEDB", E_SERVER = "Server=.", E_DBNAME = Zaltalio, E_USERID = "User ID=sa", E_PWD = "Password=station",
             A_PROVIDER = "SQLOLEDB", A_SERVER = "127.0.0.1", A_DBNAME = "agas", A_USERID = "sa", A_PWD = "agas",
             A_HOSTIP = "127.0.0.1:" + Controller.Start(), A_ESERIAL = "ES-0001", A_PSERIAL = "PS-0001",
