@@ -85,4 +85,18 @@ public class CommandTests
 
         Assert.Equal("01", (string)Request("zaltalio_confirmproductrequest", 1301, "3")["responseData"]["status"]);
     }
+
+    [Fact]
+    public void APointsSaleSpendsThePointsAtTheLoyaltyServiceAndGetsIts701Document()
+    {
+        Loyalty.Members["M1401"] = new LoyaltyMember { Points = 100000, VoucherPoints = 30000 };
+        PumpLog(1401, "9", 66000, 3, "701", ", CustCode", ", 'M1401'");
+        Assert.Equal("00", (string)Request("zaltalio_pumpcompleterequest", 1401, "3")["responseData"]["resultype"]);
+
+        Assert.Equal("0|64000", Loyalty.Members["M1401"].VoucherPoints + "|" + Loyalty.Members["M1401"].Points);
+        // The reward points get their 701 document; the voucher points' 416 needs the customer's address, which
+        // the sale does not carry, so its line waits in SaleLog_Prepare.
+        Assert.Equal("701", Host.Scalar(Host.Zaltalio, "Select T From T2011 Where ET = 3 And B In (Select ZaltalioRefId From SaleLog Where TxnId = 1401)"));
+        Assert.Equal("416:8:30000", Host.Scalar(Host.Zaltalio, "Select TRType || ':' || PayMethod || ':' || PayAmt From SaleLog_Prepare Where TxnID = '1401'"));
+    }
 }

@@ -58,9 +58,9 @@ public sealed class Host : IDisposable
             "Insert into Tank (I, P) values (1, 5)",
             "Insert into Pump (I, ShortN, Tank, TDHID, UseTDH, PStatus) values (1, 'V1', 1, 1, 1, 1), (2, 'V2', 1, 2, 1, 1)",
             "Insert into TPrice (I, T, D, Fin, srcID, dstID, waterID, I1, I3, I4, I7) values (9, 'PC1', " + (Now - 43200) + ", 1, -1, -1, 5, 18000, 0.1, 2000, 22000)",
-            "Insert into BOS.TT (I, C, CreditArea) values (1, '411', 5), (2, 'TT2', 5), (3, '412', 5)",
+            "Insert into BOS.TT (I, C, CreditArea) values (1, '411', 5), (2, 'TT2', 5), (3, '412', 5), (4, '701', 5), (5, '416', 5)",
             "Insert into BOS.TTE (I, C) values (10, '401'), (11, '4011')",
-            "Insert into BOS.T2E (T, E, C, Integration, Dir, FinVal) values (1, 10, '1', 3, 1, 1), (1, 11, '2', 1, 1, 1), (2, 10, '1', 3, 1, 1), (2, 11, '2', 1, 1, 1), (3, 10, '1', 3, 1, 1), (3, 11, '2', 1, 1, 1)",
+            "Insert into BOS.T2E (T, E, C, Integration, Dir, FinVal) values (1, 10, '1', 3, 1, 1), (1, 11, '2', 1, 1, 1), (2, 10, '1', 3, 1, 1), (2, 11, '2', 1, 1, 1), (3, 10, '1', 3, 1, 1), (3, 11, '2', 1, 1, 1), (4, 10, '1', 3, 1, 1), (4, 11, '2', 1, 1, 1), (5, 10, '1', 3, 1, 1), (5, 11, '2', 1, 1, 1)",
             "Insert into MD.Company (I, C, N, Address) values (212, '212', 'Công ty Xăng dầu', 'Hà Nội')",
             "Insert into EINVInfo (C, N) values ('einv_user', 'seller_" + Guid.NewGuid().ToString("N") + "'), ('einv_upass', '" + BosBase.BUtils.TBTEncrypt("pw") + "'), ('einv_acctn', 'acct'), " +
             "('einv_acctp', '" + BosBase.BUtils.TBTEncrypt("apw") + "'), ('einv_url', '" + einvoice + "'), ('einv_url1', '" + einvoice + "'), ('einv_url2', '" + einvoice + "'), ('einv_taxcode', '0100000001'), ('einv_len', '7')",
@@ -68,7 +68,10 @@ public sealed class Host : IDisposable
             "Insert into InvMaster (I, C, N) values (1, 'AA/25E', '1/001')",
             "Insert into EInvSeriGrp (I, Status) values (1, 0)",
             "Insert into EInvSeriMaster (SeriGrp, Seri, EffDate) values (1, 1, 0)",
-            "Insert into EInvSeri_Remake (SeriGrp, POS, TT, EffDate) values (1, 63, 1, 0)");
+            "Insert into EInvSeri_Remake (SeriGrp, POS, TT, EffDate) values (1, 63, 1, 0), (1, 63, 4, 0), (1, 63, 5, 0)",
+            "Insert into MD.sysparams (C, sysvalue) values ('KTM_PLXID_URL_GET_TOKEN', '" + services + "plxid/token'), ('KTM_BRITETOR_URL_TRANS_RECORD', '" + services + "plxid/trans'), ('KTM_BRITETOR_TIMEOUT', '5000')",
+            "Insert into MD.rpttemps (C, TEMPFILE) values ('KTM_PLXID_TOKEN', '" + BosBase.BUtils.AyCompress("{\"username\":\"pos63\",\"password\":\"secret\"}") + "')",
+            "Insert into sysparams (C, sysvalue, paramClass) values ('TDHDBCONNECT', '" + BosBase.BUtils.AyCompress("SQLOledb,;127.0.0.1,;agas,;sa,;agas") + "', 0)");
         Execute(Agas, "Insert into P (I, C, N) values (5, '0800001', 'Xăng RON 95')");
         Station.Config = JObject.FromObject(new
         {
