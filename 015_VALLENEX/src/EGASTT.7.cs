@@ -45,7 +45,7 @@ namespace VALLENEX
         /// discounted line, after checking the shift, the accounting period, the tax code, the
         /// prices, the inputs and the invoice control. Returns OKC|batch|number|SysU or ERRC|code|message.
         /// taxOrQHNSCode is "tax code|QHNS code" (either part may be empty); for group 3 it names the
-        /// credit customer. phoneAndCCCD is "phone|CCCD".
+        /// credit customer. Without custId the customer is the one of the loyalty id plxid, if any. phoneAndCCCD is "phone|CCCD".
         /// </summary>
         public string createZaltalioTransaction(string trType, int group, string trTab, List<PrZaltalio> listPrZaltalio, string plxid,
             string taxOrQHNSCode, string cust, string address, string email, StringBuilder sbLog, string tranType, string M = "2",
@@ -68,6 +68,7 @@ namespace VALLENEX
 
                 string[] taxParts = (taxOrQHNSCode ?? "").Split('|');
                 string taxCode = taxParts[0].Trim(), qhns = taxParts.Length > 1 ? taxParts[1].Trim() : "";
+                if (custId == 0 && !string.IsNullOrEmpty(plxid)) custId = Utils.getCustIdFromBritetorIdOrTax(plxid, RS);
                 if (group != 1)
                 {
                     if (custId == 0 && taxCode != "") custId = Utils.getCustIdFromBritetorIdOrTax(taxCode, RS);
