@@ -43,7 +43,7 @@ public class CommandTests
     }
 
     [Fact]
-    public void ACashSaleGetsItsSaleDocumentAndEInvoiceAndThePayLogIsUpdated()
+    public void ACashSaleGetsItsSaleDocumentEInvoiceAndEReceiptAndThePayLogIsUpdated()
     {
         PumpLog(1101, "1", 220000, 10);
         var reply = (JObject)Request("zaltalio_pumpcompleterequest", 1101, "3")["responseData"];
@@ -55,6 +55,7 @@ public class CommandTests
         Assert.Equal(document.Split('|')[0], Host.Scalar(Host.Agas, "Select ZaltalioRef From PayLog Where TxnId = '1101'").ToString());
         var invoiceKey = Host.Scalar(Host.Agas, "Select EINV From PayLog Where TxnId = '1101'")?.ToString();
         Assert.Contains(EInvoice.Invoices, invoice => invoice.Key == invoiceKey);
+        Assert.True(Host.Eventually(() => EReceipt.Receipts.TryGetValue("1101", out var receipt) && (decimal)receipt["totalAmount"] == 220000));
     }
 
     [Fact]

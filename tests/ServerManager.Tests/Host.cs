@@ -79,8 +79,14 @@ public sealed class Host : IDisposable
             E_PROVIDER = "Provider=SQLOLEDB", E_SERVER = "Server=.", E_DBNAME = Zaltalio, E_USERID = "User ID=sa", E_PWD = "Password=station",
             A_PROVIDER = "SQLOLEDB", A_SERVER = "127.0.0.1", A_DBNAME = "agas", A_USERID = "sa", A_PWD = "agas",
             A_HOSTIP = "127.0.0.1:" + Controller.Start(), A_ESERIAL = "ES-0001", A_PSERIAL = "PS-0001",
-            KTMConfig = new { port = CommandPort.ToString(), MinRevert = 500, KTM_BRITETOR_ACCOUNT = new { } }
+            KTMConfig = new
+            {
+                port = CommandPort.ToString(), MinRevert = 500, KTM_BRITETOR_ACCOUNT = new { },
+                KTM_SOLRITO_URL_GET_TOKEN = services + "ereceipt/token", KTM_SOLRITO_ACCOUNT = "{\"username\":\"station63\",\"password\":\"pw\"}",
+                KTM_SOLRITO_E_RECEIPT_URL = services + "ereceipt", KTM_SOLRITO_E_RECEIPT_SECRET_KEY = EReceipt.SecretKey = Pem.KeyPair()[1]
+            }
         });
+        EReceipt.Accounts["station63"] = "pw";
 
         var folder = Path.Combine(Data, "ServerManager");
         Copy(Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../007_ServerManager/src/bin/Debug/net48")), folder);

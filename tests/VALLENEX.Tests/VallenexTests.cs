@@ -235,7 +235,7 @@ public class VallenexTests
     {
         string name = "vallenex_" + Guid.NewGuid().ToString("N");
         Connection conn = Open(name);
-        string[] pems = KeyPair();
+        string[] pems = Pem.KeyPair();
         Exec(conn,
             "Insert into MD.sysparams(C, sysvalue) values('KTM_PLXID_URL_GET_TOKEN', '" + BaseUrl + "/plxid/token'), ('KTM_BRITETOR_URL_GET_VEHICLETYPE', '" + BaseUrl + "/app/vehicle-type')",
             "Insert into MD.rpttemps(C, TEMPFILE) values('KTM_PLXID_TOKEN', '" + BUtils.AyCompress("{\"username\":\"station\",\"password\":\"pw\"}") + "'), " +
@@ -252,33 +252,8 @@ public class VallenexTests
         plate = "30a12345";
         Assert.True(Utils.FormatBSX(ref plate, "000012345", ref rs, ref log, ref color));
         Assert.Equal("30-A1-2345", plate);
-        Exec(conn, "Update MD.rpttemps Set TEMPFILE='" + BUtils.AyCompress(KeyPair()[1]) + "' Where C='SyncBRITETORAppPrivateKey'");
+        Exec(conn, "Update MD.rpttemps Set TEMPFILE='" + BUtils.AyCompress(Pem.KeyPair()[1]) + "' Where C='SyncBRITETORAppPrivateKey'");
         Assert.Equal(2, Utils.GetVehicleTypeFromBRITETOR("30A-123.45", "000012345", ref rs, ref log));
         Assert.Contains("checkSum invalid", log);
-    }
-
-    /// <summary>A new RSA key pair as PKCS#1 PEM: public, private.</summary>
-    private static string[] KeyPair()
-    {
-        using (var rsa = new RSACryptoServiceProvider(1024))
-        {
-            RSAParameters p = rsa.ExportParameters(true);
-            Func<byte[], string, string> pem = (der, label) => "-----BEGIN " + label + "-----\n" + Convert.ToBase64String(der) + "\n-----END " + label + "-----";
-            return new[]
-            {
-                pem(Der(0x30, Int(p.Modulus), Int(p.Exponent)), "RSA PUBLIC KEY"),
-                pem(Der(0x30, Int(new byte[] { 0 }), Int(p.Modulus), Int(p.Exponent), Int(p.D), Int(p.P), Int(p.Q), Int(p.DP), Int(p.DQ), Int(p.InverseQ)), "RSA PRIVATE KEY")
-            };
-        }
-    }
-
-    private static byte[] Int(byte[] v) => v[0] >= 0x80 ? Der(0x02, new byte[] { 0 }, v) : Der(0x02, v);
-
-    private static byte[] Der(byte tag, params byte[][] parts)
-    {
-        byte[] content = parts.SelectMany(b => b).ToArray();
-        int n = content.Length;
-        byte[] length = n < 0x80 ? new[] { (byte)n } : n < 0x100 ? new byte[] { 0x81, (byte)n } : new byte[] { 0x82, (byte)(n >> 8), (byte)n };
-        return new[] { tag }.Concat(length).Concat(content).ToArray();
     }
 }
