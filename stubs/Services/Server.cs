@@ -150,6 +150,7 @@ namespace ServicesStandIn
             if (args.Length > 2 && args[2] != "") Station.Config = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(args[2]));
             Console.WriteLine(Start(args.Length > 0 ? int.Parse(args[0]) : 8090));
             if (args.Length > 3) Console.WriteLine("ws://127.0.0.1:" + Hub.Start(int.Parse(args[3])));
+            Plate.Start();
             Thread.Sleep(Timeout.Infinite);
         }
     }

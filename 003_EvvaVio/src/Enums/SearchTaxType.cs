@@ -2,6 +2,6 @@ namespace EvvaVio.Enums
 {
     public enum SearchTaxType
     {
-        QHNS
+        QHNS = 1
     }
 }
