@@ -202,6 +202,8 @@ namespace EvvaVio.Mediators
                     .Where(log => !cache.CheckExist(log.TxnId)).ToList();
                 foreach (var log in newLogs)
                 {
+                    // The log query gives no AmountCal: a new log is to be paid at its amount.
+                    log.AmountCal = log.Amount;
                     cache.Add(log.TxnId, log);
                 }
 

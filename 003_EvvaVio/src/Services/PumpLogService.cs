@@ -48,9 +48,10 @@ namespace EvvaVio.Services
         private readonly CustomLogger _logger = LoggerFactory.CreateLogger(typeof(PumpLogService));
         /// <summary>
         /// Holds one CancellationTokenSource per txnId. GenerateQrCode adds it, CheckPaymentStatus
-        /// cancels and disposes it, and GetIpn removes it when its polling ends.
+        /// cancels and disposes it, and GetIpn removes it when its polling ends. Static: the service
+        /// is transient, so each command gets a new instance.
         /// </summary>
-        private readonly ConcurrentDictionary<string, CancellationTokenSource> _concurrentDictionary = new();
+        private static readonly ConcurrentDictionary<string, CancellationTokenSource> _concurrentDictionary = new();
 
         public PumpLogService(IPumpLogRepository pumpLogRepository, ICommonRepository commonRepository)
         {

@@ -84,9 +84,15 @@ namespace EvvaVio.Model.Transaction
         /// </summary>
         public string FtCode { get; set; }
 
-        public string QrCode { get; set; }
+        /// <summary>
+        /// The stored QR (PayLog QrCode), kept in QrCodeInfo, where the code reads it.
+        /// </summary>
+        public string QrCode { get => QrCodeInfo?.QrCode; set => QrCodeInfo.QrCode = value; }
 
-        public string AccountNumber { get; set; }
+        /// <summary>
+        /// The stored QR's account (PayLog AccountNumber), kept in QrCodeInfo.
+        /// </summary>
+        public string AccountNumber { get => QrCodeInfo?.AccountNumber; set => QrCodeInfo.AccountNumber = value; }
 
         public QrCodeInfo QrCodeInfo { get; set; } = new();
 
@@ -101,7 +107,10 @@ namespace EvvaVio.Model.Transaction
 
         public string LicensePlate { get; set; }
 
-        public string TaxCode { get; set; }
+        /// <summary>
+        /// The stored tax number (PayLog TaxNumber), kept in TaxNumber, where the code reads it.
+        /// </summary>
+        public string TaxCode { get => TaxNumber; set => TaxNumber = value; }
 
         public string TaxNumber { get; set; }
 
