@@ -67,7 +67,11 @@ namespace EvvaVio.Utils
                 return;
             }
 
-            await Manager.Execute<object>(ServerAction.SendCommandToPump, pumpLog.PumpId, PumpAction.GetPumpLogs);
+            // A log of no pump (goods) has no pump's logs to send.
+            if (await Manager.Execute<PumpConfig>(ServerAction.GetPumpWithPumpId, pumpLog.PumpId) != null)
+            {
+                await Manager.Execute<object>(ServerAction.SendCommandToPump, pumpLog.PumpId, PumpAction.GetPumpLogs);
+            }
         }
 
         /// <summary>
