@@ -164,6 +164,31 @@ namespace EvvaVio.Mediators
                         var currPresetRequest = await _server.Execute<PresetDataStore>(ServerAction.AccessData,
                             objs.Length > 0 ? (string)objs[0] : _quotaKey);
                         return (T)((object)currPresetRequest);
+                    case PumpAction.StartQuota:
+                        // objs[0] is the new preset store of the device that takes the pump: the
+                        // device's connection now works on this pump.
+                        var startStore = (PresetDataStore)objs[0];
+                        var holder = ConnectionManager<WebSocket>.GetInstant().FindConnectionByDeviceId(startStore.DeviceId);
+                        holder.PumpFocus = _pumpConfig.PumpId;
+                        startStore.ConnectionId = holder.ConnectionId;
+                        _pumpConfig.DeviceUsing = startStore.DeviceId;
+                        await _server.Execute<object>(ServerAction.UpdateDataWithKey, _quotaKey, startStore);
+                        await _server.Execute<object>(ServerAction.SendPumpStateToClient);
+                        return (T)(object)startStore;
+                    case PumpAction.SaveQuotaTransaction:
+                        await _server.Execute<object>(ServerAction.UpdateDataWithKey, _quotaKey, (PresetDataStore)objs[0]);
+                        return (T)objs[0];
+                    case PumpAction.SaveIdentityTransaction:
+                        // objs[0] is the identified customer and objs[1] the vehicle's plate.
+                        var identityStore = await _server.Execute<PresetDataStore>(ServerAction.AccessData, _quotaKey);
+                        identityStore.BritetorInfo = (BritetorInfo)objs[0];
+                        identityStore.License = (string)objs[1];
+                        await _server.Execute<object>(ServerAction.UpdateDataWithKey, _quotaKey, identityStore);
+                        break;
+                    case PumpAction.PresetPumpLog:
+                        // The controller took the preset objs[0]: the pump is held for it.
+                        var presetStore = await _server.Execute<PresetDataStore>(ServerAction.AccessData, _quotaKey);
+                        return await Execute<T>(PumpAction.Preset, presetStore.License, PumpState.HasAccess, null, (string)objs[0], true);
                     case PumpAction.StartReceiveLog:
                         // objs[0] is the client's subscriber: it gets this pump's logs from now on.
                         await ((PumpLogsSubject)_pumpLogsSubject).Subscribe((IObserver)objs[0]);
