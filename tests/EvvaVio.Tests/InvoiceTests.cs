@@ -16,6 +16,12 @@ public class InvoiceTests
     public InvoiceTests(Station station)
     {
         this.station = station;
+        Seed(station);
+    }
+
+    /// <summary>The station's e-invoice settings, its product's price and documents, and the e-invoice stand-in.</summary>
+    public static void Seed(Station station)
+    {
         if (seeded) return;
         seeded = true;
         var url = Server.Start() + "/einvoice/service.asmx";

@@ -2,6 +2,7 @@ using System;
 using EvvaVio.Config;
 using EvvaVio.Enums;
 using EvvaVio.Mediators;
+using EvvaVio.Model.Configuration;
 using EvvaVio.Model.Requests;
 using EvvaVio.Model.Storage;
 using EvvaVio.Model.Transaction;
@@ -105,7 +106,7 @@ public class PaymentTests
         Container.Configuration["QR_OFF"] = true;
         var pos = station.Connect("POS7");
         station.Send(pos, "ChangePump", new { OldPump = 0, NewPump = 1 });
-        // The pump's preset store as CreateQuotaTransaction is to leave it (its StartQuota has no case in PumpMediator yet).
+        // The pump's preset store as CreateQuotaTransaction leaves it.
         WebSocketManager.CreateInstant().Execute<object>(ServerAction.UpdateDataWithKey, "Quota_1", new PresetDataStore { PumpId = 1, DeviceId = "POS7", ConnectionId = pos }).Wait();
         try
         {
@@ -125,6 +126,7 @@ public class PaymentTests
             station.Controller.Pumps[1].Status = AgasPump.Ready;
             station.Controller.Pumps[1].TxnId = null;
             StationCache.Instance().Remove("Quota_1");
+            WebSocketManager.CreateInstant().Execute<PumpConfig>(ServerAction.GetPumpWithPumpId, 1L).Result.TxnIdPreset = null;
         }
     }
 }

@@ -1,11 +1,18 @@
+using System.Collections.Generic;
+using System.Linq;
 using EvvaVio.Config;
+using EvvaVio.Enums;
+using EvvaVio.Model.Communicate;
 using EvvaVio.Model.Storage;
 using EvvaVio.Utils;
 using Newtonsoft.Json.Linq;
+using PumpControllerStandIn;
 using Xunit;
 
 /// <summary>
-/// E8: a POS client takes a pump for a quota transaction, sets it up to issue the e-invoice, and stops it.
+/// E8: a POS client takes a pump for a quota transaction, sets it up to issue the e-invoice, and stops it;
+/// a contract customer's preset goes to the pump controller and, once the controller has logged it, is
+/// settled with the promotion of its payment type.
 /// </summary>
 [Collection("station")]
 public class QuotaTests
@@ -33,5 +40,59 @@ public class QuotaTests
         Assert.Equal(Response.Success.Code, station.Send(client, "StopQuotaTransaction", 2).Code);
         Assert.Null(StationCache.Instance().Get<PresetDataStore>("Quota_2"));
         Assert.Equal(0, station.Client(client).PumpFocus);
+    }
+
+    private static readonly object Contract = new { BritetorId = "B90", CustomerType = CustomerType.StationDebt };
+    private static bool seeded;
+
+    private void SeedContract()
+    {
+        if (seeded) return;
+        seeded = true;
+        station.Execute(station.Zaltalio,
+            "Insert into v_Customer (I, C, PLXID, TaxCode, N, Address) values (90, 'KH90', 'B90', '1234567893', 'Công ty B', 'Hà Nội')",
+            "Insert into v_Cust2POS (I, Cust, POS, Role, CreditI, CPeriod, DateFrom, DateTo, Stopper, CLimit) values (9090, 90, 1, 5, 77, 30, " + (Station.Now - 86400) + ", " + (Station.Now + 86400) + ", '1', 300000)",
+            "Insert into MD.CreditArea (I, CAcct, AreaScope) values (5, '131', 1)",
+            "Insert into BOS.TT (I, C, CreditArea) values (90, '411', 5)", "Insert into BOS.TTE (I, C, SrcClass) values (901, '4111', 91)",
+            "Insert into BOS.T2E (T, E, C, Integration, Dir, FinVal) values (90, 410, '0', 3, 1, 1), (90, 901, '1', 1, 1, 1)", "Insert into BOS.AY (I, C) values (91, '13111')", "Insert into EInvSeri_Remake (SeriGrp, POS, TT, EffDate) values (1, 1, 90, 0)",
+            "Insert into GL2011 (D, Sub, Acct, DstID, Fin, CnoDr, CnoCr) values (" + (Station.Now - 3600) + ", 90, '13111', 1, 1, 50000, 0)",
+            "Insert into MD.DiscountEvent (I, C, N, Target, Status, EffDate, ExpDate) values (90, 'KM90', 'Giảm giá', 2, 1, " + (Station.Now - 86400) + ", " + (Station.Now + 86400) + ")",
+            "Insert into MD.ProductDiscount (DiscountEvent, P, PayMethod, DiscountType, DiscountValue, DiscountTriggers, MinVal, MaxVal, Status) values (90, 5, 5, 1, 200, 1, 0, 100, 1)");
+    }
+
+    [Fact]
+    public void APresetOfAContractCustomerIsSettledWithItsPromotionOnceTheControllerHasLoggedIt()
+    {
+        SeedContract();
+        InvoiceTests.Seed(station);
+        var client = station.Connect("POS9");
+        station.Send(client, "PresetPumpLogWithoutSession", new { PumpId = 1, Amount = 230000, Price = 23000, RealityPrice = 23000, License = "30A12345", BritetorInfo = Contract });
+        var pump = station.Controller.Pumps[1];
+        Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset));
+        var txnId = pump.TxnId;
+        Assert.Equal("5|411|230000|B90", station.Scalar<string>(station.Agas, "Select T || '|' || TrType || '|' || CalAmt || '|' || CustCode from PayLog where TxnId = '" + txnId + "'"));
+
+        // The controller ends the preset at 10 litres (230000): 200 a litre off for payment type 5.
+        pump.Status = AgasPump.Ready;
+        pump.TxnId = null;
+        station.PumpLog(txnId, 1, 230000, 10);
+        Assert.True(Station.Eventually(() => station.Scalar<double>(station.Agas, "Select CalAmt from PayLog where TxnId = '" + txnId + "'") == 228000));
+        Assert.Equal(txnId + "|2000", station.Scalar<string>(station.Agas, "Select LogId || '|' || DiscountAmt from PayLog where TxnId = '" + txnId + "'"));
+        Assert.Contains(station.Drain(client).OfType<ResponseBase>(), item => item.Command == Commands.PumpLogPresetReturn && item.Code == Response.Success.Code);
+        Assert.True(Station.Eventually(() => station.Scalar<string>(station.Agas, "Select EINV from PayLog where TxnId = '" + txnId + "'") != null));
+    }
+
+    [Fact]
+    public void APresetIsRefusedWithoutTheCustomerOrOverItsContractLimit()
+    {
+        SeedContract();
+        var client = station.Connect("POS10");
+        station.Send(client, "PresetPumpLogWithoutSession", new { PumpId = 1, Amount = 46000, Price = 23000, RealityPrice = 23000 });
+        // 300000 less the 50000 owed leaves 250000.
+        station.Send(client, "PresetPumpLogWithoutSession", new { PumpId = 1, Amount = 260000, Price = 23000, RealityPrice = 23000, BritetorInfo = Contract });
+        var results = new List<ResponseBase>();
+        Assert.True(Station.Eventually(() => { results.AddRange(station.Drain(client).OfType<ResponseBase>()); return results.Count >= 2; }));
+        Assert.Equal(new[] { "Thiếu thông tin định danh", "Vượt hạn mức Hợp đồng: số tiền 250000" }, results.Select(result => result.Message));
+        Assert.Equal(AgasPump.Ready, station.Controller.Pumps[1].Status);
     }
 }

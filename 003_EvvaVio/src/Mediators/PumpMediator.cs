@@ -805,7 +805,7 @@ namespace EvvaVio.Mediators
         /// </summary>
         private async Task ClearPresetState(string deviceId)
         {
-            await Execute<PumpLog>(PumpAction.StopQuota, deviceId, true);
+            await Execute<object>(PumpAction.StopQuota, deviceId, true);
             _pumpConfig.TxnIdPreset = null;
             await _server.Execute<object>(ServerAction.SendPumpStateToClient);
         }

@@ -18,6 +18,7 @@ using EvvaVio.Model.Configuration;
 using EvvaVio.Model.MasterData;
 using EvvaVio.Model.Transaction;
 using EvvaVio.Observer.UnitLogSubject;
+using EvvaVio.Repository.Interface;
 using EvvaVio.Services;
 using EvvaVio.Utils;
 using Newtonsoft.Json;
@@ -27,8 +28,8 @@ namespace EvvaVio.Mediators
     /// <summary>
     /// The server side of the service: the station's pumps, each with its PumpMediator and PumpLogsSubject,
     /// the open work shift, the data store (StationCache), the pump controller (Agas, JSON lines over TCP at
-    /// Agas_Host "host:port") and the log scanner that hands new pump logs to their pump's subject every
-    /// LogScannerInterval milliseconds.
+    /// Agas_Host "host:port") and the log scanner that hands new pump logs to their pump's subject, and
+    /// a finished preset to its pump's mediator, every LogScannerInterval milliseconds.
     /// </summary>
     public class WebSocketManager : IMediator<ServerAction>
     {
@@ -211,6 +212,13 @@ namespace EvvaVio.Mediators
                 {
                     var subject = GetSubject(group.Key);
                     if (subject != null) await subject.UpdateLogs(group.ToList());
+                }
+
+                // A preset is over once the controller has written its log: the pump's mediator completes it.
+                foreach (var pump in _pumps.Values.Where(pump => pump.TxnIdPreset != null).ToList())
+                {
+                    var presetLog = await Container.Resolve<IPumpLogRepository>().GetPresetPumpLog(pump.TxnIdPreset);
+                    if (presetLog != null) await _mediators[pump.PumpId].Execute<object>(PumpAction.CallBackPresetPayOff, presetLog);
                 }
             }
             catch (Exception e)

@@ -137,6 +137,25 @@ namespace EvvaVio.Repository
             }
         }
 
+        /// <summary>
+        /// The controller's log of a preset transaction, once the pump has ended it: the UnitLog row
+        /// with that txnId, whatever its payment.
+        /// </summary>
+        public async Task<PumpLog?> GetPresetPumpLog(string txnId)
+        {
+            var schema = Container.GetConfiguration<string>("AGAS_SCHEMA");
+            var pumpIdCol = Container.GetConfiguration<string>("PUMP_ID_UNITLOG");
+            var sql = $@"select u.I as PumpLogId, u.Amount, COALESCE(u.ProductCode, '0') ProductCode, u.Volume, u.SalePrice,
+                                  COALESCE(u.Time, 0) LogTime, u.workPeriodId, u.txnid, u.StartTime, u.{pumpIdCol} PumpId,
+                                  u.WsId as WorkShiftId, u.wsCode as WorkShiftCode
+                           from {schema}.UnitLog u
+                           Where u.TxnId = @txnId and u.flag = 1";
+            using (IDbConnection connection = _dapperContext.CreateAgasConnection())
+            {
+                return await connection.QueryFirstOrDefaultAsync<PumpLog>(sql, new { txnId });
+            }
+        }
+
         public async Task<List<PumpLog>> GetPumpLogs(long startTime, int maxLog, string workShiftId, bool isHistoryQuota = false, string terminalId = "")
         {
             // There are two modes. The normal mode lists unpaid or pending-QR logs of a work

@@ -503,6 +503,7 @@ public class TransactionService
             BritetorInfo = preset.BritetorInfo,
             License = preset.License,
             DeviceId = client.DeviceId,
+            ConnectionId = client.ConnectionId,
             PumpId = preset.PumpId
         };
         await _webSocketManager.Execute<object>(Enums.ServerAction.SendCommandToPump, preset.PumpId, Enums.PumpAction.SaveQuotaTransaction, quotaStore);

@@ -14,6 +14,7 @@ namespace EvvaVio.Repository.Interface
     {
         Task<List<PumpLog>> GetPumpLogs(long startTime);
         Task<PumpLog?> GetPumpLogByTxnId(string txnId);
+        Task<PumpLog?> GetPresetPumpLog(string txnId);
         Task<List<PumpLog>> GetPumpLogs(long startTime, int maxLog, string workShiftId, bool isHistoryQuota = false, string terminalId = "");
         Task<long> GetMaxIdPumpLogs();
         Task<List<ExportReceiptInfo>> GetReceiptStatusInPumpTnxIds(List<string> txnId);
