@@ -45,8 +45,8 @@ namespace ServerManager
             Container.Configuration["RequireQrPurpose"] = bool.Parse(ConfigurationManager.AppSettings["RequireQrPurpose"]);
             Container.Configuration["CENTER_URL"] = string.Format("{0}/ws?terminalId={1}", ConfigurationManager.AppSettings["Socket_host"], Container.Configuration["TERMINAL_ID"]);
             Container.Configuration["PAYMENT_HUB_NAME"] = ConfigurationManager.AppSettings["Payment_Hub_Name"];
-            Container.Configuration["GET_ORDER_URL"] = "https://dev-payment.example/api/Order/GetOrder";
-            Container.Configuration["NOTIFY_ORDER_URL"] = "https://dev-payment.example/api/Order/UpdateProductExport";
+            Container.Configuration["GET_ORDER_URL"] = ConfigurationManager.AppSettings["GET_ORDER_URL"];
+            Container.Configuration["NOTIFY_ORDER_URL"] = ConfigurationManager.AppSettings["NOTIFY_ORDER_URL"];
             Container.Configuration["MAX_FILE_LOG"] = int.Parse(ConfigurationManager.AppSettings["Max_File_Log"]);
             if (ConfigurationManager.AppSettings["AgasVersion"] == "1")
             {

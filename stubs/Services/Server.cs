@@ -1,8 +1,8 @@
 // Stand-in for the remote services that the product calls over HTTP/SOAP (loyalty app, ESC credit,
 // Portal quota, e-invoice, ...): one small HTTP server on 127.0.0.1. Each area lives in its own file
-// as static methods marked [Route(method, path)]; the server finds them by reflection. Answers are
-// computed from the request and from the stand-in database named by Server.Database (a connection
-// string for the ADODB stand-in), never canned.
+// as static methods marked [Route(method, path)] (a path ending in "/*" takes any last segment); the
+// server finds them by reflection. Answers are computed from the request and from the stand-in
+// database named by Server.Database (a connection string for the ADODB stand-in), never canned.
 // Start: mono ServicesStandIn.exe PORT [DATABASE-CONNECTION-STRING [STATION-CONFIG-JSON-FILE [HUB-PORT]]]
 // ("" skips one); tests call Server.Start() (and Hub.Start() for the payment hub's WebSocket).
 using System;
@@ -107,7 +107,8 @@ namespace ServicesStandIn
                 string body;
                 using (var reader = new StreamReader(ctx.Request.InputStream, Encoding.UTF8)) body = reader.ReadToEnd();
                 var request = new Request { Method = ctx.Request.HttpMethod, Path = ctx.Request.Url.AbsolutePath, Body = body, Raw = ctx.Request };
-                if (Routes.TryGetValue(request.Method + " " + request.Path, out MethodInfo handler))
+                if (Routes.TryGetValue(request.Method + " " + request.Path, out MethodInfo handler)
+                    || Routes.TryGetValue(request.Method + " " + request.Path.Substring(0, request.Path.LastIndexOf('/') + 1) + "*", out handler))
                     reply = (Reply)handler.Invoke(null, new object[] { request });
                 else
                     reply = Reply.Text("No route " + request.Method + " " + request.Path, 404);
