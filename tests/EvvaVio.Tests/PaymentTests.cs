@@ -101,9 +101,11 @@ public class PaymentTests
     }
 
     [Fact]
-    public void ConfirmPaymentOfAFuelOrderMarksThePaymentPaidAndPresetsItsPump()
+    public void ConfirmPaymentOfAFuelOrderMarksThePaymentPaidAndPresetsItsPumpWhoseEndNotifiesTheOrder()
     {
         Container.Configuration["QR_OFF"] = true;
+        Container.Configuration["NOTIFY_ORDER_URL"] = Server.Start() + "/order/notify";
+        Orders.Held["DH4006"] = new JObject { ["orderCode"] = "DH4006", ["paymentStatus"] = 0 };
         var pos = station.Connect("POS7");
         station.Send(pos, "ChangePump", new { OldPump = 0, NewPump = 1 });
         // The pump's preset store as CreateQuotaTransaction leaves it.
@@ -113,13 +115,19 @@ public class PaymentTests
             var order = Data<QrCodeInfo>(station.Send(pos, "CreateNewOrder", new CreateOrderRequest
             {
                 OrderType = OrderType.FuelOrder, PaymentType = PaymentType.QrCode,
-                PresetRequest = new PresetRequest { PumpId = 1, Amount = 115000, Price = 23000, RealityPrice = 23000 }
+                PresetRequest = new PresetRequest { PumpId = 1, Amount = 115000, Price = 23000, RealityPrice = 23000, OrderCode = "DH4006" }
             }));
 
             var confirmed = station.Send(pos, "ConfirmPayment", new { order.TxnId, PaymentType = 3, PaymentAmount = 115000, PaymentRefNumber = "FT4006", PaymentDate = DateTime.Now });
             Assert.Equal(order.TxnId, (string)confirmed.Data);
             Assert.Equal("00", station.Scalar<string>(station.Agas, "Select PayState from PayLog where TxnId = '" + order.TxnId + "' and PayRefNo = 'FT4006'"));
             Assert.Equal(AgasPump.Preset + ":" + order.TxnId, station.Controller.Pumps[1].Status + ":" + station.Controller.Pumps[1].TxnId);
+
+            // The controller ends the preset at the amount paid: the order is notified of its payment.
+            station.Controller.Pumps[1].Status = AgasPump.Ready;
+            station.PumpLog(order.TxnId, 1, 115000, 5);
+            Assert.True(Station.Eventually(() => (int)Orders.Held["DH4006"]["paymentStatus"] == 1));
+            Assert.True(Station.Eventually(() => station.Scalar<string>(station.Agas, "Select LogId from PayLog where TxnId = '" + order.TxnId + "'") == order.TxnId));
         }
         finally
         {
