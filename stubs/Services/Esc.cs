@@ -11,7 +11,8 @@
 //   "product:quantity" pairs joined by ';' (the caller sums them by the products' groups).
 // - CUSTARCHECK finds the customer's contract in v_Cust2POS (customer by v_Customer.PLXID, POS by POS.C,
 //   date in range, role = CreditArea when given) and checks the lines' total against the contract's
-//   limit in CreditLimits less what posted transactions already use.
+//   limit in CreditLimits less what posted transactions already use. 003 EvvaVio posts it with ?type=1
+//   as the form body "=<json>" of its own names (escUsr, escPwd, britetorId, posId, txDate, listProduct[].Amount).
 // Accounts (Users) and limits (CreditLimits) are the service's own data: a test or a run sets them.
 using System;
 using System.Collections.Concurrent;
@@ -106,7 +107,7 @@ namespace ServicesStandIn
         [Route("POST", "/esc/custarcheck")]
         public static Reply CustARCheck(Request r)
         {
-            JObject q = JObject.Parse(r.Body);
+            JObject q = r.Query("type") == "1" ? CustARCheckForm(r.Body) : JObject.Parse(r.Body);
             if (!Users.TryGetValue((string)q["authUsr"] ?? "", out string pwd) || pwd != (string)q["AuthPwd"])
                 return Reply.Json(Check("1", "Sai tài khoản xác thực ESC").ToString());
             string area = (string)q["CreditArea"] ?? "";
@@ -125,6 +126,17 @@ namespace ServicesStandIn
             res["CLimit"] = limit;
             res["CUsed"] = used;
             return Reply.Json(res.ToString());
+        }
+
+        /// <summary>003's form "=<json>" under the names of the JSON request.</summary>
+        private static JObject CustARCheckForm(string body)
+        {
+            JObject f = JObject.Parse(HttpUtility.UrlDecode(body.Substring(body.IndexOf('=') + 1)));
+            return new JObject
+            {
+                ["authUsr"] = f["escUsr"], ["AuthPwd"] = f["escPwd"], ["PLXID"] = f["britetorId"], ["POSCode"] = f["posId"], ["TRXDate"] = f["txDate"],
+                ["TRXLines"] = new JArray(f["listProduct"].Select(l => new JObject { ["SubTotal"] = l["Amount"] }))
+            };
         }
 
         private static JObject Check(string status, string description) =>

@@ -8,6 +8,10 @@
 // - PLXID: JSON login -> accessToken; transaction record (points earned from the amount, points
 //   spent taken from the member's voucher points first, then reward points); init payment.
 //   Calls need "Authorization: Token <accessToken>". Members are the service's own data (Members).
+// - ID (003 EvvaVio's KTM_BRITETOR_URL_GET_PLXID): the member whose id (leading zeros aside), phone or
+//   tax number is idNumber, statusCode "1"; else "0". Write-log (KTM_BRITETOR_URL_WRITELOG, Bearer
+//   <accessToken>): each transaction earns its member amount/1000 points; a batch naming an unknown
+//   member is refused (statusCode "0", data [{reason}]).
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -25,6 +29,7 @@ namespace ServicesStandIn
     {
         public long Points;
         public long VoucherPoints;
+        public string Name, Phone, TaxNumber;
     }
 
     public static class Loyalty
@@ -148,6 +153,37 @@ namespace ServicesStandIn
                 ["responseId"] = p["requestId"], ["statusCode"] = error == null ? "1" : "0", ["message"] = error ?? "OK", ["responseDate"] = Now(),
                 ["data"] = error == null ? new JObject { ["txnId"] = p["txnId"], ["paymentId"] = Guid.NewGuid().ToString("N") } : null
             }.ToString());
+        }
+
+        [Route("POST", "/loyalty/id")]
+        public static Reply BritetorId(Request r)
+        {
+            string id = (string)JObject.Parse(r.Body)["idNumber"] ?? "";
+            var found = Members.FirstOrDefault(m => m.Key.TrimStart('0') == id.TrimStart('0') || m.Value.Phone == id || m.Value.TaxNumber == id);
+            if (id == "" || found.Value == null) return Reply.Json(new JObject { ["statusCode"] = "0", ["message"] = "Không tìm thấy khách hàng " + id }.ToString());
+            return Reply.Json(new JObject
+            {
+                ["statusCode"] = "1", ["message"] = "OK", ["britetorId"] = found.Key, ["name"] = found.Value.Name, ["phone"] = found.Value.Phone, ["taxNumber"] = found.Value.TaxNumber
+            }.ToString());
+        }
+
+        [Route("POST", "/loyalty/writelog")]
+        public static Reply WriteLog(Request r)
+        {
+            if (!Authorized(r, "Bearer", PlxidTokens)) return Unauthorized();
+            var transactions = ((JArray)JObject.Parse(r.Body)["transactions"]).Cast<JObject>().ToList();
+            JObject unknown = transactions.FirstOrDefault(t => !Members.ContainsKey((string)t["britetorId"] ?? ""));
+            if (unknown != null)
+                return Reply.Json(new JObject { ["statusCode"] = "0", ["data"] = new JArray(new JObject { ["txnId"] = unknown["txnId"], ["reason"] = "britetorId " + unknown["britetorId"] + " not found" }) }.ToString());
+            var data = new JArray();
+            foreach (JObject t in transactions)
+            {
+                LoyaltyMember m = Members[(string)t["britetorId"]];
+                long earned = (long)(decimal)t["amount"] / 1000;
+                lock (m) m.Points += earned;
+                data.Add(new JObject { ["txnId"] = t["txnId"], ["pointEarned"] = earned, ["reason"] = "OK" });
+            }
+            return Reply.Json(new JObject { ["statusCode"] = "1", ["message"] = "OK", ["data"] = data }.ToString());
         }
 
         private static bool Authorized(Request r, string scheme, ConcurrentDictionary<string, string> tokens)

@@ -3,7 +3,8 @@
 // per customer and product (Quotas), vouchers and their status (Vouchers) and PINs (Pins).
 // - POST /portal/auth {username,password}: "01-001-00" with data.token, else "01-001-01".
 // - POST /portal/quota/check: per product, the remaining quota (total less the quantities of the
-//   purchases put so far) and quotaCheck = qty within it: "02-002-00" with data and qhm.
+//   purchases put so far) and quotaCheck = qty within it: "02-002-00" with data and qhm. 003 EvvaVio
+//   names the customer britetorId and the products prdList of {productId, quantity}.
 // - PUT /portal/data: stores a purchase under refId (op I new, U existing): "02-003-00".
 // - DELETE /portal/data?refId=: removes it: "02-004-00".
 // - PUT /portal/voucher: sets a known voucher's status unless it is used (3) or cancelled (0): "02-006-00".
@@ -49,20 +50,21 @@ namespace ServicesStandIn
         {
             if (!Authorized(r)) return Unauthorized();
             JObject q = JObject.Parse(r.Body);
-            string cust = (string)q["custCode"];
+            string cust = (string)(q["custCode"] ?? q["britetorId"]);
             if (!Quotas.Keys.Any(k => k.StartsWith(cust + "|"))) return Answer("02-002-01", "Khách hàng không có hạn mức: " + cust, null);
             var data = new JArray();
             var limits = new JArray();
-            foreach (JObject p in q["productList"])
+            foreach (JObject p in q["productList"] ?? q["prdList"])
             {
-                string code = (string)p["productCode"];
+                string code = (string)(p["productCode"] ?? p["productId"]);
                 Quotas.TryGetValue(cust + "|" + code, out PortalQuota quota);
                 decimal remain = quota == null ? 0 : quota.Total - Used(cust, code);
                 JObject prd = (JObject)p.DeepClone();
+                prd["qty"] = p["qty"] ?? p["quantity"];
                 prd["quotaId"] = quota?.QuotaId ?? 0;
                 prd["custQuotaId"] = quota?.QuotaId ?? 0;
                 prd["totalRemain"] = remain;
-                prd["quotaCheck"] = quota != null && (decimal)p["qty"] <= remain;
+                prd["quotaCheck"] = quota != null && (decimal)prd["qty"] <= remain;
                 data.Add(prd);
                 limits.Add(new JObject { ["i"] = quota?.QuotaId ?? 0, ["c"] = code, ["n"] = p["productName"], ["qty"] = remain });
             }
