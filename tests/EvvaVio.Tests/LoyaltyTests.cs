@@ -41,16 +41,13 @@ public class LoyaltyTests
             "('BRITETOR_APP_URL_GET_ORDER_FUEL', '" + url + "/app/orders')",
             "Insert into MD.RPTTEMPS (C, TEMPFILE) values ('SyncBRITETORAppPublicKey', '" + BosBase.BUtils.AyCompress(keys[0]) + "'), ('SyncBRITETORAppPrivateKey', '" + BosBase.BUtils.AyCompress(keys[1]) + "')",
             // Two contracts of the station for product 6 (pump 2) at 21000 less their discount: customer 61's credit (role 2, limit 5,000,000 less its
-            // 1,200,000 owed on account 131101 of transaction type 411) and customer 62's with the price only (role 5: its debt is the nation's).
+            // 1,200,000 owed on account 131101 of transaction type 411, the station's) and customer 62's with the price only (role 5: its debt is the nation's).
             "Insert into v_Customer (I, PLXID, N, TaxCode, tel, Address, PricingGrp) values (61, '006100001', 'Công ty E', '0316100001', '0906100001', 'Đà Nẵng', 3), (62, '006200002', 'Công ty G', '0316200002', '0906200002', 'Huế', 3)",
             "Insert into v_Cust2POS (I, Cust, POS, Role, CreditI, DLevel, Stopper, CLimit, RiskCategory, DateFrom, DateTo) values " +
             "(6101, 61, 1, 2, 6111, 1, '1', 5000000, 1, " + (Station.Now - 2592000) + ", " + (Station.Now + 2592000) + "), (6201, 62, 1, 5, 6211, 1, '1', 0, 1, " + (Station.Now - 2592000) + ", " + (Station.Now + 2592000) + ")",
-            "Insert into MD.CreditArea (I, CAcct) values (2, '131101'), (5, '131202')",
             "Insert into TPrice (I, T, D, srcID, dstID, waterID, srcClass, dstClass, waterClass, I7) values (6131, 'PC1', " + (Station.Now - 86400) + ", -1, -1, 6, '13110', '101015', '51111', 21000)",
             "Insert into v_CustContractDiscount (FK, P, Discount) values (6111, 6, 500), (6211, 6, 300)",
             "Insert into v_Pa (I, Grp1) values (6, 61)", "Insert into MD.PGrp1 (I, C, N, Parent) values (61, 'G61', 'Dầu', '1')",
-            "Insert into BOS.TT (I, C) values (6141, '411')", "Insert into BOS.TTE (I, C, SrcClass) values (6142, '4111', 6143)",
-            "Insert into BOS.T2E (T, E, C, Integration) values (6141, 6142, '1', 1)", "Insert into BOS.AY (I, C) values (6143, '131101')",
             "Insert into GL2011 (D, Sub, Acct, DstID, Fin, CnoDr, CnoCr) values (" + (Station.Now - 3600) + ", 61, '131101', 1, 1, 1200000, 0)");
         Loyalty.Members["006200002"] = new LoyaltyMember { Name = "Công ty G" };
         Loyalty.Members["006300003"] = new LoyaltyMember { Name = "Trần Thị H", Phone = "0906300003" };

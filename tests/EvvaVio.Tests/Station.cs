@@ -50,7 +50,11 @@ public sealed class Station
             "Insert into TPrice (T, D, SrcID, dstID, waterID, waterClass, I7) values ('PC1', " + (Now - 86400) + ", -1, 10, 5, 'P', 23000), ('PC1', " + (Now - 86400) + ", -1, 10, 6, 'P', 21000)",
             "Insert into WShift (I, C, Ca, POS, WDate, WStatus, WMan) values (7, 'CA1', 2, 1, " + (Now - 3600) + ", 0, '9')",
             "Insert into U2Staff (U, S) values (42, '9')",
-            "Insert into Staff (I, N) values (9, 'Nguyễn Văn A')");
+            "Insert into Staff (I, N) values (9, 'Nguyễn Văn A')",
+            // Transaction type 411, a sale on credit: its document header and its line on account 131101.
+            "Insert into MD.CreditArea (I, CAcct) values (2, '131101'), (5, '131202')", "Insert into BOS.TT (I, C, CreditArea) values (6141, '411', 5)",
+            "Insert into BOS.TTE (I, C, SrcClass) values (6142, '4111', 6143), (6144, '401', null)", "Insert into BOS.AY (I, C) values (6143, '131101')",
+            "Insert into BOS.T2E (T, E, C, Integration, Dir, FinVal) values (6141, 6144, '0', 3, 1, 1), (6141, 6142, '1', 1, 1, 1)");
         var project = new ConfigurationProject();
         project.ComponentConfiguration();
         project.InitGlobalData();
