@@ -35,7 +35,7 @@ namespace VALLENEX
 
         private class TranEntry
         {
-            public string TT, E, Dir, Fin, WaterClass, AmtSyntax, DisplayAmtSyntax, WaterParamDefs, ParamDefs;
+            public string TT, E, Dir, Fin, SrcClass, WaterClass, AmtSyntax, DisplayAmtSyntax, WaterParamDefs, ParamDefs;
             public int ET;
         }
 
@@ -80,17 +80,17 @@ namespace VALLENEX
                 if (string.IsNullOrEmpty(cust) && (trType == "VOX" || trType == "416")) return err(3, "Tên khách hàng trống");
 
                 var entries = new List<TranEntry>();
-                Recordset types = OpenQuery("Select TT.I TT, TTE.C E, T2E.Integration ET, T2E.Dir, T2E.FinVal Fin, W.C WaterClass, " +
+                Recordset types = OpenQuery("Select TT.I TT, TTE.C E, T2E.Integration ET, T2E.Dir, T2E.FinVal Fin, S.C SrcClass, W.C WaterClass, " +
                     "Coalesce(TTE.AmtSyntax, 'N,>1,>,>,>,>') AmtSyntax, Coalesce(TTE.DisplayAmtSyntax, 'N,>1,>,>,>,>') DisplayAmtSyntax, " +
                     "Coalesce(TTE.waterparamDefs, '') waterparamDefs, Coalesce(W.ParamDefs, '') ParamDefs From BOS.TT Inner Join BOS.T2E On TT.I=T2E.T " +
-                    "Inner Join BOS.TTE On TTE.I=T2E.E Left Join BOS.AY W On W.I=Coalesce(T2E.WaterClass2, TTE.WaterClass) " +
+                    "Inner Join BOS.TTE On TTE.I=T2E.E Left Join BOS.AY W On W.I=Coalesce(T2E.WaterClass2, TTE.WaterClass) Left Join BOS.AY S On S.I=Coalesce(T2E.SrcClass2, TTE.SrcClass) " +
                     "Where TT.C=? Order By T2E.C", trType);
                 for (Fields f = types.Fields; !types.EOF; types.MoveNext())
                 {
                     entries.Add(new TranEntry
                     {
                         TT = Utils.StrNull(f["TT"].Value), E = Utils.StrNull(f["E"].Value), ET = (int)Utils.CLngNull(f["ET"].Value),
-                        Dir = Utils.StrNull(f["Dir"].Value), Fin = Utils.StrNull(f["Fin"].Value), WaterClass = Utils.StrNull(f["WaterClass"].Value),
+                        Dir = Utils.StrNull(f["Dir"].Value), Fin = Utils.StrNull(f["Fin"].Value), SrcClass = Utils.StrNull(f["SrcClass"].Value), WaterClass = Utils.StrNull(f["WaterClass"].Value),
                         AmtSyntax = Utils.StrNull(f["AmtSyntax"].Value), DisplayAmtSyntax = Utils.StrNull(f["DisplayAmtSyntax"].Value),
                         WaterParamDefs = Utils.StrNull(f["waterparamDefs"].Value), ParamDefs = Utils.StrNull(f["ParamDefs"].Value)
                     });
@@ -164,9 +164,10 @@ namespace VALLENEX
                     Utils.valOrNull(email), Utils.valOrNull(qhns));
                 foreach (PrZaltalio pr in listPrZaltalio)
                 {
-                    sql.AppendFormat(cols + "WaterID, Amt, Dispamt, i1, i3, i4, i6, i7, I8) values([~@]{1}, N'{2}', 1, {3}, {4}, {5}, {6}, {7}, {8}, {9}, {10}, {11}, {12}, {13}, {14})Œ¿",
+                    sql.AppendFormat(cols + "SrcClass, WaterID, Amt, Dispamt, i1, i3, i4, i5, i6, i7, I8) values([~@]{1}, N'{2}', 1, {3}, {4}, {5}, {15}, {6}, {7}, {8}, {9}, {10}, {11}, {16}, {12}, {13}, {14})Œ¿",
                         trTab, common, SqlText(line.E), Sql(line.Dir), Sql(line.Fin), Utils.valOrNull(line.WaterClass), long.Parse(pr.productId),
-                        Num(pr.tienHang), Num(pr.dispamt), Num(pr.giaTrThue), Num(pr.perVAT), Num(pr.thueBVMT), Num(pr.soluong), Num(pr.donGia), long.Parse(pr.priceID));
+                        Num(pr.tienHang), Num(pr.dispamt), Num(pr.giaTrThue), Num(pr.perVAT), Num(pr.thueBVMT), Num(pr.soluong), Num(pr.donGia), long.Parse(pr.priceID),
+                        Utils.valOrNull(line.SrcClass), Utils.valOrNull(pr.ContractNo));
                     if (pr.Discount != null && pr.Discount.AMT > 0)
                         sql.AppendFormat(cols + "Amt, Dispamt, i3, I11) values([~@]{1}, N'413', 0, -1, {2}, {3}, {4}, {5}, {6}, {7})Œ¿",
                             trTab, common, Sql(line.Fin), Utils.valOrNull(line.WaterClass), Num(pr.Discount.AMT), Num(pr.Discount.DISP_AMT), Num(pr.perVAT),

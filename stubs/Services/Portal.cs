@@ -5,7 +5,8 @@
 // - POST /portal/quota/check: per product, the remaining quota (total less the quantities of the
 //   purchases put so far) and quotaCheck = qty within it: "02-002-00" with data and qhm. 003 EvvaVio
 //   names the customer britetorId and the products prdList of {productId, quantity}.
-// - PUT /portal/data: stores a purchase under refId (op I new, U existing): "02-003-00".
+// - PUT /portal/data: stores a purchase under refId (op I new, U existing): "02-003-00". 003 EvvaVio names
+//   them batch and opName.
 // - DELETE /portal/data?refId=: removes it: "02-004-00".
 // - PUT /portal/voucher: sets a known voucher's status unless it is used (3) or cancelled (0): "02-006-00".
 // - POST /portal/pin {britetorId,pin}: "01-004-00"; wrong "01-004-01"; locked after three wrong "01-004-02";
@@ -85,8 +86,8 @@ namespace ServicesStandIn
         {
             if (!Authorized(r)) return Unauthorized();
             JObject q = JObject.Parse(r.Body);
-            long refId = (long)q["refId"];
-            string op = (string)q["op"];
+            long refId = (long)(q["refId"] ?? q["batch"]);
+            string op = (string)(q["op"] ?? q["opName"]);
             if (op == "I" && !Purchases.TryAdd(refId, q)) return Answer("02-003-01", "Giao dịch đã có: " + refId, null);
             if (op == "U")
             {

@@ -1,4 +1,7 @@
 using System;
+using System.Linq;
+using EvvaVio.Enums;
+using PumpControllerStandIn;
 using EvvaVio.Utils;
 using Newtonsoft.Json.Linq;
 using ServicesStandIn;
@@ -35,7 +38,7 @@ public class InvoiceTests
             "('einv_acctp', '" + BosBase.BUtils.TBTEncrypt("apw") + "'), ('einv_url', '" + url + "'), ('einv_url1', '" + url + "'), ('einv_url2', '" + url + "'), ('einv_taxcode', '0100000001'), ('einv_len', '7')",
             "Insert into MD.EInvLinks (API, URL, EInvVersion) values (3, '" + url + "', 1)", "Insert into InvMaster (I, C, N) values (1, 'AA/25E', '1/001')",
             "Insert into EInvSeriGrp (I, Status) values (1, 0)", "Insert into EInvSeriMaster (SeriGrp, Seri, EffDate) values (1, 1, 0)",
-            "Insert into EInvSeri_Remake (SeriGrp, POS, TT, EffDate) values (1, 1, 41, 0)");
+            "Insert into EInvSeri_Remake (SeriGrp, POS, TT, EffDate) values (1, 1, 41, 0), (1, 1, 6141, 0)");
         station.Execute(station.Agas, "Insert into P (I, C, N) values (5, '0800001', 'Xăng RON 95')");
     }
 
@@ -55,5 +58,42 @@ public class InvoiceTests
         Assert.Equal("0|1234567893", station.Scalar<string>(station.Zaltalio, "Select U4 || '|' || I14 From T2011 Where ET = 3 And T = '416'"));
         var invoiceKey = station.Scalar<string>(station.Agas, "Select EINV From PayLog Where TxnId = '5001'");
         Assert.Contains(EInvoice.Invoices, invoice => invoice.Key == invoiceKey);
+    }
+
+    [Fact]
+    public void ANationDebtPresetIsInvoicedAndPutToEscThePortalAndTheEReceiptService()
+    {
+        LoyaltyTests.Seed(station);
+        var url = Server.Start();
+        EReceipt.Accounts["s01"] = "pw";
+        EReceipt.SecretKey = Pem.KeyPair()[1];
+        station.Execute(station.Zaltalio, "Update POS set K1 = 'k1' where I = 1", "Update v_Customer set britetorId = PLXID where I = 62", "Update v_Cust2POS set CPeriod = 30 where I = 6201",
+            "Insert into MD.SysParams (C, sysvalue) values ('ESC_URL', '" + url + "/esc'), ('ESC_BTIMEOUT', '5000'), ('ESC_GL_TCODES', 'E423'), ('ESC_AR_CLEAR_MODE', '0'), " +
+            "('PORTAL_URL_PUTDATA', '" + url + "/portal/data'), ('KTM_HDB_URL_GET_TOKEN', '" + url + "/ereceipt/token'), ('KTM_HDB_ACCOUNT', '{\"username\":\"s01\",\"password\":\"pw\"}'), " +
+            "('KTM_HDB_E_RECEIPT_URL', '" + url + "/ereceipt'), ('KTM_HDB_E_RECEIPT_SECRET_KEY', '" + EReceipt.SecretKey + "')",
+            "Insert into v_P (I, C, N, UoM) values (6, '0800002', 'Dầu DO', 1)",
+            "Insert into TPrice (I, T, D, Fin, srcID, dstID, waterID, I1, I3, I4, I7) values (98, 'PC1', " + (Station.Now - 43200) + ", 1, -1, -1, 6, 17000, 0.1, 2000, 21000)");
+        station.Execute(station.Agas, "Insert into P (I, C, N) values (6, '0800002', 'Dầu DO')");
+        var pos = station.Connect("POS12");
+        station.Send(pos, "CreateQuotaTransaction", 2);
+        station.Send(pos, "PresetPumpLogWithoutSession", new
+        {
+            PumpId = 2, Amount = 210000, Price = 21000, RealityPrice = 21000, License = "43C12345",
+            BritetorInfo = new { BritetorId = "006200002", CustomerType = CustomerType.NationDebt, ContractNo = "6201" }
+        });
+        var pump = station.Controller.Pumps[2];
+        Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset));
+        var txnId = pump.TxnId;
+        station.Send(pos, "SetupAutoCreateInvoice", new { TaxInfo = new { TaxNumber = "1234567893", OrgName = "Công ty G", Address = "Huế" } });
+
+        pump.Status = AgasPump.Ready;
+        station.PumpLog(txnId, 2, 210000, 10);
+        Assert.True(Station.Eventually(() => EReceipt.Receipts.ContainsKey(txnId)));
+        Assert.NotNull(station.Scalar<string>(station.Agas, "Select EINV from PayLog where TxnId = '" + txnId + "'"));
+        Assert.True(Station.Eventually(() => Esc.Transactions.Values.Any(transaction => transaction.TCode == "411" && transaction.OrderI == "6201")));
+        Assert.Contains(Portal.Purchases.Values, purchase => (string)purchase["txnId"] == txnId);
+        // The contract's credit and quota as the other tests find them.
+        foreach (var key in Esc.Transactions.Where(pair => pair.Value.OrderI == "6201").Select(pair => pair.Key).ToList()) Esc.Transactions.TryRemove(key, out _);
+        Portal.Purchases.Clear();
     }
 }

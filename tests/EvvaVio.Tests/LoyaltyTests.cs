@@ -22,6 +22,12 @@ public class LoyaltyTests
     public LoyaltyTests(Station station)
     {
         this.station = station;
+        Seed(station);
+    }
+
+    /// <summary>The loyalty, Portal, ESC and tax services of the station, and its contract customers 61 and 62.</summary>
+    public static void Seed(Station station)
+    {
         if (seeded) return;
         seeded = true;
         var url = Server.Start();

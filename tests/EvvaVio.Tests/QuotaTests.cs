@@ -52,7 +52,6 @@ public class QuotaTests
         station.Execute(station.Zaltalio,
             "Insert into v_Customer (I, C, PLXID, TaxCode, N, Address) values (90, 'KH90', 'B90', '1234567893', 'Công ty B', 'Hà Nội')",
             "Insert into v_Cust2POS (I, Cust, POS, Role, CreditI, CPeriod, DateFrom, DateTo, Stopper, CLimit) values (9090, 90, 1, 5, 77, 30, " + (Station.Now - 86400) + ", " + (Station.Now + 86400) + ", '1', 300000)",
-            "Insert into EInvSeri_Remake (SeriGrp, POS, TT, EffDate) values (1, 1, 6141, 0)",
             "Insert into GL2011 (D, Sub, Acct, DstID, Fin, CnoDr, CnoCr) values (" + (Station.Now - 3600) + ", 90, '131101', 1, 1, 50000, 0)",
             "Insert into MD.DiscountEvent (I, C, N, Target, Status, EffDate, ExpDate) values (90, 'KM90', 'Giảm giá', 2, 1, " + (Station.Now - 86400) + ", " + (Station.Now + 86400) + ")",
             "Insert into MD.ProductDiscount (DiscountEvent, P, PayMethod, DiscountType, DiscountValue, DiscountTriggers, MinVal, MaxVal, Status) values (90, 5, 5, 1, 200, 1, 0, 100, 1)");

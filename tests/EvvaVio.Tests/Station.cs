@@ -36,6 +36,7 @@ public sealed class Station
         var configuration = Container.Configuration;
         configuration["POS_ID"] = "1";
         configuration["POS_CODE"] = "S01";
+        configuration["POS_NAME"] = "CHXD 01";
         configuration["ZaltalioSqlCon"] = Zaltalio;
         configuration["AgasSqlCon"] = Agas;
         configuration["KTM_SYSTEM"] = 1;
