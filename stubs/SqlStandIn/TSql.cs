@@ -2,8 +2,8 @@
 // Only what the jobs' statements need: N'..' literals, TOP n, OUTPUT inserted.X of a sequence table (RETURNING rowid), '+' joining strings, ISNULL,
 // SCOPE_IDENTITY(), a UNION's ORDER BY of result columns, Left( and Right( (join words in SQLite; cast to TEXT so that, as SQL Server
 // converts the text, a comparison with a number such as Left(Acct,5)=131 matches), the prefixes dbo. and CHXD. (the station login's
-// default schema, so its tables are the database's own), WITH (NOLOCK), SET NOCOUNT ON (dropped) and INFORMATION_SCHEMA.TABLES (the
-// database's tables, in schema CHXD); GetDate, Len, Left, Right and Charindex are
+// default schema, so its tables are the database's own), WITH (NOLOCK), SET NOCOUNT ON (dropped), INFORMATION_SCHEMA.TABLES (the
+// database's tables, in schema CHXD) and IF NOT EXISTS (…) BEGIN INSERT … VALUES (…) END (an INSERT … SELECT … WHERE NOT EXISTS); GetDate, Len, Left, Right and Charindex are
 // SQLite functions registered below. String literals are never changed.
 using System;
 using System.Collections.Generic;
@@ -41,7 +41,7 @@ namespace SqlStandIn
 
         public static string ToSqlite(string sql)
         {
-            List<Token> tokens = Tokenize(sql ?? "");
+            List<Token> tokens = IfNotExists(Tokenize(sql ?? ""));
             var output = new List<Token>();
             var limits = new Stack<KeyValuePair<int, string>>();
             var casts = new Stack<int>();
@@ -141,6 +141,50 @@ namespace SqlStandIn
             if (select < 0 || union < select || order < union) return;
             output.Insert(order, new Token(Kind.Symbol, ") "));
             output.Insert(select, new Token(Kind.Word, "SELECT * FROM ("));
+        }
+
+        /// <summary>
+        /// "IF NOT EXISTS (query) BEGIN INSERT INTO t (cols) VALUES (values) END" becomes
+        /// "INSERT INTO t (cols) SELECT values WHERE NOT EXISTS (query);".
+        /// </summary>
+        private static List<Token> IfNotExists(List<Token> tokens)
+        {
+            var output = new List<Token>();
+            for (int i = 0; i < tokens.Count; i++)
+            {
+                if (!(tokens[i].Is("IF") && Next(tokens, i, out int not) && tokens[not].Is("NOT") && Next(tokens, not, out int exists)
+                      && tokens[exists].Is("EXISTS") && Next(tokens, exists, out int open) && tokens[open].Text == "("))
+                {
+                    output.Add(tokens[i]);
+                    continue;
+                }
+                int close = Closing(tokens, open);
+                Next(tokens, close, out int begin);
+                int values = begin + 1;
+                while (!tokens[values].Is("VALUES")) values++;
+                Next(tokens, values, out int start);
+                int stop = Closing(tokens, start);
+                int end = stop + 1;
+                while (!tokens[end].Is("END")) end++;
+                output.AddRange(tokens.GetRange(begin + 1, values - begin - 1));
+                output.Add(new Token(Kind.Word, "SELECT "));
+                output.AddRange(tokens.GetRange(start + 1, stop - start - 1));
+                output.Add(new Token(Kind.Word, " WHERE NOT EXISTS "));
+                output.AddRange(tokens.GetRange(open, close - open + 1));
+                output.Add(new Token(Kind.Symbol, ";"));
+                i = end;
+            }
+            return output;
+        }
+
+        private static int Closing(List<Token> tokens, int open)
+        {
+            int depth = 0;
+            for (int i = open; ; i++)
+            {
+                if (tokens[i].Text == "(") depth++;
+                else if (tokens[i].Text == ")" && --depth == 0) return i;
+            }
         }
 
         private static bool Next(List<Token> tokens, int i, out int next)

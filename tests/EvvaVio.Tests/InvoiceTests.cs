@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using EvvaVio.Config;
 using EvvaVio.Enums;
 using PumpControllerStandIn;
 using EvvaVio.Utils;
@@ -58,6 +59,20 @@ public class InvoiceTests
         Assert.Equal("0|1234567893", station.Scalar<string>(station.Zaltalio, "Select U4 || '|' || I14 From T2011 Where ET = 3 And T = '416'"));
         var invoiceKey = station.Scalar<string>(station.Agas, "Select EINV From PayLog Where TxnId = '5001'");
         Assert.Contains(EInvoice.Invoices, invoice => invoice.Key == invoiceKey);
+    }
+
+    [Fact]
+    public void AnInvoiceThatTheDocumentRefusesIsQueuedInSaleLogPrepare()
+    {
+        Container.Configuration["COMPANY_CODE"] = "C01";
+        station.PumpLog("5002", 1, 23000, 1);
+        Assert.True(Station.Eventually(() => StationCache.Instance().CheckExist("5002")));
+        station.Execute(station.Agas, "Insert into PayLog (TxnId, T, PayState, TrType, PayAmt, CalAmt, PayPrice, PayQty, ProductId, WSId, POSId, PumpTranType, PLXIDType) " +
+                                      "values ('5002', '3', '00', '416', 23000, 23000, 23000, 1, '0800001', 'CA1-2', '1', '3', '2')");
+
+        var response = station.Send(station.Pos1, "CreateInvoice", new { TxnId = "5002", TaxInfo = new { TaxNumber = "0109999999", OrgName = "Công ty A", Address = "Hà Nội" } });
+        Assert.Equal("Mã số thuế không đúng định dạng!", response.Message);
+        Assert.Equal("0109999999|416", station.Scalar<string>(station.Zaltalio, "Select C2 || '|' || TRType From SaleLog_Prepare Where TxnID = '5002'"));
     }
 
     [Fact]
