@@ -92,4 +92,28 @@ public class QuotaTests
         Assert.Equal(new[] { "Thiếu thông tin định danh", "Vượt hạn mức Hợp đồng: số tiền 250000" }, results.Select(result => result.Message));
         Assert.Equal(AgasPump.Ready, station.Controller.Pumps[1].Status);
     }
+
+    [Fact]
+    public void PresetPumpLogPresetsThePumpForTheCustomerIdentifiedOnIt()
+    {
+        LoyaltyTests.Seed(station);
+        var client = station.Connect("POS13");
+        station.Send(client, "CreateQuotaTransaction", 2);
+        var pump = station.Controller.Pumps[2];
+        try
+        {
+            station.Send(client, "GetBritetorInfo", new { TypeSearching = "9", ValueSearching = "6200002", PumpId = 2, IsQuotaRequest = true, IsRequireDebt = true, License = "43C67890" });
+            station.Send(client, "PresetPumpLog", new { PumpId = 2, Amount = 42000, Price = 21000, RealityPrice = 21000 });
+            Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset));
+            Assert.Equal("5|006200002|43C67890", station.Scalar<string>(station.Agas, "Select T || '|' || CustCode || '|' || licenseid from PayLog where TxnId = '" + pump.TxnId + "'"));
+            Assert.Equal(5, StationCache.Instance().Get<EvvaVio.Model.Transaction.PumpLog>(pump.TxnId).PaymentType);
+        }
+        finally
+        {
+            pump.Status = AgasPump.Ready;
+            pump.TxnId = null;
+            station.Send(client, "StopQuotaTransaction", 2);
+            EvvaVio.Mediators.WebSocketManager.CreateInstant().Execute<EvvaVio.Model.Configuration.PumpConfig>(ServerAction.GetPumpWithPumpId, 2L).Result.TxnIdPreset = null;
+        }
+    }
 }
