@@ -186,6 +186,9 @@ namespace ServicesStandIn
             return Reply.Json(new JObject { ["statusCode"] = "1", ["message"] = "OK", ["data"] = data }.ToString());
         }
 
+        /// <summary>The request carries a Bearer token that /plxid/token issued.</summary>
+        public static bool HasPlxidToken(Request r) => Authorized(r, "Bearer", PlxidTokens);
+
         private static bool Authorized(Request r, string scheme, ConcurrentDictionary<string, string> tokens)
         {
             string header = r.Header("Authorization") ?? "";

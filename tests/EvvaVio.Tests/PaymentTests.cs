@@ -101,6 +101,38 @@ public class PaymentTests
     }
 
     [Fact]
+    public void CreateQrAndCheckOrderGoThroughTheLoyaltyPaymentHubWhenItIsTheStationsHub()
+    {
+        LoyaltyTests.Seed(station);
+        var hub = Server.Start();
+        station.Execute(station.Zaltalio, "Insert into MD.SysParams (C, sysvalue) values ('hub_create_qr', '" + hub + "/hub/qr'), ('hub_check_order', '" + hub + "/hub/order')",
+            "Insert into MD.RPTTEMPS (C, TEMPFILE) values ('BRITETOR_POS2_PARAMS', '" + BosBase.BUtils.AyCompress("{\"channelId\":\"S01HUB\",\"ccy\":\"VND\",\"partnerId\":\"P01\"}") + "')");
+        var configuration = Container.Configuration;
+        configuration["QR_OFF"] = false;
+        configuration["PAYMENT_HUB_NAME"] = "BRITETOR";
+        configuration["URL_CREATE_QR_NAME"] = "hub_create_qr";
+        configuration["URL_CHECK_ORDER_NAME"] = "hub_check_order";
+        try
+        {
+            station.PumpLog("4008", 2, 42000, 2);
+            Assert.True(Station.Eventually(() => StationLog("4008") != null));
+            var qr = Data<QrCodeInfo>(station.Send(station.Pos1, "CreateQr", "4008"));
+            Assert.Equal(Bank.Orders["4008"].QrCode + "|S01HUB", qr.QrCode + "|" + Bank.Orders["4008"].Terminal);
+
+            Assert.Equal("[Lỗi ngân hàng: 840] : Giao dịch chưa được thanh toán", station.Send(station.Pos1, "CheckOrder", "4008").Message);
+            var ftCode = Bank.MarkPaid("4008");
+            Assert.Equal(Response.Success.Code, station.Send(station.Pos1, "CheckOrder", "4008").Code);
+            Assert.Equal("00", station.Scalar<string>(station.Agas, "Select PayState from PayLog where TxnId = '4008' and PayRefNo = '" + ftCode + "'"));
+        }
+        finally
+        {
+            configuration["PAYMENT_HUB_NAME"] = "MB";
+            configuration["URL_CREATE_QR_NAME"] = "bank_create_qr";
+            configuration["URL_CHECK_ORDER_NAME"] = "Bank_check_order";
+        }
+    }
+
+    [Fact]
     public void ConfirmPaymentOfAFuelOrderMarksThePaymentPaidAndPresetsItsPumpWhoseEndNotifiesTheOrder()
     {
         Container.Configuration["QR_OFF"] = true;
