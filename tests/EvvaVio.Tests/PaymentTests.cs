@@ -169,4 +169,36 @@ public class PaymentTests
             WebSocketManager.CreateInstant().Execute<PumpConfig>(ServerAction.GetPumpWithPumpId, 1L).Result.TxnIdPreset = null;
         }
     }
+
+    [Fact]
+    public void AFuelOrderPaidByBankQrIsRefundedWhatThePumpDidNotDeliver()
+    {
+        Container.Configuration["QR_OFF"] = false;
+        var pos = station.Connect("POS14");
+        station.Send(pos, "CreateQuotaTransaction", 2);
+        var pump = station.Controller.Pumps[2];
+        try
+        {
+            var order = Data<QrCodeInfo>(station.Send(pos, "CreateNewOrder", new CreateOrderRequest
+            {
+                OrderType = OrderType.FuelOrder, PaymentType = PaymentType.QrCode,
+                PresetRequest = new PresetRequest { PumpId = 2, Amount = 105000, Price = 21000, RealityPrice = 21000 }
+            }));
+            Bank.MarkPaid(order.TxnId);
+            Assert.Equal(Response.Success.Code, station.Send(pos, "CheckOrder", order.TxnId).Code);
+            Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset && pump.TxnId == order.TxnId));
+
+            // The pump delivers 4 litres (84000) of the 105000 paid: the bank refunds 21000.
+            pump.Status = AgasPump.Ready;
+            station.PumpLog(order.TxnId, 2, 84000, 4);
+            Assert.True(Station.Eventually(() => Bank.Orders[order.TxnId].Refunded == 21000));
+        }
+        finally
+        {
+            pump.Status = AgasPump.Ready;
+            pump.TxnId = null;
+            station.Send(pos, "StopQuotaTransaction", 2);
+            WebSocketManager.CreateInstant().Execute<PumpConfig>(ServerAction.GetPumpWithPumpId, 2L).Result.TxnIdPreset = null;
+        }
+    }
 }
