@@ -99,6 +99,7 @@ public class InvoiceTests
         var pump = station.Controller.Pumps[2];
         Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset));
         var txnId = pump.TxnId;
+        Assert.True(Station.Eventually(() => StationCache.Instance().CheckExist(txnId)));
         station.Send(pos, "SetupAutoCreateInvoice", new { TaxInfo = new { TaxNumber = "1234567893", OrgName = "Công ty G", Address = "Huế" } });
 
         pump.Status = AgasPump.Ready;

@@ -67,7 +67,7 @@ public class QuotaTests
         var pump = station.Controller.Pumps[1];
         Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset));
         var txnId = pump.TxnId;
-        Assert.Equal("5|411|230000|B90", station.Scalar<string>(station.Agas, "Select T || '|' || TrType || '|' || CalAmt || '|' || CustCode from PayLog where TxnId = '" + txnId + "'"));
+        Assert.True(Station.Eventually(() => station.Scalar<string>(station.Agas, "Select T || '|' || TrType || '|' || CalAmt || '|' || CustCode from PayLog where TxnId = '" + txnId + "'") == "5|411|230000|B90"));
 
         // The controller ends the preset at 10 litres (230000): 200 a litre off for payment type 5.
         pump.Status = AgasPump.Ready;
@@ -105,8 +105,9 @@ public class QuotaTests
             station.Send(client, "GetBritetorInfo", new { TypeSearching = "9", ValueSearching = "6200002", PumpId = 2, IsQuotaRequest = true, IsRequireDebt = true, License = "43C67890" });
             station.Send(client, "PresetPumpLog", new { PumpId = 2, Amount = 42000, Price = 21000, RealityPrice = 21000 });
             Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset));
-            Assert.Equal("5|006200002|43C67890", station.Scalar<string>(station.Agas, "Select T || '|' || CustCode || '|' || licenseid from PayLog where TxnId = '" + pump.TxnId + "'"));
-            Assert.Equal(5, StationCache.Instance().Get<EvvaVio.Model.Transaction.PumpLog>(pump.TxnId).PaymentType);
+            var txnId = pump.TxnId;
+            Assert.True(Station.Eventually(() => StationCache.Instance().Get<EvvaVio.Model.Transaction.PumpLog>(txnId)?.PaymentType == 5));
+            Assert.Equal("5|006200002|43C67890", station.Scalar<string>(station.Agas, "Select T || '|' || CustCode || '|' || licenseid from PayLog where TxnId = '" + txnId + "'"));
         }
         finally
         {
