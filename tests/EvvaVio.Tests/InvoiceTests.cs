@@ -91,6 +91,7 @@ public class InvoiceTests
         station.Execute(station.Agas, "Insert into P (I, C, N) values (6, '0800002', 'Dầu DO')");
         var pos = station.Connect("POS12");
         station.Send(pos, "CreateQuotaTransaction", 2);
+        Station.NewPresetSecond();
         station.Send(pos, "PresetPumpLogWithoutSession", new
         {
             PumpId = 2, Amount = 210000, Price = 21000, RealityPrice = 21000, License = "43C12345",

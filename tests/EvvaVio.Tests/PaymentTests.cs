@@ -144,6 +144,7 @@ public class PaymentTests
         WebSocketManager.CreateInstant().Execute<object>(ServerAction.UpdateDataWithKey, "Quota_1", new PresetDataStore { PumpId = 1, DeviceId = "POS7", ConnectionId = pos }).Wait();
         try
         {
+            Station.NewPresetSecond();
             var order = Data<QrCodeInfo>(station.Send(pos, "CreateNewOrder", new CreateOrderRequest
             {
                 OrderType = OrderType.FuelOrder, PaymentType = PaymentType.QrCode,
@@ -179,6 +180,7 @@ public class PaymentTests
         var pump = station.Controller.Pumps[2];
         try
         {
+            Station.NewPresetSecond();
             var order = Data<QrCodeInfo>(station.Send(pos, "CreateNewOrder", new CreateOrderRequest
             {
                 OrderType = OrderType.FuelOrder, PaymentType = PaymentType.QrCode,

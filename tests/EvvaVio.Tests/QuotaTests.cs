@@ -63,6 +63,7 @@ public class QuotaTests
         SeedContract();
         InvoiceTests.Seed(station);
         var client = station.Connect("POS9");
+        Station.NewPresetSecond();
         station.Send(client, "PresetPumpLogWithoutSession", new { PumpId = 1, Amount = 230000, Price = 23000, RealityPrice = 23000, License = "30A12345", BritetorInfo = Contract });
         var pump = station.Controller.Pumps[1];
         Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset));
@@ -103,6 +104,7 @@ public class QuotaTests
         try
         {
             station.Send(client, "GetBritetorInfo", new { TypeSearching = "9", ValueSearching = "6200002", PumpId = 2, IsQuotaRequest = true, IsRequireDebt = true, License = "43C67890" });
+            Station.NewPresetSecond();
             station.Send(client, "PresetPumpLog", new { PumpId = 2, Amount = 42000, Price = 21000, RealityPrice = 21000 });
             Assert.True(Station.Eventually(() => pump.Status == AgasPump.Preset));
             var txnId = pump.TxnId;

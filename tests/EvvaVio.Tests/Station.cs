@@ -80,6 +80,15 @@ public sealed class Station
         return items;
     }
 
+    private static long lastPresetSecond;
+
+    /// <summary>Waits for a second that no preset of a test has used: the service numbers a preset by its pump and second.</summary>
+    public static void NewPresetSecond()
+    {
+        while (localsetting.SQLgetDate() <= lastPresetSecond) Thread.Sleep(50);
+        lastPresetSecond = localsetting.SQLgetDate();
+    }
+
     /// <summary>Waits up to five seconds for the condition.</summary>
     public static bool Eventually(Func<bool> condition)
     {
