@@ -170,7 +170,7 @@ namespace ServicesStandIn
         [Route("POST", "/loyalty/writelog")]
         public static Reply WriteLog(Request r)
         {
-            if (!Authorized(r, "Bearer", PlxidTokens)) return Unauthorized();
+            if (!HasPlxidToken(r)) return Unauthorized();
             var transactions = ((JArray)JObject.Parse(r.Body)["transactions"]).Cast<JObject>().ToList();
             JObject unknown = transactions.FirstOrDefault(t => !Members.ContainsKey((string)t["britetorId"] ?? ""));
             if (unknown != null)

@@ -2,7 +2,6 @@ using System;
 using EvvaVio.Config;
 using EvvaVio.Enums;
 using EvvaVio.Mediators;
-using EvvaVio.Model.Configuration;
 using EvvaVio.Model.Requests;
 using EvvaVio.Model.Storage;
 using EvvaVio.Model.Transaction;
@@ -164,10 +163,8 @@ public class PaymentTests
         }
         finally
         {
-            station.Controller.Pumps[1].Status = AgasPump.Ready;
-            station.Controller.Pumps[1].TxnId = null;
+            station.EndPreset(1);
             StationCache.Instance().Remove("Quota_1");
-            WebSocketManager.CreateInstant().Execute<PumpConfig>(ServerAction.GetPumpWithPumpId, 1L).Result.TxnIdPreset = null;
         }
     }
 
@@ -197,10 +194,8 @@ public class PaymentTests
         }
         finally
         {
-            pump.Status = AgasPump.Ready;
-            pump.TxnId = null;
+            station.EndPreset(2);
             station.Send(pos, "StopQuotaTransaction", 2);
-            WebSocketManager.CreateInstant().Execute<PumpConfig>(ServerAction.GetPumpWithPumpId, 2L).Result.TxnIdPreset = null;
         }
     }
 }

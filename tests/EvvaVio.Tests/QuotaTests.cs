@@ -113,10 +113,8 @@ public class QuotaTests
         }
         finally
         {
-            pump.Status = AgasPump.Ready;
-            pump.TxnId = null;
+            station.EndPreset(2);
             station.Send(client, "StopQuotaTransaction", 2);
-            EvvaVio.Mediators.WebSocketManager.CreateInstant().Execute<EvvaVio.Model.Configuration.PumpConfig>(ServerAction.GetPumpWithPumpId, 2L).Result.TxnIdPreset = null;
         }
     }
 }

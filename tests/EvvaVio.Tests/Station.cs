@@ -8,6 +8,7 @@ using EvvaVio.Config;
 using EvvaVio.Enums;
 using EvvaVio.Mediators;
 using EvvaVio.Model.Communicate;
+using EvvaVio.Model.Configuration;
 using EvvaVio.Services;
 using EvvaVio.WebSocketHandler;
 using JALBEZA;
@@ -78,6 +79,14 @@ public sealed class Station
         var items = new List<object>();
         while (Client(connection).Queue.TryDequeue(out var item)) items.Add(item);
         return items;
+    }
+
+    /// <summary>Frees the pump at the controller and at the service from whatever preset a test left on it.</summary>
+    public void EndPreset(long pump)
+    {
+        Controller.Pumps[pump].Status = AgasPump.Ready;
+        Controller.Pumps[pump].TxnId = null;
+        WebSocketManager.CreateInstant().Execute<PumpConfig>(ServerAction.GetPumpWithPumpId, pump).Result.TxnIdPreset = null;
     }
 
     private static long lastPresetSecond;

@@ -215,9 +215,11 @@ namespace EvvaVio.Mediators
                 }
 
                 // A preset is over once the controller has written its log: the pump's mediator completes it.
-                foreach (var pump in _pumps.Values.Where(pump => pump.TxnIdPreset != null).ToList())
+                var presets = _pumps.Values.Where(pump => pump.TxnIdPreset != null).ToList();
+                var pumpLogRepository = presets.Count > 0 ? Container.Resolve<IPumpLogRepository>() : null;
+                foreach (var pump in presets)
                 {
-                    var presetLog = await Container.Resolve<IPumpLogRepository>().GetPresetPumpLog(pump.TxnIdPreset);
+                    var presetLog = await pumpLogRepository.GetPresetPumpLog(pump.TxnIdPreset);
                     if (presetLog != null) await _mediators[pump.PumpId].Execute<object>(PumpAction.CallBackPresetPayOff, presetLog);
                 }
             }
