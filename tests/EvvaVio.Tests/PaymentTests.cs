@@ -191,6 +191,10 @@ public class PaymentTests
             pump.Status = AgasPump.Ready;
             station.PumpLog(order.TxnId, 2, 84000, 4);
             Assert.True(Station.Eventually(() => Bank.Orders[order.TxnId].Refunded == 21000));
+
+            // The controller's log has ended the preset: the client's stop still frees it from the pump.
+            Assert.Equal(Response.Success.Code, station.Send(pos, "StopQuotaTransaction", 2).Code);
+            Assert.Equal(0, station.Client(pos).PumpFocus);
         }
         finally
         {

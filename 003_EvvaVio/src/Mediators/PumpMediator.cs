@@ -125,8 +125,9 @@ namespace EvvaVio.Mediators
                         // The pump is released when no preset log holds it or when the log's focus
                         // is the caller's connection.
                         if (log == null || log.ConnectionFocus == connectionId.ConnectionId) _pumpConfig.DeviceUsing = null;
-                        // With false, the preset cache entry is not force-removed. It is cleared
-                        // only if no preset is pending, or if the controller confirms the stop.
+                        // With false (a client's stop), the preset cache entry is not force-removed.
+                        // It is cleared only if no store or preset is pending, or if the controller
+                        // confirms the stop. The callback passes true and drops it.
                         await HandleStopQuotaTransaction((bool)objs[1]);
                         if (log == null) break;
                         log.TransactionState = TransactionState.Stop;
@@ -659,9 +660,9 @@ namespace EvvaVio.Mediators
         }
 
         /// <summary>
-        /// Ends the current quota. With isCallBackState set, or with no preset pending, only the
-        /// cache entry is dropped. Otherwise the pump controller is told to stop when nothing has
-        /// been charged and the pump is not busy.
+        /// Ends the current quota. With isCallBackState set, or with no store or preset pending,
+        /// only the cache entry is dropped. Otherwise the pump controller is told to stop when
+        /// nothing has been charged and the pump is not busy.
         /// </summary>
         private async Task HandleStopQuotaTransaction(bool isCallBackState)
         {
@@ -673,7 +674,7 @@ namespace EvvaVio.Mediators
                 pumpLog = await _server.Execute<PumpLog>(ServerAction.AccessData, _pumpConfig.TxnIdPreset);
             }
 
-            if (quotaDataStore.PresetRequest == null ||
+            if (quotaDataStore?.PresetRequest == null ||
                 (quotaDataStore.PresetRequest != null && (_pumpConfig.TxnIdPreset == null || isCallBackState)))
             {
                 //remove cache
