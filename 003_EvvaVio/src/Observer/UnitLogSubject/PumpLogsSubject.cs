@@ -42,8 +42,8 @@ namespace EvvaVio.Observer.UnitLogSubject
 
         public async Task CloseSubject()
         {
-            // The string is not null, so it reaches the dictionary cast in NotifyChanged.
-            await NotifyChanged("Connection is closed.");
+            // A null message leaves the data as it is; observers still receive the subject.
+            await NotifyChanged(null);
 
             Dispose();
         }
@@ -75,11 +75,11 @@ namespace EvvaVio.Observer.UnitLogSubject
         public async Task UpdateLogs(List<PumpLog> logs)
         {
             var disposeIds = new List<string>();
-            // The purge stops at the first entry younger than 30 minutes; entries after it are
-            // kept whatever their age, since the dictionary keeps no order.
+            // The purge skips entries younger than 30 minutes and checks every entry, since the
+            // dictionary keeps no order.
             foreach (var pair in Data)
             {
-                if (pair.Value.LogTime > DateTime.Now.AddMinutes(-30)) break;
+                if (pair.Value.LogTime > DateTime.Now.AddMinutes(-30)) continue;
                 pair.Value.Dispose();
                 disposeIds.Add(pair.Key);
             }
