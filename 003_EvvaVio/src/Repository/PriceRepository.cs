@@ -64,6 +64,7 @@ namespace EvvaVio.Repository
 						) M2 ON waterId = water2 AND D = D2 
 					WHERE T = 'PC8' 
 					AND D <= @tranDate AND srcID = @pricingGrp 
+					AND dstID = ( SELECT MAR FROM CHXD.POS WHERE I = @posId ) 
 					AND ( i10 IS NULL OR i10 >= @tranDate )" : @"Select P As DisWater, Discount As Dis From CHXD.v_CustContractDiscount Where FK= @creditId";
 
             // The result is the I7 price minus the discount, with no matching discount counting as
