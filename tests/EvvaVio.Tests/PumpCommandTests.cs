@@ -39,7 +39,8 @@ public class PumpCommandTests
         station.Send(station.Pos1, "ChangePumpConfig", new[] { 2L });
         Assert.Equal(2L, station.Scalar<long>(station.Zaltalio, "Select Pumps from Device2Pump where DeviceId = 'POS1'"));
         Assert.Equal(1L, station.Scalar<long>(station.Zaltalio, "Select count(*) from Device2Pump where DeviceId = 'POS1'"));
-        station.Send(station.Pos1, "ChangePumpConfig", new[] { 1L, 2L });
+        // The answer holds every pump sent, the one already linked too.
+        Assert.Equal(new long[] { 1, 2 }, Data<List<PumpConfig>>(station.Send(station.Pos1, "ChangePumpConfig", new[] { 1L, 2L })).Select(p => p.PumpId));
     }
 
     [Fact]

@@ -44,9 +44,9 @@ namespace EvvaVio.Services
             _logger.Info("[UpdatePumpConfig]: Data: {0}, {1}", pumpIds, connectionId);
             //Danh sách vòi xăng trong hệ thống
             var pumpList = await _webSocketManager.Execute<List<PumpConfig>>(ServerAction.GetPumps, 1);
-            // This query is lazy and runs when the caller enumerates the result. It filters on the
+            // This query runs here, before the loop below changes pumpIds. It filters on the
             // ids as they were passed in.
-            var newPumpConfig = pumpList.Where(pumpConfig => pumpIds.Contains(pumpConfig.PumpId)).Select(pumpConfig => pumpConfig);
+            var newPumpConfig = pumpList.Where(pumpConfig => pumpIds.Contains(pumpConfig.PumpId)).Select(pumpConfig => pumpConfig).ToList();
             var oldPumpIds = new List<long>();
             //Danh sách DeviceToPump hiện tại
             foreach (KeyValuePair<long, List<string>> pair in GlobalData.PumpConfigsGroup)
