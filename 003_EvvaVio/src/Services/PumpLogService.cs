@@ -810,10 +810,18 @@ namespace EvvaVio.Services
             var posCode = Container.GetConfiguration<string>("POS_CODE");
             var conn = new ConnectionClass();
             conn.Open("Provider=SQLOledb;" + Container.GetConfiguration<string>("ZaltalioSqlCon"));
-            var service = new EGASTT(posCode, workShift.WorkShiftCode, conn, tranDate);
             StringBuilder _sb = new StringBuilder();
-            var response = service.createZaltalioTransaction("ORD", 1, "T2011", prEgases, string.Empty, string.Empty,
-                string.Empty, string.Empty, string.Empty, _sb, "1", "2", 0, "2", "");
+            string response;
+            try
+            {
+                var service = new EGASTT(posCode, workShift.WorkShiftCode, conn, tranDate);
+                response = service.createZaltalioTransaction("ORD", 1, "T2011", prEgases, string.Empty, string.Empty,
+                    string.Empty, string.Empty, string.Empty, _sb, "1", "2", 0, "2", "");
+            }
+            finally
+            {
+                conn.Close();
+            }
             _logger.Trace("[CreateNewOrder]: log tracing: {0}", _sb);
             // The reply has the form "OKC|txnId" on success. Any other first field is a failure
             // whose second field is printed.
