@@ -1020,7 +1020,7 @@ public class TransactionService
             .CallAsync(HttpMethod.Post);
         _logger.Info("[GetQuota] Response from portal: {0}", responseData);
         var result = responseData.GetSuccessContent<Model.Responses.AlsavoResponse>();
-        if (presetDataStore != null)
+        if (presetDataStore != null && result.Code.Split('-').LastOrDefault() == "00")
         {
             presetDataStore.QuotaData = result;
             Console.WriteLine("Save QuotaTransaction: {0}", JsonConvert.SerializeObject(presetDataStore));
@@ -1374,7 +1374,7 @@ public class TransactionService
                         InvoiceCode = zaltalioTransaction?.InvoiceNumber,
                         TransDate = DateTime.Now.ToString("dd-MM-yyyy HH:mm:ss"),
                         OrderType = 4, //App thanh toan
-                        HoldId = presetDataStore?.BritetorInfo?.OrderFuel.fuelOrderId
+                        HoldId = presetDataStore?.BritetorInfo?.OrderFuel?.fuelOrderId
                     };
 
                     string ex = Config.Container.GetConfiguration<string>("ZaltalioSqlCon");
@@ -1483,21 +1483,28 @@ public class TransactionService
             createInvoiceRequest.TaxInfo.OrgName ?? createInvoiceRequest.TaxInfo.Name,
             createInvoiceRequest.TaxInfo.InvoiceAddress ?? createInvoiceRequest.TaxInfo.Address,
             createInvoiceRequest.TaxInfo.EmailAddress);
-        if (ktmSystem == 1)
+        try
         {
-            prZaltalioBritetor = listPrZaltalio.Select(detail => detail.UpdateBaseData(pumpLog.TransactionType)).ToList();
+            if (ktmSystem == 1)
+            {
+                prZaltalioBritetor = listPrZaltalio.Select(detail => detail.UpdateBaseData(pumpLog.TransactionType)).ToList();
 
-            _logger.Trace("[AutoCreateInvoice]: prZaltalioBritetor count={0}, calling ServiceEINVVNPT.createAllNORVOVAN", prZaltalioBritetor?.Count ?? 0);
-            _logger.Trace("[AutoCreateInvoice]: calling createAllNORVOVAN - tCode={0}, britetorId={1}, wShiftId={2}, tranDate={3}, tranType={4}",
-                tCode, britetorId, wShiftId, tranDate, tranType);
-            result = VALLENEX.ServiceEINVVNPT.createAllNORVOVAN(tCode, "T2011", prZaltalioBritetor, britetorId, taxOrQhnsCode,
-                createInvoiceRequest.TaxInfo.OrgName ?? createInvoiceRequest.TaxInfo.Name, 
-                createInvoiceRequest.TaxInfo.InvoiceAddress ?? createInvoiceRequest.TaxInfo.Address,
-                createInvoiceRequest.TaxInfo.EmailAddress,
-                Config.Container.GetConfiguration<string>(PosCode), wShiftId,
-                eConnection, ref zaltalioLog, decimal.Parse(createInvoiceRequest.TxnId), tranDate, tranType, "2", custId,
-                createInvoiceRequest.BritetorType, string.Empty, createInvoiceRequest.VehicleInfo, isFuelOrder);
-            _logger.Trace("[AutoCreateInvoice]: createAllNORVOVAN returned={0}", result);
+                _logger.Trace("[AutoCreateInvoice]: prZaltalioBritetor count={0}, calling ServiceEINVVNPT.createAllNORVOVAN", prZaltalioBritetor?.Count ?? 0);
+                _logger.Trace("[AutoCreateInvoice]: calling createAllNORVOVAN - tCode={0}, britetorId={1}, wShiftId={2}, tranDate={3}, tranType={4}",
+                    tCode, britetorId, wShiftId, tranDate, tranType);
+                result = VALLENEX.ServiceEINVVNPT.createAllNORVOVAN(tCode, "T2011", prZaltalioBritetor, britetorId, taxOrQhnsCode,
+                    createInvoiceRequest.TaxInfo.OrgName ?? createInvoiceRequest.TaxInfo.Name, 
+                    createInvoiceRequest.TaxInfo.InvoiceAddress ?? createInvoiceRequest.TaxInfo.Address,
+                    createInvoiceRequest.TaxInfo.EmailAddress,
+                    Config.Container.GetConfiguration<string>(PosCode), wShiftId,
+                    eConnection, ref zaltalioLog, decimal.Parse(createInvoiceRequest.TxnId), tranDate, tranType, "2", custId,
+                    createInvoiceRequest.BritetorType, string.Empty, createInvoiceRequest.VehicleInfo, isFuelOrder);
+                _logger.Trace("[AutoCreateInvoice]: createAllNORVOVAN returned={0}", result);
+            }
+        }
+        finally
+        {
+            eConnection.Close();
         }
 
         string[] resultInvoiceArr = result.Split('|');
@@ -1919,7 +1926,10 @@ public class TransactionService
                     throw new Exceptions.StationException(Utils.Response.PumpNotFound, "Không có pump nào được cấu hình trên AGAS.");
                 }
                 
-                var pumpExistsInAgas = agasPumpList.Any(p => p.pumpid == requestPumpId);
+                var requestAgasPumpId = Config.Container.GetConfiguration<string>("AGAS_SCHEMA") == "dbo"
+                    ? pumpConfigs.FirstOrDefault(config => config.PumpId == requestPumpId)?.PumpNo
+                    : requestPumpId;
+                var pumpExistsInAgas = agasPumpList.Any(p => p.pumpid == requestAgasPumpId);
                 
                 if (!pumpExistsInAgas)
                 {
