@@ -73,7 +73,10 @@ namespace EvvaVio.Utils
         {
             _isStop = true;
             _cancellationTokenSource.Cancel();
-            await _clientWebSocket.CloseAsync(WebSocketCloseStatus.NormalClosure, string.Empty, CancellationToken.None);
+            if (IsConnected)
+            {
+                await _clientWebSocket.CloseAsync(WebSocketCloseStatus.NormalClosure, string.Empty, CancellationToken.None);
+            }
         }
 
         public void Dispose()
@@ -178,13 +181,24 @@ namespace EvvaVio.Utils
             }
 
             // StartAsync creates a new queue and token source. Any replies still queued from the
-            // old connection are discarded here.
-            _requestQueue = null;
-            _cancellationTokenSource = null;
+            // old connection are discarded here. Fresh ones stand in during the wait, and messages
+            // queued meanwhile are moved to the queue StartAsync creates.
+            _requestQueue = new ConcurrentQueue<ResponseBase>();
+            _cancellationTokenSource = new CancellationTokenSource();
             _logger.Info("[HandleWebSocketConnection]: Client disconnect!");
             await Task.Delay(5000);
             GC.WaitForPendingFinalizers();
+            if (_isStop)
+            {
+                return;
+            }
+
+            ConcurrentQueue<ResponseBase> pending = _requestQueue;
             StartAsync();
+            while (pending.TryDequeue(out ResponseBase message))
+            {
+                _requestQueue.Enqueue(message);
+            }
 
         }
     }
