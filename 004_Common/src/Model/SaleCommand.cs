@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 
 namespace Common.Model
 {
@@ -114,12 +115,12 @@ namespace Common.Model
                 sqlCommandText += " ," + ProductId + " ";
                 sqlCommandText += " ," + TDHID + " ";
                 sqlCommandText += "      ," + (TerminalId != null ? TerminalId + "" : "null");
-                sqlCommandText += "      ," + (REQQty != null ? REQQty + "" : "null");
-                sqlCommandText += "      ," + (REQAmt != null ? REQAmt + "" : "null");
+                sqlCommandText += "      ," + (REQQty != null ? REQQty.Value.ToString(CultureInfo.InvariantCulture) : "null");
+                sqlCommandText += "      ," + (REQAmt != null ? REQAmt.Value.ToString(CultureInfo.InvariantCulture) : "null");
                 sqlCommandText += "      ," + (PAYRefNo != null ? "N'" + Esc(PAYRefNo) + "'" : "null");
                 sqlCommandText += "      ," + (PAYReqDate != null ? PAYReqDate + "" : "null");
                 sqlCommandText += "      ," + (PAYResDate != null ? PAYResDate + "" : "null");
-                sqlCommandText += "      ," + PAYAmt + "";
+                sqlCommandText += "      ," + PAYAmt.ToString(CultureInfo.InvariantCulture);
                 sqlCommandText += "      ," + (PAYInfo != null ? "N'" + Esc(PAYInfo) + "'" : "null");
                 sqlCommandText += "      ," + (EIV_InvoiceNo != null ? "'" + Esc(EIV_InvoiceNo) + "'" : "null");
                 sqlCommandText += "      ," + (CustTel != null ? "'" + Esc(CustTel) + "'" : "null");
@@ -176,10 +177,10 @@ namespace Common.Model
                 sqlCommandText += "           ," + WShiftId + " ";
                 sqlCommandText += "           ," + TDHID + " ";
                 sqlCommandText += "           ," + ProductId + " ";
-                sqlCommandText += "           ," + (Price != null ? Price + "" : "null");
-                sqlCommandText += "           ," + (cmdAmt != null ? cmdAmt + "" : "null");
-                sqlCommandText += "           ," + (retAmt != null ? retAmt + "" : "null");
-                sqlCommandText += "           ," + (retQty != null ? retQty + "" : "null");
+                sqlCommandText += "           ," + (Price != null ? Price.Value.ToString(CultureInfo.InvariantCulture) : "null");
+                sqlCommandText += "           ," + (cmdAmt != null ? cmdAmt.Value.ToString(CultureInfo.InvariantCulture) : "null");
+                sqlCommandText += "           ," + (retAmt != null ? retAmt.Value.ToString(CultureInfo.InvariantCulture) : "null");
+                sqlCommandText += "           ," + (retQty != null ? retQty.Value.ToString(CultureInfo.InvariantCulture) : "null");
                 sqlCommandText += "           ," + (cmdTime != null ? cmdTime + "" : "null");
                 sqlCommandText += "           ," + (retTime != null ? retTime + "" : "null");
                 sqlCommandText += "           ," + (JobState != null ? JobState + "" : "null");
@@ -188,7 +189,7 @@ namespace Common.Model
                 sqlCommandText += "           ," + (PAYState != null ? PAYState + "" : "null");
                 sqlCommandText += "           ," + PAYID + " ";
                 sqlCommandText += "           ,null";
-                sqlCommandText += "          , " + (!string.IsNullOrEmpty(CardNumber) ? "'" + Esc(CardNumber) + "'" : "null") + " , " + (discount != null ? discount + "" : "null") + " ) ";
+                sqlCommandText += "          , " + (!string.IsNullOrEmpty(CardNumber) ? "'" + Esc(CardNumber) + "'" : "null") + " , " + (discount != null ? discount.Value.ToString(CultureInfo.InvariantCulture) : "null") + " ) ";
 
                 return sqlCommandText;
             }
