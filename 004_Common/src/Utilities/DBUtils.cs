@@ -235,6 +235,7 @@ namespace Common.Utilities
             catch (Exception ex)
             {
                 errCode = "ERROR" + ex.ToString();
+                if (dbConnection != null) DBUtils.CloseDB(ref dbConnection);
             }
 
             return errCode;
