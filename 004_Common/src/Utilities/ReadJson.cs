@@ -54,7 +54,7 @@ namespace Common.Utilities
                 JObject m = JObject.Parse(jsonData);
                 foreach (string keyName in listKeyName)
                 {
-                    jsonValues.Add(m[keyName].ToString());
+                    jsonValues.Add(Convert.ToString(m[keyName]));
                 }
             }
             catch (JsonReaderException)
