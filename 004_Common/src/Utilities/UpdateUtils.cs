@@ -23,6 +23,7 @@ namespace Common.Utilities
 
             string tmpDir = sourceDir.FullName + "Bak_" + string.Format("{0:ddMMyyyHHmmss}", DateTime.Now) + "_" + updatingObj.Version + "\\";
             DirectoryInfo targetDir = new DirectoryInfo(tmpDir);
+            List<string> files = new List<string>();
             try
             {
                 if (!Directory.Exists(tmpDir))
@@ -32,7 +33,7 @@ namespace Common.Utilities
                 CopyFilesRecursively(sourceDir, targetDir);
                 string tmpDirSource = sourceDir.FullName + "Temp\\";
                 DirectoryInfo sourceDirTemp = new DirectoryInfo(tmpDirSource);
-                List<string> files = GetAllFileFromURL(remotePath, tmpDirSource);
+                files = GetAllFileFromURL(remotePath, tmpDirSource);
 
                 foreach (string fileFullPath in files)
                 {
@@ -50,7 +51,26 @@ namespace Common.Utilities
             }
             catch (Exception e)
             {
-                WriteLog.WriteErrorLog("Exception CreateDirectory: " + targetDir.Name + " " + e.Message);
+                WriteLog.WriteErrorLog("Exception AutoUpdate: " + targetDir.Name + " " + e.Message);
+                foreach (string fileFullPath in files)
+                {
+                    string fileName = fileFullPath.Replace("Temp\\", "");
+                    try
+                    {
+                        if (File.Exists(fileName + ".bak"))
+                        {
+                            if (File.Exists(fileName))
+                            {
+                                File.Delete(fileName);
+                            }
+                            File.Move(fileName + ".bak", fileName);
+                        }
+                    }
+                    catch (Exception ex)
+                    {
+                        WriteLog.WriteErrorLog("Exception Restore: " + fileName + " - " + ex.Message);
+                    }
+                }
             }
         }
 
