@@ -1,5 +1,6 @@
 using System;
 using System.Linq;
+using System.Globalization;
 
 namespace Common.Utilities
 {
@@ -17,12 +18,12 @@ namespace Common.Utilities
 
         public static string valOrNull(decimal? obj)
         {
-            return (obj != null && obj != 0) ? "'" + obj.ToString() + "'" : "0";
+            return (obj != null && obj != 0) ? "'" + obj.Value.ToString(CultureInfo.InvariantCulture) + "'" : "0";
         }
 
         public static string valOrNull(double? obj)
         {
-            return (obj != null && obj != 0) ? "'" + obj.ToString() + "'" : "0";
+            return (obj != null && obj != 0) ? "'" + obj.Value.ToString(CultureInfo.InvariantCulture) + "'" : "0";
         }
 
         public static string iifArray(string[] inputArray, int index)
