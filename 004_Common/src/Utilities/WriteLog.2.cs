@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 
 namespace Common.Utilities
 {
@@ -57,7 +58,7 @@ namespace Common.Utilities
                         try
                         {
                             DirectoryInfo directoryInfo = new DirectoryInfo(folderPath);
-                            List<FileInfo> listFileInfo = directoryInfo.GetFiles(fileType + "*").OrderByDescending(x => x.LastWriteTime).ToList();
+                            List<FileInfo> listFileInfo = directoryInfo.GetFiles(fileType + "*").Where(x => Regex.IsMatch(x.Name, "^" + Regex.Escape(fileType) + @"(\d{8}_\d+)?\.log$", RegexOptions.IgnoreCase)).OrderByDescending(x => x.LastWriteTime).ToList();
                             if (listFileInfo.Count > maxLogfile)
                             {
                                 for (int j = maxLogfile; j < listFileInfo.Count; j++)
