@@ -138,6 +138,8 @@ namespace Common.Utilities
         static Queue<ErrorLog> queueErrorLogs = new Queue<ErrorLog>();
         static Queue<SocketLog> queueSocketLogs = new Queue<SocketLog>();
         static Queue<SQLLog> queueSQLLogs = new Queue<SQLLog>();
+        static readonly object startLock = new object();
+        static bool workersStarted;
 
         public bool debugMode { get; set; }
 
@@ -158,6 +160,15 @@ namespace Common.Utilities
         {
             try
             {
+                lock (startLock)
+                {
+                    if (workersStarted)
+                    {
+                        return;
+                    }
+                    workersStarted = true;
+                }
+
                 #region Thread Socket
 
                 new Thread(() =>
@@ -169,17 +180,21 @@ namespace Common.Utilities
                         {
                             if (debugMode)
                             {
-                                SocketLog socketLog = queueSocketLogs.Peek();
+                                SocketLog socketLog;
+                                lock (queueSocketLogs)
+                                {
+                                    socketLog = queueSocketLogs.Peek();
+                                }
                                 if (socketLog != null)
                                 {
                                     if (WriteLog.WriteSocketLog(socketLog.eventTime, socketLog.eventName, socketLog.eventDescription))
                                     {
-                                        queueSocketLogs.Dequeue();
+                                        lock (queueSocketLogs) { queueSocketLogs.Dequeue(); }
                                     }
                                 }
                                 else
                                 {
-                                    queueSocketLogs.Dequeue();
+                                    lock (queueSocketLogs) { queueSocketLogs.Dequeue(); }
                                 }
                             }
                             else
@@ -192,7 +207,7 @@ namespace Common.Utilities
 
                         Thread.Sleep(2000);
                     }
-                }).Start();
+                }) { IsBackground = true }.Start();
                 #endregion
 
                 #region Thread Event Log
@@ -202,27 +217,31 @@ namespace Common.Utilities
                     {
                         while (queueEventLogs.Count > 0)
                         {
-                            EventLog eventLog = queueEventLogs.Peek();
+                            EventLog eventLog;
+                            lock (queueEventLogs)
+                            {
+                                eventLog = queueEventLogs.Peek();
+                            }
                             if (eventLog != null)
                             {
                                 if (eventLog.Pump == 0)
                                 {
                                     if (WriteLog.WriteSQLEventLog(eventLog, debugMode))
                                     {
-                                        queueEventLogs.Dequeue();
+                                        lock (queueEventLogs) { queueEventLogs.Dequeue(); }
                                     }
                                 }
                                 else
                                 {
                                     if (WriteLog.WriteEventLog(eventLog.Pump, eventLog.eventTime, eventLog.eventName, eventLog.eventDescription))
                                     {
-                                        queueEventLogs.Dequeue();
+                                        lock (queueEventLogs) { queueEventLogs.Dequeue(); }
                                     }
                                 }
                             }
                             else
                             {
-                                queueEventLogs.Dequeue();
+                                lock (queueEventLogs) { queueEventLogs.Dequeue(); }
                             }
 
                             Thread.Sleep(1);
@@ -230,7 +249,7 @@ namespace Common.Utilities
 
                         Thread.Sleep(2000);
                     }
-                }).Start();
+                }) { IsBackground = true }.Start();
                 #endregion
 
                 #region Thread Error Log
@@ -240,17 +259,21 @@ namespace Common.Utilities
                     {
                         while (queueErrorLogs.Count > 0)
                         {
-                            ErrorLog errorLog = queueErrorLogs.Peek();
+                            ErrorLog errorLog;
+                            lock (queueErrorLogs)
+                            {
+                                errorLog = queueErrorLogs.Peek();
+                            }
                             if (errorLog != null)
                             {
                                 if (WriteLog.WriteSQLErrorLog(errorLog, debugMode))
                                 {
-                                    queueErrorLogs.Dequeue();
+                                    lock (queueErrorLogs) { queueErrorLogs.Dequeue(); }
                                 }
                             }
                             else
                             {
-                                queueErrorLogs.Dequeue();
+                                lock (queueErrorLogs) { queueErrorLogs.Dequeue(); }
                             }
 
                             Thread.Sleep(1);
@@ -258,7 +281,7 @@ namespace Common.Utilities
 
                         Thread.Sleep(2000);
                     }
-                }).Start();
+                }) { IsBackground = true }.Start();
                 #endregion
 
                 #region Thread SQL Log
@@ -270,17 +293,21 @@ namespace Common.Utilities
 
                         while (queueSQLLogs.Count > 0)
                         {
-                            SQLLog sqlLog = queueSQLLogs.Peek();
+                            SQLLog sqlLog;
+                            lock (queueSQLLogs)
+                            {
+                                sqlLog = queueSQLLogs.Peek();
+                            }
                             if (sqlLog != null)
                             {
                                 if (WriteLog.WriteSQLLog(sqlLog.logTime, sqlLog.logStatus, sqlLog.logSQL))
                                 {
-                                    queueSQLLogs.Dequeue();
+                                    lock (queueSQLLogs) { queueSQLLogs.Dequeue(); }
                                 }
                             }
                             else
                             {
-                                queueSQLLogs.Dequeue();
+                                lock (queueSQLLogs) { queueSQLLogs.Dequeue(); }
                             }
 
                             Thread.Sleep(1);
@@ -288,7 +315,7 @@ namespace Common.Utilities
 
                         Thread.Sleep(2000);
                     }
-                }).Start();
+                }) { IsBackground = true }.Start();
                 #endregion
             }
             catch (Exception e)
@@ -299,7 +326,10 @@ namespace Common.Utilities
 
         public void Enqueue(EventLog eventLog)
         {
-            queueEventLogs.Enqueue(eventLog);
+            lock (queueEventLogs)
+            {
+                queueEventLogs.Enqueue(eventLog);
+            }
             if (debugMode)
             {
                 Console.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " EVENT: [" + eventLog.eventName + "] - " + eventLog.eventDescription);
@@ -313,7 +343,10 @@ namespace Common.Utilities
 
         public void Enqueue(ErrorLog errorLog)
         {
-            queueErrorLogs.Enqueue(errorLog);
+            lock (queueErrorLogs)
+            {
+                queueErrorLogs.Enqueue(errorLog);
+            }
             if (debugMode)
             {
                 Console.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " ERROR: " + errorLog.description);
@@ -327,7 +360,10 @@ namespace Common.Utilities
 
         public void Enqueue(SocketLog socketLog)
         {
-            queueSocketLogs.Enqueue(socketLog);
+            lock (queueSocketLogs)
+            {
+                queueSocketLogs.Enqueue(socketLog);
+            }
             if (debugMode)
             {
                 Console.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " SOCKET: [" + socketLog.eventName + "] - " + socketLog.eventDescription);
@@ -341,7 +377,10 @@ namespace Common.Utilities
 
         public void Enqueue(SQLLog sqlLog)
         {
-            queueSQLLogs.Enqueue(sqlLog);
+            lock (queueSQLLogs)
+            {
+                queueSQLLogs.Enqueue(sqlLog);
+            }
             if (debugMode)
             {
                 Console.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " SQL: [" + sqlLog.logStatus + "] - " + sqlLog.logSQL);
