@@ -358,6 +358,8 @@ namespace ServerManager.Controller
                 {
                     if (rsAgas.State != 0) rsAgas.Close();
 					Common.Utilities.DBUtils.CloseDB(ref dbAgas);
+                    if (rs.State != 0) rs.Close();
+                    if (db != null && db.State != 0) Common.Utilities.DBUtils.CloseDB(ref db);
                 }
             }
             catch (Exception e)
