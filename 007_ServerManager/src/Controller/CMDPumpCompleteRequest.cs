@@ -804,6 +804,8 @@ namespace ServerManager.Controller
                 {
                     if (rsAGAS.State != (int)ObjectStateEnum.adStateClosed) rsAGAS.Close();
                     DBUtils.CloseDB(ref dbasAGAS);
+                    if (rsCCD.State != (int)ObjectStateEnum.adStateClosed) rsCCD.Close();
+                    if (dbas != null && dbas.State != (int)ObjectStateEnum.adStateClosed) DBUtils.CloseDB(ref dbas);
                 }
             }
             catch (Exception ex)
