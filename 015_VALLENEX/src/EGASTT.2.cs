@@ -135,7 +135,7 @@ namespace VALLENEX
                         {
                             //Nếu không có ngày nào nhỏ hơn thì ngày trả lại của tháng sau
                             nextDate = TransDt.AddMonths(1);
-                            if (MinNo == 31)
+                            if (MinNo > DateTime.DaysInMonth(nextDate.Year, nextDate.Month))
                             {
                                 MinNo = DateTime.DaysInMonth(nextDate.Year, nextDate.Month);
                             }

@@ -207,6 +207,14 @@ public class VallenexTests
         Assert.Equal("25/10/2025 23:59", EGASTT.getDueDate(100, "ORD", D, "63", rs, out riskCat));
         Assert.Equal("6/11/2025 23:59", EGASTT.getDueDate(200, "ORD", D, "63", rs, out riskCat));
         Assert.Equal("", EGASTT.getDueDate(300, "ORD", D, "63", rs, out riskCat));
+
+        // A pay day past the end of the next month falls on its last day: 30 after a January sale is 28 February.
+        string januaryText = "20/1/2026 9:33";
+        long january = localsetting.DateTimeParse(ref januaryText);
+        Exec(conn,
+            "Insert into v_Cust2POS(I, Cust, POS, Role, DateFrom, DateTo, ArmotizationRule, CPeriod) values(4, 400, '63', 5, 0, " + (january + 86400) + ", 4, 0)",
+            "Insert into v_ArmRuleDetails(FK, toDate, PayDate) values(4, 5, 30)");
+        Assert.Equal("28/2/2026 23:59", EGASTT.getDueDate(400, "ORD", january, "63", rs, out riskCat));
     }
 
     [Fact]
