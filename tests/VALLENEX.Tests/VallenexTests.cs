@@ -151,6 +151,12 @@ public class VallenexTests
         string again = new ServiceEINVVNPT("42", "212063", "25100701", conn, sb, "1", "T2011").CreateInvoice("ORD", "1", "T2011", sb);
         Assert.StartsWith("ERRH|5|", again);
         Assert.Equal("2", Scalar(conn, "Select Count(*) From EINVLog Where B=1"));
+
+        // An account password with markup characters reaches the service escaped.
+        Exec(conn, "Update EINVInfo Set N='" + BUtils.TBTEncrypt("a&<pw") + "' Where C='einv_acctp'");
+        result = ServiceEINVVNPT.createAllNORVOVAN("ORD", "T2011", Sale(99000), "", "1234567893", "Công ty A", "Hà Nội", "a@b.vn", "212063", "25100701",
+            conn, ref sb, 0, D, "1");
+        Assert.True(result.StartsWith("OK|2|"), result);
     }
 
     [Fact]

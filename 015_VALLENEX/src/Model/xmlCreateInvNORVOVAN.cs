@@ -62,13 +62,23 @@ namespace VALLENEX.Model
             xmlWriterSettings.Indent = true;
             xmlWriterSettings.NewLineChars = "\r\n";
 
-            using (XmlWriter w = XmlWriter.Create(strXmlInv, xmlWriterSettings))
+            string invData = this.xmlInvData;
+            string marker = Guid.NewGuid().ToString("N");
+            this.xmlInvData = invData == null ? null : marker;
+            try
             {
-                System.Xml.Serialization.XmlSerializer xsSubmit = new System.Xml.Serialization.XmlSerializer(typeof(xmlCreateInvNORVOVAN));
+                using (XmlWriter w = XmlWriter.Create(strXmlInv, xmlWriterSettings))
+                {
+                    System.Xml.Serialization.XmlSerializer xsSubmit = new System.Xml.Serialization.XmlSerializer(typeof(xmlCreateInvNORVOVAN));
 
-                xsSubmit.Serialize(w, this, new System.Xml.Serialization.XmlSerializerNamespaces(new[] { XmlQualifiedName.Empty }));
+                    xsSubmit.Serialize(w, this, new System.Xml.Serialization.XmlSerializerNamespaces(new[] { XmlQualifiedName.Empty }));
+                }
             }
-            string xmlInv = HttpUtility.HtmlDecode(strXmlInv.ToString().Replace("<Create>\r\n","").Replace("\r\n</Create>",""));
+            finally
+            {
+                this.xmlInvData = invData;
+            }
+            string xmlInv = strXmlInv.ToString().Replace("<Create>\r\n","").Replace("\r\n</Create>","").Replace(marker, invData ?? "");
             return xmlInv;
         }
 
