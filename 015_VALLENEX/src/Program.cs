@@ -542,6 +542,7 @@ namespace VALLENEX
                             
                             return !cont;
                         }
+                        return !cont;
                     }
                     else
                     {
