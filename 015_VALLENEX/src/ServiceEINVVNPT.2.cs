@@ -289,9 +289,9 @@ namespace VALLENEX
                         BusinessLocationCode = (RS.Fields["BusinessLocationCode"].Value is DBNull ? "" : RS.Fields["BusinessLocationCode"].Value.ToString());
                     }
                     RS.Close();
-                    // COMPANY is inserted without quotes here, whereas the version lookup quotes
-                    // it.
-                    string strSQLC = "Select C1.*, Coalesce(C2.N,'') As N9, C1.PARENT From MD.Company C1 Left Join MD.Company C2 On C1.PARENT=C2.I Where C1.C=" + COMPANY;
+                    // COMPANY is matched against the company id and quoted, as in the version
+                    // lookup.
+                    string strSQLC = "Select C1.*, Coalesce(C2.N,'') As N9, C1.PARENT From MD.Company C1 Left Join MD.Company C2 On C1.PARENT=C2.I Where C1.I='" + COMPANY + "'";
                     RS.Open(strSQLC, Missing.Value, CursorTypeEnum.adOpenUnspecified, LockTypeEnum.adLockUnspecified);
                     if (!RS.EOF)
                     {
