@@ -183,7 +183,7 @@ namespace VALLENEX
                                     string itemType = Utils.CDblNull(recordset.Fields["PType"].Value).ToString();
                                     // Every line carries the document-level vatRate, so mixed VAT
                                     // rates within one batch are not represented.
-                                    var prNORVOVAN = new PrNORVOVAN(pCode, pName, pUnit, qty, price, Inv_Amount.ToString(), isSum, itemType, vatRate.ToString(), Inv_Total.ToString(), Inv_VATAmount.ToString());
+                                    var prNORVOVAN = new PrNORVOVAN(pCode, pName, pUnit, qty, price, Inv_Amount.ToString().Replace(",", "."), isSum, itemType, vatRate.ToString(), Inv_Total.ToString().Replace(",", "."), Inv_VATAmount.ToString().Replace(",", "."));
                                     prs.Add(prNORVOVAN);
                                     sumAmount += Utils.CDblNull(recordset.Fields["PAmount"].Value);
                                     sumTotal += Utils.CDblNull(recordset.Fields["PTotal"].Value);
