@@ -353,7 +353,7 @@ namespace VALLENEX.Utilities
                 if (!RS.EOF)
                 {
                     CT412 = RS.Fields["creditI"].Value is DBNull ? "" : RS.Fields["creditI"].Value.ToString(); // hop dong thi uu tien hon
-                    DLevel = RS.Fields["DLevel"].Value is DBNull ? "" : RS.Fields["DLevel"].Value.ToString();
+                    DLevel = RS.Fields["DLevel"].Value is DBNull ? "0" : RS.Fields["DLevel"].Value.ToString();
                     if (!(RS.Fields["PricingGrp"].Value is DBNull)) T412 = RS.Fields["PricingGrp"].Value.ToString();
                 }
                 RS.Close();
