@@ -373,7 +373,7 @@ namespace VALLENEX.Utilities
                 string T412Sql = "";
                 if (DLevel == "0")
                 {
-                    T412Sql = "Select waterId As DisWater, i2 As Dis From TPrice Inner Join (Select waterId As water2,Max(D) as D2 From TPrice Where T='PC8' And Fin = 1 And D<=" + tranDate.ToString() + discountCond + " And (i10 Is Null Or i10>=" + tranDate.ToString() + ") And (dstID=(Select MAR From POS Where I=" + posId + ") And waterID=" + productid + ") Group By waterID)M2 On waterId=water2 And D=D2 Where T='PC8' And Fin = 1 And D<=" + tranDate.ToString() + discountCond + " And (i10 Is Null Or i10>=" + tranDate.ToString() + ")";
+                    T412Sql = "Select waterId As DisWater, i2 As Dis From TPrice Inner Join (Select waterId As water2,Max(D) as D2 From TPrice Where T='PC8' And Fin = 1 And D<=" + tranDate.ToString() + discountCond + " And (i10 Is Null Or i10>=" + tranDate.ToString() + ") And (dstID=(Select MAR From POS Where I=" + posId + ") And waterID=" + productid + ") Group By waterID)M2 On waterId=water2 And D=D2 Where T='PC8' And Fin = 1 And D<=" + tranDate.ToString() + discountCond + " And dstID=(Select MAR From POS Where I=" + posId + ") And (i10 Is Null Or i10>=" + tranDate.ToString() + ")";
                 }
                 else
                 {
