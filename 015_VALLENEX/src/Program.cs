@@ -459,7 +459,7 @@ namespace VALLENEX
                                                  "                             AND E3.D BETWEEN {3} AND {4}\r\n" +
                                                  "                             AND E2.E = 7201 AND E2.i10 = 1\r\n" +
                                                  "                             AND E2.i11 = '{5}'\r\n" +
-                                                // EMG-2372 START: Trùng Số dòng tăng ca (ICol13) lọc theo Màu Ký hiệu.
+                                                // Trùng Số dòng tăng ca (ICol13) lọc theo Màu Ký hiệu.
                                                  "                             AND E2.i13 {6}\r\n" +
                                                  "                             INNER JOIN {7} E1 ON E3.B = E1.B\r\n" +
                                                  "                             INNER JOIN v_Pa P ON P.I = E1.WaterId\r\n" +
@@ -502,7 +502,7 @@ namespace VALLENEX
                                 collectTran(ListTb1Trans, td.left, td.right, MIN_TRANS, MAX_TRANS, ref WarningTransList, ref CritialTransList, Allow_P_only_from_E ? taxCode : String.Empty);
                             }
 
-                            // EMG-2554 START: Them dieu kien kiem tra nhom mat hang.
+                            // Them dieu kien kiem tra nhom mat hang.
                             if (Fuel_Valid_Type != 3)
                             {
                                 collectTranByGroup(ListTb1Trans, veihiclePGrpCheckStartTime, veihicleCheckEndTime, Fuel_Valid_Type, productGroup, ref CritialGroupList);

@@ -8,7 +8,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// E9 the cached invoice details, E5 tax and customer lookups, E10 the shift's other goods and E11 plate
+/// The cached invoice details, tax and customer lookups, the shift's other goods and plate
 /// recognition, sent by a registered POS client.
 /// </summary>
 [Collection("station")]

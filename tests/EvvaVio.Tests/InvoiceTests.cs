@@ -9,7 +9,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// E9 CreateInvoice: the e-invoice of a paid pump log, through VALLENEX's document and the e-invoice stand-in.
+/// CreateInvoice: the e-invoice of a paid pump log, through VALLENEX's document and the e-invoice stand-in.
 /// </summary>
 [Collection("station")]
 public class InvoiceTests

@@ -10,7 +10,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// E6 loyalty (GetBritetorInfo, SendLoyalty) and E5 GetTaxCode's lookups outside the sales history, sent by
+/// Loyalty (GetBritetorInfo, SendLoyalty) and GetTaxCode's lookups outside the sales history, sent by
 /// a registered POS client; the loyalty, Portal, ESC and tax services are the services stand-in's.
 /// </summary>
 [Collection("station")]

@@ -8,7 +8,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// E10 orders: CreateNewOrder of goods (a VALLENEX "ORD" document, its payment confirmed by order code) and
+/// Orders: CreateNewOrder of goods (a VALLENEX "ORD" document, its payment confirmed by order code) and
 /// the refusals it rests on, and GetOrderInfo from the order service stand-in (Orders.cs).
 /// </summary>
 [Collection("station")]

@@ -12,7 +12,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// E3 QR payment (CreateQr, CheckOrder) and E4 ConfirmPayment, sent by a registered POS client through
+/// QR payment (CreateQr, CheckOrder) and ConfirmPayment, sent by a registered POS client through
 /// FunctionHandler.Invoke; the bank is the services stand-in's (Bank.cs), reached through MD.SysParams.
 /// </summary>
 [Collection("station")]

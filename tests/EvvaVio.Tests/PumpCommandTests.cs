@@ -15,7 +15,7 @@ public class StationCollection : ICollectionFixture<Station>
 }
 
 /// <summary>
-/// E2 pumps and shift, E7 pump-log handling and E12 the command list, each sent by a registered POS client
+/// Pumps and shift, pump-log handling and the command list, each sent by a registered POS client
 /// through FunctionHandler.Invoke.
 /// </summary>
 [Collection("station")]

@@ -10,7 +10,7 @@ using PumpControllerStandIn;
 using Xunit;
 
 /// <summary>
-/// E8: a POS client takes a pump for a quota transaction, sets it up to issue the e-invoice, and stops it;
+/// A POS client takes a pump for a quota transaction, sets it up to issue the e-invoice, and stops it;
 /// a contract customer's preset goes to the pump controller and, once the controller has logged it, is
 /// settled with the promotion of its payment type.
 /// </summary>

@@ -4,7 +4,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// S2–S4: the forecourt's commands on the running ServerManager.exe, for pump logs of the pump
+/// The forecourt's commands on the running ServerManager.exe, for pump logs of the pump
 /// database (PumpLOG with its PayLog rows) sold at the station 212063.
 /// </summary>
 [Collection("server")]

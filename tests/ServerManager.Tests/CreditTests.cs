@@ -5,7 +5,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// S3 for a credit customer (payment kind 5): customer B17 with contract 9001 at the station, in a credit area
+/// The settlement of a credit customer (payment kind 5): customer B17 with contract 9001 at the station, in a credit area
 /// posted to ESC and the Portal.
 /// </summary>
 [Collection("server")]

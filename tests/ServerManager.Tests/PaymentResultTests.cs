@@ -10,7 +10,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// S5: CMDPaymentResult.UsePointHandle, a public call that no command routes, called as the service would
+/// CMDPaymentResult.UsePointHandle, a public call that no command routes, called as the service would
 /// with its station configuration, on the station and pump databases of the running host.
 /// </summary>
 [Collection("server")]

@@ -7,7 +7,7 @@ using ServicesStandIn;
 using Xunit;
 
 /// <summary>
-/// S1 the start, E1 a client's connection and E13 the central hub, on the running ServerManager.exe.
+/// The start, a client's connection and the central hub, on the running ServerManager.exe.
 /// </summary>
 [Collection("server")]
 public class StartTests
