@@ -110,7 +110,7 @@ namespace VALLENEX
                     // Only the first 150 characters are kept, and quotes are doubled for the
                     // N'...' literal.
                     string logMessage = ex.Message.Substring(0, Math.Min(150, ex.Message.Length)).Replace("'", "''");
-                    SQLUpdate = "Insert Into EINVLog(B, ercode, reqdate, remark, T, cc, pos, Op, SysU, SysD) Values(" + Int64.Parse(batch, NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture) + ",29," + localsetting.SQLgetDate().ToString() + ", N'ERR|29| " + logMessage + "' ,2," + COMPANYC + "," + POS + ",'I'," + ServiceUrl + "," + localsetting.SQLgetDate().ToString() + ")";
+                    SQLUpdate = "Insert Into EINVLog(B, ercode, reqdate, remark, T, cc, pos, Op, SysU, SysD) Values(" + Int64.Parse(batch, NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture) + ",29," + localsetting.SQLgetDate().ToString() + ", N'ERR|29| " + logMessage + "' ,2," + COMPANYC + "," + POS + ",'I'," + SysU + "," + localsetting.SQLgetDate().ToString() + ")";
                     bool NExit = true;
                     string Err = "";
                     string M_Where = "";

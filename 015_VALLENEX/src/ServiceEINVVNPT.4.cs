@@ -590,7 +590,7 @@ namespace VALLENEX
                     // characters. For example, "ERRH5|Khong phat hanh..." is one such remark.
                     sqlUpdateFlag = "Insert Into EINVLog(B, ercode, reqdate, remark, T, cc, pos, Op, SysU, SysD) Values(" + batch + "," +
                     errorCode.ToString() + "," + JALBEZA.localsetting.SQLgetDate().ToString() + ", N'" + SqlText(res + errorCode.ToString() + "|" + (errMsg.Length > 150 ? errMsg.Substring(0, 150) : errMsg)) + "' ,2," + COMPANYC
-                    + "," + POS + ",'I'," + ServiceUrl + "," + JALBEZA.localsetting.SQLgetDate().ToString() + ")";
+                    + "," + POS + ",'I'," + SysU + "," + JALBEZA.localsetting.SQLgetDate().ToString() + ")";
                     bool bEG = true;
                     string errCode = "", errDesc = "";
                     string switchData = "I";

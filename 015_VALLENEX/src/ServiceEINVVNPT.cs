@@ -186,7 +186,7 @@ namespace VALLENEX
         
         public string BusinessLocationCode = "";
         public string CompParent = "";
-        public string ServiceUrl = "";
+        public string SysU = "";
 
         private int timeOut = 3000;
         private int timeCnt = 3;
@@ -216,7 +216,7 @@ namespace VALLENEX
 
         public ServiceEINVVNPT(string U, string POS, string WSHIFT, Connection conn, StringBuilder sbLog, string batch, string tTab)
         {
-            this.ServiceUrl = U;
+            this.SysU = U;
             // The stored POS is the id looked up from the code. The code itself is still used on
             // the next line.
             this.POS = Utils.getIdByC("POS", POS, conn);
