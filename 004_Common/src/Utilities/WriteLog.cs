@@ -1,395 +1,186 @@
 using System;
 using System.Collections.Generic;
-using System.Threading;
-using System.Dynamic;
-using Common.Model;
-using Newtonsoft.Json;
-using Common.Utilities;
-using System.Net.Sockets;
-using JALBEZA;
+using System.IO;
+using System.Linq;
+using System.Text.RegularExpressions;
 
 namespace Common.Utilities
 {
-    #region Log Datatype
-    public class EventLog
+    public class WriteLog
     {
-        public long Pump { get; set; }
-        public DateTime eventTime { get; set; }
-        public string eventName { get; set; }
-        public string eventDescription { get; set; }
-        public string id { get; set; }
-        public int Flag { get; set; }
-
-        public EventLog(string eventName, string eventDescription, string Id, int Flag)
+        public static bool WriteToFile(String fileType, String Message, int maxLogfile)
         {
-            Pump = 0;
-            eventTime = DateTime.Now;
-            this.eventName = eventName;
-            this.eventDescription = eventDescription;
-            this.id = Id;
-            this.Flag = Flag;
-        }
-
-        public string ToSQLEventLog()
-        {
-            try
+            string folderPath = AppDomain.CurrentDomain.BaseDirectory + "\\Logs\\";
+            string filePath = folderPath + fileType + ".log";
+            if (!Directory.Exists(folderPath))
             {
-                int currentLengthvpc = Math.Min(eventDescription.Length, 990);
-                return @"Insert into S3MEventLog (Id, Name, EventTime, AyDate, Des, Flag) Values ('" + id.Replace("'", "''") + "', '" + eventName.Replace("'", "''") + "', N'" + eventTime.ToString() + "', " + localsetting.SQLgetDate().ToString() + ", N'"
-                    + eventDescription.Substring(0, currentLengthvpc).Replace("'", "`") + "', " + Flag.ToString() + ");";
+                Directory.CreateDirectory(folderPath);
             }
-            catch
+
+            if (!File.Exists(filePath))
             {
-                return "";
-            }
-        }
-
-        public EventLog(string eventName, string eventDescription)
-        {
-            id = "0";
-            Pump = 0;
-            eventTime = DateTime.Now;
-            this.eventName = eventName;
-            this.eventDescription = eventDescription;
-            Flag = 0;
-        }
-
-        public EventLog(long PumpId, string eventName, string eventDescription)
-        {
-            id = "0";
-            Pump = PumpId;
-            eventTime = DateTime.Now;
-            this.eventName = eventName;
-            this.eventDescription = eventDescription;
-            Flag = 0;
-        }
-    }
-
-    public class SocketLog
-    {
-        public DateTime eventTime { get; set; }
-        public string eventName { get; set; }
-        public string eventDescription { get; set; }
-
-        public SocketLog(string eventName, string eventDescription)
-        {
-            eventTime = DateTime.Now;
-            this.eventName = eventName;
-            this.eventDescription = eventDescription;
-        }
-    }
-
-    public class ErrorLog
-    {
-        public string id { get; set; }
-        public DateTime errorTime;
-        public string description { get; set; }
-        public string Name { get; set; }
-
-        public ErrorLog(string description)
-        {
-            id = "0";
-            Name = "";
-            errorTime = DateTime.Now;
-            this.description = description;
-        }
-
-        public ErrorLog(string name, string description)
-        {
-            id = "0";
-            Name = name;
-            errorTime = DateTime.Now;
-            this.description = description;
-        }
-
-        public string ToSQLErrorLog()
-        {
-            try
-            {
-                int currentLengthvpc = Math.Min(description.Length, 990);
-                return @"Insert into S3MErrorLog (Id, Name, Time, AyDate, Description) Values ('" + id.Replace("'", "''") + "', '" + Name.Replace("'", "''") + "', N'" + errorTime.ToString() + "', " + localsetting.SQLgetDate().ToString() + ", N'"
-                    + description.Substring(0, currentLengthvpc).Replace("'", "`") + "');";
-            }
-            catch
-            {
-                return "";
-            }
-        }
-    }
-
-    public class SQLLog
-    {
-        public DateTime logTime { get; set; }
-        public string logStatus { get; set; }
-        public string logSQL { get; set; }
-
-        public SQLLog(string logStatus, string logSQL)
-        {
-            logTime = DateTime.Now;
-            this.logStatus = logStatus;
-            this.logSQL = logSQL;
-        }
-    }
-    #endregion
-
-    public class ThreadWriteToFile
-    {
-        static Queue<EventLog> queueEventLogs = new Queue<EventLog>();
-        static Queue<ErrorLog> queueErrorLogs = new Queue<ErrorLog>();
-        static Queue<SocketLog> queueSocketLogs = new Queue<SocketLog>();
-        static Queue<SQLLog> queueSQLLogs = new Queue<SQLLog>();
-        static readonly object startLock = new object();
-        static bool workersStarted;
-
-        public bool debugMode { get; set; }
-
-        public ThreadWriteToFile()
-        {
-            debugMode = true;
-            doWorkWriteLog("");
-
-        }
-
-        public ThreadWriteToFile(bool debugMode)
-        {
-            this.debugMode = debugMode;
-            doWorkWriteLog("");
-        }
-
-        public void doWorkWriteLog(string wsuri)
-        {
-            try
-            {
-                lock (startLock)
+                try
                 {
-                    if (workersStarted)
+                    using (StreamWriter sw = File.CreateText(filePath))
                     {
-                        return;
+                        sw.WriteLine(Message);
                     }
-                    workersStarted = true;
                 }
-
-                #region Thread Socket
-
-                new Thread(() =>
+                catch (Exception ex)
                 {
-                    while (true)
-                    {
-
-                        while (queueSocketLogs.Count > 0)
-                        {
-                            if (debugMode)
-                            {
-                                SocketLog socketLog;
-                                lock (queueSocketLogs)
-                                {
-                                    socketLog = queueSocketLogs.Peek();
-                                }
-                                if (socketLog != null)
-                                {
-                                    if (WriteLog.WriteSocketLog(socketLog.eventTime, socketLog.eventName, socketLog.eventDescription))
-                                    {
-                                        lock (queueSocketLogs) { queueSocketLogs.Dequeue(); }
-                                    }
-                                }
-                                else
-                                {
-                                    lock (queueSocketLogs) { queueSocketLogs.Dequeue(); }
-                                }
-                            }
-                            else
-                            {
-                                queueSocketLogs = new Queue<SocketLog>();
-                            }
-
-                            Thread.Sleep(1);
-                        }
-
-                        Thread.Sleep(2000);
-                    }
-                }) { IsBackground = true }.Start();
-                #endregion
-
-                #region Thread Event Log
-                new Thread(() =>
+                    Console.WriteLine("Function 'WriteToFile'" + ex.StackTrace);
+                    return false;
+                }
+            }
+            else
+            {
+                try
                 {
-                    while (true)
+                    DateTime lastWriteTime = File.GetLastWriteTime(filePath);
+                    if (lastWriteTime.ToString("ddMMyyyy") == DateTime.Now.ToString("ddMMyyyy"))
                     {
-                        while (queueEventLogs.Count > 0)
+                        using (StreamWriter sw = File.AppendText(filePath))
                         {
-                            EventLog eventLog;
-                            lock (queueEventLogs)
-                            {
-                                eventLog = queueEventLogs.Peek();
-                            }
-                            if (eventLog != null)
-                            {
-                                if (eventLog.Pump == 0)
-                                {
-                                    if (WriteLog.WriteSQLEventLog(eventLog, debugMode))
-                                    {
-                                        lock (queueEventLogs) { queueEventLogs.Dequeue(); }
-                                    }
-                                }
-                                else
-                                {
-                                    if (WriteLog.WriteEventLog(eventLog.Pump, eventLog.eventTime, eventLog.eventName, eventLog.eventDescription))
-                                    {
-                                        lock (queueEventLogs) { queueEventLogs.Dequeue(); }
-                                    }
-                                }
-                            }
-                            else
-                            {
-                                lock (queueEventLogs) { queueEventLogs.Dequeue(); }
-                            }
-
-                            Thread.Sleep(1);
+                            sw.WriteLine(Message);
+                            sw.Close();
                         }
-
-                        Thread.Sleep(2000);
                     }
-                }) { IsBackground = true }.Start();
-                #endregion
+                    else
+                    {
+                        string[] fileList = Directory.GetFiles(folderPath);
+                        int i = fileList.Count(file => file.Contains(fileType + lastWriteTime.ToString("yyyyMMdd"))) + 1;
+                        File.Move(filePath, folderPath + fileType + lastWriteTime.ToString("yyyyMMdd") + "_" + i.ToString() + ".log");
 
-                #region Thread Error Log
-                new Thread(() =>
+                        using (StreamWriter sw = File.CreateText(filePath))
+                        {
+                            sw.WriteLine(Message);
+                        }
+                        try
+                        {
+                            DirectoryInfo directoryInfo = new DirectoryInfo(folderPath);
+                            List<FileInfo> listFileInfo = directoryInfo.GetFiles(fileType + "*").Where(x => Regex.IsMatch(x.Name, "^" + Regex.Escape(fileType) + @"(\d{8}_\d+)?\.log$", RegexOptions.IgnoreCase)).OrderByDescending(x => x.LastWriteTime).ToList();
+                            if (listFileInfo.Count > maxLogfile)
+                            {
+                                for (int j = maxLogfile; j < listFileInfo.Count; j++)
+                                {
+                                    listFileInfo[j].Delete();
+                                }
+                            }
+                        }
+                        catch
+                        {
+
+                        }
+                    }
+                }
+                catch (Exception ex)
                 {
-                    while (true)
-                    {
-                        while (queueErrorLogs.Count > 0)
-                        {
-                            ErrorLog errorLog;
-                            lock (queueErrorLogs)
-                            {
-                                errorLog = queueErrorLogs.Peek();
-                            }
-                            if (errorLog != null)
-                            {
-                                if (WriteLog.WriteSQLErrorLog(errorLog, debugMode))
-                                {
-                                    lock (queueErrorLogs) { queueErrorLogs.Dequeue(); }
-                                }
-                            }
-                            else
-                            {
-                                lock (queueErrorLogs) { queueErrorLogs.Dequeue(); }
-                            }
-
-                            Thread.Sleep(1);
-                        }
-
-                        Thread.Sleep(2000);
-                    }
-                }) { IsBackground = true }.Start();
-                #endregion
-
-                #region Thread SQL Log
-
-                new Thread(() =>
+                    Console.WriteLine("Function 'WriteToFile'" + ex.StackTrace);
+                    return false;
+                }
+            }
+            try
+            {
+                var size = File.ReadAllBytes(filePath).Length;
+                if (size >= 5242880)
                 {
-                    while (true)
-                    {
+                    DateTime lastWriteTime = DateTime.Now;
+                    string[] fileList = Directory.GetFiles(folderPath);
+                    int i = fileList.Count(file => file.Contains(fileType + lastWriteTime.ToString("yyyyMMdd"))) + 1;
+                    File.Move(filePath, folderPath + fileType + lastWriteTime.ToString("yyyyMMdd") + "_" + i.ToString() + ".log");
 
-                        while (queueSQLLogs.Count > 0)
-                        {
-                            SQLLog sqlLog;
-                            lock (queueSQLLogs)
-                            {
-                                sqlLog = queueSQLLogs.Peek();
-                            }
-                            if (sqlLog != null)
-                            {
-                                if (WriteLog.WriteSQLLog(sqlLog.logTime, sqlLog.logStatus, sqlLog.logSQL))
-                                {
-                                    lock (queueSQLLogs) { queueSQLLogs.Dequeue(); }
-                                }
-                            }
-                            else
-                            {
-                                lock (queueSQLLogs) { queueSQLLogs.Dequeue(); }
-                            }
-
-                            Thread.Sleep(1);
-                        }
-
-                        Thread.Sleep(2000);
-                    }
-                }) { IsBackground = true }.Start();
-                #endregion
+                }
             }
-            catch (Exception e)
+            catch (Exception ex)
             {
-                WriteLog.WriteErrorLog("Function 'doWorkWriteLog': Exception: " + e.Message + " " + e.StackTrace);
+                Console.WriteLine(ex.Message + "|" + ex.StackTrace);
             }
+
+            return true;
+        }
+        public static string WriteToDatabase(String eventCode, String eventName, String eventDescription, String eventGroupCode,
+            long refID, String refNo, int eventState)
+        {
+            String sql = "INSERT INTO CHXD.S3EvtLog (  ";
+            sql = sql
+            + "	D, SQLD, ECode, EName, EDesc, EGCode, RefID, RefNo, EvtState)VALUES(";
+            sql = sql + JALBEZA.localsetting.SQLgetDate() + ", ";
+            sql = sql + "N'" + ValidationUtil.getDateTimeString(JALBEZA.localsetting.SQLgetDate(), "EN") + "', ";
+            sql = sql + "'" + EscapeSql(eventCode) + "', ";
+            sql = sql + "N'" + EscapeSql(eventName) + "', ";
+            sql = sql + "N'" + EscapeSql(eventDescription) + "', ";
+            sql = sql + "'" + EscapeSql(eventGroupCode) + "', ";
+            sql = sql + refID + ", ";
+            sql = sql + "'" + EscapeSql(refNo) + "', ";
+            sql = sql + eventState + " )";
+            long rID = 0;
+            return DBUtils.executeSQL("WriteToDatabase", sql, "S3EvtLog", ref rID, "I");
+        }
+        private static string EscapeSql(string value)
+        {
+            return value == null ? null : value.Replace("'", "''");
+        }
+        public static Boolean WriteEventLog(String eventName, String eventDescription)
+        {
+            return WriteToFile("EventLog", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " EVENT: [" + eventName + "] - " + eventDescription, 20);
+        }
+        public static Boolean WriteEventLog(DateTime dateTime, String eventName, String eventDescription)
+        {
+            return WriteToFile("EventLog", dateTime.ToString("yyyy-MM-dd HH:mm:ss.fff") + " EVENT: [" + eventName + "] - " + eventDescription, 20);
+        }
+        public static Boolean WriteEventLogNotDB(DateTime dateTime, String eventName, String eventDescription)
+        {
+            return WriteToFile("WriteEventLogNotDB", dateTime.ToString("yyyy-MM-dd HH:mm:ss.fff") + " EVENT: [" + eventName + "] - " + eventDescription, 20);
+        }
+        public static Boolean WriteEventLog(long Pump, DateTime dateTime, String eventName, String eventDescription)
+        {
+            return WriteToFile("PumpLog" + Pump.ToString(), dateTime.ToString("yyyy-MM-dd HH:mm:ss.fff") + " EVENT: [" + eventName + "] - " + eventDescription, 3);
         }
 
-        public void Enqueue(EventLog eventLog)
+        public static Boolean WriteSQLEventLog(EventLog eventLog, Boolean debugMode)
         {
-            lock (queueEventLogs)
-            {
-                queueEventLogs.Enqueue(eventLog);
-            }
-            if (debugMode)
-            {
-                Console.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " EVENT: [" + eventLog.eventName + "] - " + eventLog.eventDescription);
-            }
+            return WriteEventLog(eventLog.eventTime, eventLog.eventName, eventLog.eventDescription);
         }
 
-        public int getNumberEventLogs()
+        public static Boolean WriteErrorLog(String description)
         {
-            return queueEventLogs.Count;
+            return WriteToFile("ErrorLog", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " |Error| " + description, 20);
         }
-
-        public void Enqueue(ErrorLog errorLog)
+        public static Boolean WriteErrorLog(DateTime dateTime, String description, String name)
         {
-            lock (queueErrorLogs)
-            {
-                queueErrorLogs.Enqueue(errorLog);
-            }
-            if (debugMode)
-            {
-                Console.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " ERROR: " + errorLog.description);
-            }
+            return WriteToFile("ErrorLog", dateTime.ToString("yyyy-MM-dd HH:mm:ss.fff") + " |Error " + name + "| " + description, 20);
         }
-
-        public int getNumberErrorLogs()
+        public static Boolean WriteErrorLogNotDB(DateTime dateTime, String description, String name)
         {
-            return queueErrorLogs.Count;
+            return WriteToFile("WriteErrorLogNotDB", dateTime.ToString("yyyy-MM-dd HH:mm:ss.fff") + " |Error " + name + "| " + description, 10);
         }
-
-        public void Enqueue(SocketLog socketLog)
+        public static bool WriteSQLErrorLog(ErrorLog errorLog, Boolean debugMode)
         {
-            lock (queueSocketLogs)
-            {
-                queueSocketLogs.Enqueue(socketLog);
-            }
-            if (debugMode)
-            {
-                Console.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " SOCKET: [" + socketLog.eventName + "] - " + socketLog.eventDescription);
-            }
+            return WriteErrorLog(errorLog.errorTime, errorLog.description, errorLog.Name);
         }
-
-        public int getNumberSocketLogs()
+        public static bool WriteSocketLog(DateTime dateTime, String eventName, String eventDescription)
         {
-            return queueSocketLogs.Count;
+            return WriteToFile("SocketLog", dateTime.ToString("yyyy-MM-dd HH:mm:ss.fff") + " EVENT: [" + eventName + "] - " + eventDescription, 20);
         }
-
-        public void Enqueue(SQLLog sqlLog)
+        public static bool WriteSQLLog(DateTime logTime, String logStatus, String logSQL)
         {
-            lock (queueSQLLogs)
-            {
-                queueSQLLogs.Enqueue(sqlLog);
-            }
-            if (debugMode)
-            {
-                Console.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " SQL: [" + sqlLog.logStatus + "] - " + sqlLog.logSQL);
-            }
+            return WriteToFile("SQLLog", logTime.ToString("yyyy-MM-dd HH:mm:ss.fff") + ": [" + logStatus + "] - " + logSQL, 20);
         }
-
-        public int getNumberSQLLogs()
+        public static void DeleteAllFile(string folderPath, string fileType)
         {
-            return queueSQLLogs.Count;
+            try
+            {
+                string[] fileList = Directory.GetFiles(folderPath);
+                foreach (string file in fileList)
+                {
+                    if (file.Contains(fileType))
+                        File.Delete(file);
+                }
+            }
+            catch (Exception ex)
+            {
+                Console.WriteLine(ex.Message + ex.StackTrace);
+            }
         }
     }
 }
