@@ -46,7 +46,7 @@ namespace EvvaVio.Services
             var pumpList = await _webSocketManager.Execute<List<PumpConfig>>(ServerAction.GetPumps, 1);
             // This query runs here, before the loop below changes pumpIds. It filters on the
             // ids as they were passed in.
-            var newPumpConfig = pumpList.Where(pumpConfig => pumpIds.Contains(pumpConfig.PumpId)).Select(pumpConfig => pumpConfig).ToList();
+            var newPumpConfig = pumpList.Where(pumpConfig => pumpIds.Contains(pumpConfig.PumpId)).ToList();
             var oldPumpIds = new List<long>();
             //Danh sách DeviceToPump hiện tại
             foreach (KeyValuePair<long, List<string>> pair in GlobalData.PumpConfigsGroup)
