@@ -170,11 +170,11 @@ namespace VALLENEX
                         } while (!RS.EOF);
                         // GoodsDueDate still at 100 means no tier produced a pay day, and DueDate
                         // then stays empty. Otherwise the pay day is placed in the following
-                        // month, and 31 is clamped to that month's length.
+                        // month, and a pay day past that month's end is clamped to its length.
                         if (!GetValue && GoodsDueDate < 100)
                         {
                             D2 = TrDate.AddMonths(1);
-                            if (GoodsDueDate == 31)
+                            if (GoodsDueDate > DateTime.DaysInMonth(D2.Year, D2.Month))
                             {
                                 GoodsDueDate = DateTime.DaysInMonth(D2.Year, D2.Month);
                             }
@@ -295,7 +295,7 @@ namespace VALLENEX
                         if (!GetValue && GoodsDueDate < 100)
                         {
                             D2 = TrDate.AddMonths(1);
-                            if (GoodsDueDate == 31)
+                            if (GoodsDueDate > DateTime.DaysInMonth(D2.Year, D2.Month))
                             {
                                 GoodsDueDate = DateTime.DaysInMonth(D2.Year, D2.Month);
                             }
