@@ -45,13 +45,23 @@ namespace VALLENEX.Model
             xmlWriterSettings.NewLineOnAttributes = true;
             xmlWriterSettings.Indent = true;
 
-            using (XmlWriter w = XmlWriter.Create(strXmlInv, xmlWriterSettings))
+            string note = this.noteHuy;
+            string marker = Guid.NewGuid().ToString("N");
+            this.noteHuy = note == null ? null : marker;
+            try
             {
-                System.Xml.Serialization.XmlSerializer xsSubmit = new System.Xml.Serialization.XmlSerializer(typeof(xmlCancelInvNORVOVAN));
+                using (XmlWriter w = XmlWriter.Create(strXmlInv, xmlWriterSettings))
+                {
+                    System.Xml.Serialization.XmlSerializer xsSubmit = new System.Xml.Serialization.XmlSerializer(typeof(xmlCancelInvNORVOVAN));
 
-                xsSubmit.Serialize(w, this, new System.Xml.Serialization.XmlSerializerNamespaces(new[] { XmlQualifiedName.Empty }));
+                    xsSubmit.Serialize(w, this, new System.Xml.Serialization.XmlSerializerNamespaces(new[] { XmlQualifiedName.Empty }));
+                }
             }
-            string xmlInv = HttpUtility.HtmlDecode(strXmlInv.ToString().Replace("<Cancel>\r\n", "").Replace("\r\n</Cancel>", ""));
+            finally
+            {
+                this.noteHuy = note;
+            }
+            string xmlInv = strXmlInv.ToString().Replace("<Cancel>\r\n", "").Replace("\r\n</Cancel>", "").Replace(marker, note ?? "");
             return xmlInv;
         }
 

@@ -44,7 +44,7 @@ namespace VALLENEX.Model
 
                 xsSubmit.Serialize(w, this, new System.Xml.Serialization.XmlSerializerNamespaces(new[] { XmlQualifiedName.Empty }));
             }
-            string xmlInv = HttpUtility.HtmlDecode(strXmlInv.ToString().Replace("<Check>\r\n", "").Replace("\r\n</Check>", ""));
+            string xmlInv = strXmlInv.ToString().Replace("<Check>\r\n", "").Replace("\r\n</Check>", "");
             return xmlInv;
         }
 
