@@ -49,9 +49,9 @@ namespace ServerManager.Controller
                     string searchValue = "";
                     string custCode = "";
                     string custName = "";
-                    string custAdd = "";
+                    string wsId = "";
                     string dateFrom = req.requestdate.Replace("-", "/");
-                    long PayLogId = 0;
+                    long tranDate = 0;
                     bool LinkToBritetor = false;
                     bool sendBritetorSuccess = false;
                     string cardType = "";
@@ -71,7 +71,7 @@ namespace ServerManager.Controller
                         , dbAgas
                         , ref isAdjustOldTransaction
                         , ref form
-                        , ref custAdd
+                        , ref wsId
                         , ref custCode
                         , ref sysV
                         , ref sysAmt
@@ -83,12 +83,12 @@ namespace ServerManager.Controller
                         , ref productCode
                         , ref custName
                         , out LinkToBritetor
-                        , out PayLogId
+                        , out tranDate
                         , ref cardType
                         , ref hasConnectPqbApi
                         );
 
-                    if (PayLogId <= 0)
+                    if (tranDate <= 0)
                     {
                         JALBEZA.localsetting.DateTimeParse(ref dateFrom);
                     }
@@ -181,14 +181,14 @@ namespace ServerManager.Controller
                         String InforCreateTransaction = "";
                         if (SocketManager.serverConfig.createTransactionYourSelf)
                         {
-                            InforCreateTransaction = new EGASTT(SocketManager.StationCode, custAdd, db, PayLogId, decimal.Parse(req.txnid.ToString())).createZaltalioTransaction(form, 1, DateOrder, prZaltalioLst, custCode, custCode, "", "", "", bdl, req.trantype, "2", 0, "2", "", null, true);
+                            InforCreateTransaction = new EGASTT(SocketManager.StationCode, wsId, db, tranDate, decimal.Parse(req.txnid.ToString())).createZaltalioTransaction(form, 1, DateOrder, prZaltalioLst, custCode, custCode, "", "", "", bdl, req.trantype, "2", 0, "2", "", null, true);
                         }
                         else
                         {
                             InforCreateTransaction = Utils.CallZaltalioCreateTransaction(
                                 false
-                                , custAdd
-                                , PayLogId
+                                , wsId
+                                , tranDate
                                 , req.txnid
                                 , form
                                 , 1
@@ -236,7 +236,7 @@ namespace ServerManager.Controller
                             SocketManager.threadWriteToFile.Enqueue(new Common.Utilities.EventLog("CMDConfirmProductRequest - TTDL", "Create success: " + bdl.ToString()));
 
                             // Update vào DB 1 số field sau khi tạo chứng từ thành công
-                            Utils.UpdateVocherToPayLog(null, transId, req.txnid, prZaltalioLst, PayLogId, false, false, "-1", "");
+                            Utils.UpdateVocherToPayLog(null, transId, req.txnid, prZaltalioLst, tranDate, false, false, "-1", "");
 
                             // TTDL - Thanh toán điện tử
                             try
@@ -275,7 +275,7 @@ namespace ServerManager.Controller
                                         string _resMsg = "";
                                         string responseDetails = "";
                                         WebUtility.ESC.PutPortalWithAuthen(ref rs, ref TimeOutErr, ref _resultCode, ref _resMsg,
-                                            creditCode, machineCode, long.Parse(transId), req.txnid, false, ref PayLogId, ref portalProductList,
+                                            creditCode, machineCode, long.Parse(transId), req.txnid, false, ref tranDate, ref portalProductList,
                                             ref responseDetails,
                                             custCode, SocketManager.dbConfig.COMCODE, SocketManager.dbConfig.POSC, SocketManager.dbConfig.POSNAME, pqbQR
                                             ,adjustFrom, "", false);
