@@ -1020,15 +1020,15 @@ public class TransactionService
             .CallAsync(HttpMethod.Post);
         _logger.Info("[GetQuota] Response from portal: {0}", responseData);
         var result = responseData.GetSuccessContent<Model.Responses.AlsavoResponse>();
-        if (presetDataStore != null && result.Code.Split('-').LastOrDefault() == "00")
+        if (result.Code.Split('-').LastOrDefault() != "00")
+        {
+            throw new Exceptions.HttpCallException(result.Message);
+        }
+        if (presetDataStore != null)
         {
             presetDataStore.QuotaData = result;
             Console.WriteLine("Save QuotaTransaction: {0}", JsonConvert.SerializeObject(presetDataStore));
             await _webSocketManager.Execute<object>(Enums.ServerAction.SendCommandToPump, pumpConfig.PumpId, Enums.PumpAction.SaveQuotaTransaction, presetDataStore);
-        }
-        if (result.Code.Split('-').LastOrDefault() != "00")
-        {
-            throw new Exceptions.HttpCallException(result.Message);
         }
         return result;
     }
