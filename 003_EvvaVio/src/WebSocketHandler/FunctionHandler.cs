@@ -348,10 +348,11 @@ namespace EvvaVio.WebSocketHandler
                 }
 
                 var agasPumpConfigs = jsonObject["data"]?.ToObject<List<AgasPumpConfig>>();
-                pumpConfigs = pumpConfigs.Where(p => agasPumpConfigs.Any(a => a.pumpid == (Container.GetConfiguration<string>("AGAS_SCHEMA") == "dbo" ? p.PumpNo : p.PumpId))).ToList();
+                bool pumpNumbers = Container.GetConfiguration<string>("AGAS_SCHEMA") == "dbo";
+                pumpConfigs = pumpConfigs.Where(p => agasPumpConfigs.Any(a => a.pumpid == (pumpNumbers ? p.PumpNo : p.PumpId))).ToList();
                 foreach (var pumpConfig in pumpConfigs)
                 {
-                    var agasPumpConfig = agasPumpConfigs.Find(config => config.pumpid == (Container.GetConfiguration<string>("AGAS_SCHEMA") == "dbo" ? pumpConfig.PumpNo : pumpConfig.PumpId));
+                    var agasPumpConfig = agasPumpConfigs.Find(config => config.pumpid == (pumpNumbers ? pumpConfig.PumpNo : pumpConfig.PumpId));
                     pumpConfig.SalePrice            = agasPumpConfig.saleprice;
                     pumpConfig.AgasStatus           = agasPumpConfig.status;
                     pumpConfig.AgasStatusDescription = agasPumpConfig.message;
