@@ -92,6 +92,7 @@ Public Module APP_BRITETOR
                 order = britetorOrder
             Else
                 msg = "Không tìm thấy đơn hàng nào phù hợp với yêu cầu."
+                Return msg
             End If
         Catch ex As Exception
             ' Any failure returns its exception message, and order is left as it was.
@@ -141,7 +142,7 @@ Public Module APP_BRITETOR
         Dim grantType As String = WebUtility.ESC.readSysparamNotMdef(RS, "BRITETOR_APP_GRANT_TYPE")
         ' CInt throws if BRITETOR_APP_TIMEOUT is empty or not numeric.
         Dim TIMEOUT As Int32 = CInt(WebUtility.ESC.readSysparamNotMdef(RS, "BRITETOR_APP_TIMEOUT"))
-        Dim DataPost As String = $"client_id={clientID}&username={USR}&password={PWD}&grant_type={grantType}"
+        Dim DataPost As String = $"client_id={System.Uri.EscapeDataString(If(clientID, ""))}&username={System.Uri.EscapeDataString(If(USR, ""))}&password={System.Uri.EscapeDataString(If(PWD, ""))}&grant_type={System.Uri.EscapeDataString(If(grantType, ""))}"
 
 
         ' SecurityProtocol is process-wide, so this also applies to every later request in the
@@ -331,7 +332,7 @@ Public Module APP_BRITETOR
     "SELECT " &
         "CASE " &
             "WHEN PD.DiscountType = 1 THEN PD.DiscountValue " &
-            "ELSE ROUND((" & price & " * PD.DiscountValue) / 100, 0) " &
+            "ELSE ROUND((" & price.ToString(System.Globalization.CultureInfo.InvariantCulture) & " * PD.DiscountValue) / 100, 0) " &
         "END AS DiscountValue, " &
         "PD.DiscountTriggers, PD.DiscountType, DE.C AS DiscountEventCode, " &
         "DE.N AS DiscountEventName, PD.CalcMethod " &
@@ -339,7 +340,7 @@ Public Module APP_BRITETOR
 		"INNER JOIN MD.ProductDiscount PD ON DE.I = PD.DiscountEvent" &
 		" WHERE DE.Target = 2 AND DE.Status = 1 AND PD.Status = 1 AND " & startTime & " BETWEEN DE.EffDate AND DE.ExpDate" &
 			" AND PD.P = " & productID & " AND PD.PayMethod = " & payMethod &
-			" AND (CASE PD.DiscountTriggers WHEN 1 THEN " & qty & " ELSE " & amt & " END) BETWEEN MinVal AND MaxVal"
+			" AND (CASE PD.DiscountTriggers WHEN 1 THEN " & qty.ToString(System.Globalization.CultureInfo.InvariantCulture) & " ELSE " & amt.ToString(System.Globalization.CultureInfo.InvariantCulture) & " END) BETWEEN MinVal AND MaxVal"
 
         Try
             rs.Open(sqlDiscount)
