@@ -498,9 +498,9 @@ Public Module localsetting
             Dim j As Integer = InStr(i + 1, q, "'")
             ' A doubled quote right after the closing quote is taken as an escaped quote, and the
             ' search goes on to the next quote.
-            If Mid(q, j + 1, 1) = "'" Then
+            While j > 0 AndAlso Mid(q, j + 1, 1) = "'"
                 j = InStr(j + 2, q, "'") 'bo qua ky tu trong string
-            End If
+            End While
             ' An unclosed quote stops the stripping and leaves the rest as it is.
             If j = 0 Then Exit While
             Dim s As String = Mid(q, i + 1, j - i - 1) '' loai bo 2 dau '
@@ -544,9 +544,9 @@ Public Module localsetting
         ' A statement counts as a read only if it starts with SELECT and holds no INTO anywhere,
         ' even inside a name. Every other statement gets only the comment check.
         If qry.ToUpper.StartsWith("SELECT") And Not qry.ToUpper.StartsWith("SELECT INTO") And InStr(qry.ToUpper, "INTO") < 1 Then
-            ' The read path returns the collapsed text. The write path returns stmt as it was
-            ' passed.
-            Return QryReadCheck(qry)
+            ' The checks run on the collapsed text. Both paths return stmt as it was passed.
+            QryReadCheck(qry)
+            Return stmt
         Else
             If QryWriteCheck(qry) Then
                 Return stmt

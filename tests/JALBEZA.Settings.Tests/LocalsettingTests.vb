@@ -21,7 +21,7 @@ Public Class LocalsettingTests
 
     <Fact>
     Public Sub QryCheckRWPassesReadsAndRefusesCommentsAndSecondStatements()
-        Assert.Equal("Select N From T where C='a--;b'", localsetting.QryCheckRW("Select  N From T" & vbCrLf & "where C='a--;b'"))
+        Assert.Equal("Select  N From T" & vbCrLf & "where C='a  b--;c'", localsetting.QryCheckRW("Select  N From T" & vbCrLf & "where C='a  b--;c'"))
         Assert.Throws(Of Exception)(Function() localsetting.QryCheckRW("Select N From T; Drop Table T"))
         Assert.Throws(Of Exception)(Function() localsetting.QryCheckRW("Update T Set N=1 -- all rows"))
         Assert.Equal("Update T Set N='--'", localsetting.QryCheckRW("Update T Set N='--'"))
