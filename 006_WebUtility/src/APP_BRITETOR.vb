@@ -98,9 +98,9 @@ Public Module APP_BRITETOR
             Return ex.Message
         End Try
 
-        ' A match and a no-match both return an empty string, so callers must check whether order
-        ' was assigned. Only missing keys and exceptions give a non-empty result.
-        Return ""
+        ' A match returns an empty string; a no-match, missing keys and exceptions give a
+        ' non-empty result.
+        Return msg
 
     End Function
 
@@ -138,7 +138,7 @@ Public Module APP_BRITETOR
         ' CInt throws on an empty or non-numeric setting, which aborts token retrieval.
         Dim timeout As Integer = CInt(ESC.readSysparamNotMdef(RS, "BRITETOR_APP_TIMEOUT"))
 
-        Dim bodyReq As String = String.Format("client_id={0}&username={1}&password={2}&grant_type={3}", clientId, usr, pwd, grantType)
+        Dim bodyReq As String = String.Format("client_id={0}&username={1}&password={2}&grant_type={3}", HttpUtility.UrlEncode(clientId), HttpUtility.UrlEncode(usr), HttpUtility.UrlEncode(pwd), HttpUtility.UrlEncode(grantType))
 
         ' Enforce Tls12
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
@@ -455,6 +455,9 @@ Public Module APP_BRITETOR
             End If
             rs.Close()
         Catch ex As Exception
+            If rs IsNot Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then
+                rs.Close()
+            End If
             ' This path needs a current HTTP context with session state.
             If HttpContext.Current.Session("debugmode") = "1" Then
                 sRet = qry
