@@ -22,18 +22,14 @@ Public Module ESC
         request.ContentType = "application/x-www-form-urlencoded"
         request.ContentLength = byteArray.Length
         request.Timeout = TimeOut_ms
-        Dim dataStream As Stream = request.GetRequestStream()
-        dataStream.Write(byteArray, 0, byteArray.Length)
-        dataStream.Close()
-        Dim response As WebResponse = request.GetResponse()
-
-        dataStream = response.GetResponseStream()
-        Dim reader As New StreamReader(dataStream)
-        ESC_FuncClient = reader.ReadToEnd()
-
-        reader.Close()
-        dataStream.Close()
-        response.Close()
+        Using dataStream As Stream = request.GetRequestStream()
+            dataStream.Write(byteArray, 0, byteArray.Length)
+        End Using
+        Using response As WebResponse = request.GetResponse()
+            Using reader As New StreamReader(response.GetResponseStream())
+                ESC_FuncClient = reader.ReadToEnd()
+            End Using
+        End Using
     End Function
 
     Private Function Md5HashGen(ByVal str As String) As String
@@ -101,7 +97,7 @@ Public Module ESC
     Sub ESC_SendT(ByRef RS As ADODB.Recordset, ByRef TrTab As String, ByRef url As String, ByRef TOut As Integer, ByRef StdParams As String,
                               ByRef OpType As String, ByRef Is_GLStyle As Boolean, ByRef Batch As Long,
                               ByRef isError As Boolean, ByRef ErrCode As String, ByRef errMsg As String, ByRef debugParams As String)
-        ' The arrays hold up to 200 lines at indices 1 to 200. Index 0 is unused.
+        ' The arrays start with room for 200 lines at indices 1 to 200 and grow as needed. Index 0 is unused.
         Dim ar_Cust(c_MaxTR_i * 20) As String, ar_CArea(c_MaxTR_i * 20) As String, dstID As String, D As String, T As String, MID As String, strIL As String
         Dim i As Integer, r As String, sqlstr As String, CountTR_i As Integer, sEdi_I As String
 
@@ -147,6 +143,7 @@ Public Module ESC
             ' of the last line read.
             sEdi_I = CStr(IIf(IsDBNull(RS.Fields("i5").Value), "", RS.Fields("i5").Value.ToString))
             CountTR_i = CountTR_i + 1
+            If CountTR_i > UBound(ar_Cust) Then ReDim Preserve ar_Cust(CountTR_i * 2), ar_CArea(CountTR_i * 2)
             ar_Cust(CountTR_i) = RS.Fields("Cust").Value
             ' A line with no credit area, which is possible only with the LEFT join, sends an
             ' empty CArea.
@@ -891,6 +888,7 @@ Public Module ESC
             Try
                 ' A failure to queue is swallowed, so the caller still gets the connection message
                 ' below.
+                If RS.State <> ADODB.ObjectStateEnum.adStateClosed Then RS.Close()
                 RS.Open("Insert into SQLLog Values(-2, 'ESC', 'I', " & JALBEZA.databasesys.SQLCharConvert(sSqlstr) & ", " & JALBEZA.localsetting.SQLgetDate & ", 0)")
             Catch
             Finally
@@ -905,8 +903,8 @@ Public Module ESC
 
     ''' <summary>
     ''' Maps portal PIN codes to two-character codes: "00" for success, "07" for unlisted codes and
-    ''' "05" for exceptions. Sysparams are read with useCache False, so no session is needed and
-    ''' changes take effect at once.
+    ''' "05" for a refused login or an exception. Sysparams are read with useCache False, so no
+    ''' session is needed and changes take effect at once.
     ''' </summary>
     Public Sub VerifyPIN(ByRef RS As ADODB.Recordset, ByRef jObjReq As JObject, ByRef resCode As String, ByRef resMsg As String, ByRef log As String)
         Dim timeout As Integer
@@ -914,11 +912,16 @@ Public Module ESC
         Try
             Dim msg As String = ""
             Dim token As String = GetTokenPortal(RS, timeout, isErr, msg, log, False)
+            If isErr Then
+                resCode = "05"
+                resMsg = msg
+                Return
+            End If
             Dim url As String = readSysParamOrCached(RS, "PORTAL_URL_CHECKPIN", False)
             If timeout <= 0 Then timeout = CInt(readSysParamOrCached(RS, "PORTAL_TIMEOUT", False))
-            log &= "\n\r" & url & ": " & jObjReq.ToString & "\n\r"
+            log &= vbCrLf & url & ": " & jObjReq.ToString & vbCrLf
             Dim result As String = WebServiceUtility.WebServiceRequest(WebServiceUtility.WebRequestMethods.POST, url, jObjReq.ToString, WebServiceUtility.AuthenticationSchemes.Bearer, token, "application/json", timeout)
-            log &= "\n\r" & result & "\n\r"
+            log &= vbCrLf & result & vbCrLf
             Dim resObj = JObject.Parse(result)
             Dim code As String = resObj.Property("code").Value.ToString
 

@@ -293,9 +293,9 @@ Public Class EscTests
         Assert.Equal("03", VerifyPIN(Plxid, "0000"))
         Assert.Equal("03", VerifyPIN(Plxid, "0000"))
         Assert.Equal("22", VerifyPIN(Plxid, "1234"))
-        ' Without a token the Portal refuses with a code of its own.
+        ' A refused login stops before the PIN is sent.
         SetParam("PORTAL_PWD", "wrong")
-        Assert.Equal("07", VerifyPIN(Plxid, "1234"))
+        Assert.Equal("05", VerifyPIN(Plxid, "1234"))
         ' No answer at all.
         SetParam("PORTAL_URL_CHECKPIN", "http://127.0.0.1:1/portal/pin")
         Assert.Equal("05", VerifyPIN(Plxid, "1234"))
