@@ -22,7 +22,7 @@ Public Module SecurityUtility
 			strchk += secretKey
 		End If
 		Dim checksum = GenerateSHA256String(strchk)
-		obj.Add(propName, If(lowerCase, checksum.ToLower, checksum))
+		obj.Add(propName, If(lowerCase, checksum.ToLower, checksum.ToUpper))
 	End Sub
 
 	''' <summary>

@@ -16,7 +16,7 @@ Public Class SecurityTests
         Assert.Equal(Sha("x|1|{""d"":true}|k"), CStr(obj("checkSum")))
         Assert.Equal("checkSum", obj.Properties().Last().Name)
         SecurityUtility.GenerateChecksum(obj, "checkSum", "", " | ", False)
-        Assert.Equal(Sha("x | 1 | {""d"":true}"), CStr(obj("checkSum")))
+        Assert.Equal(Sha("x | 1 | {""d"":true}").ToUpper(), CStr(obj("checkSum")))
     End Sub
 
     <Fact>
