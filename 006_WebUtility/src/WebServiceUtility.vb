@@ -28,7 +28,9 @@ Public Module WebServiceUtility
 			If Not String.IsNullOrEmpty(URL) Then
 				Dim builder As New UriBuilder(URL)
 				If Method = WebRequestMethods.GET OrElse Method = WebRequestMethods.DELETE Then
-					If Not builder.Query = "" AndAlso builder.Query.Length > 1 AndAlso Not String.IsNullOrEmpty(Data) Then builder.Query = builder.Query.Substring(1) & "&" & Data Else builder.Query = Data
+					If Not String.IsNullOrEmpty(Data) Then
+						If Not builder.Query = "" AndAlso builder.Query.Length > 1 Then builder.Query = builder.Query.Substring(1) & "&" & Data Else builder.Query = Data
+					End If
 				Else
 					' POST and PUT send Data in the body, so any query on the URL is cleared.
 					builder.Query = Nothing
@@ -54,7 +56,7 @@ Public Module WebServiceUtility
 					End If
 					' Replies with a 4xx or 5xx status make GetResponse throw a WebException,
 					' which is handled below.
-					Dim response As Net.WebResponse = request.GetResponse()
+					Using response As Net.WebResponse = request.GetResponse()
 					Dim responseStream As IO.Stream = response.GetResponseStream()
 					If responseStream IsNot Nothing Then
 						Dim streamReader As New IO.StreamReader(responseStream)
@@ -62,7 +64,7 @@ Public Module WebServiceUtility
 						streamReader.Close()
 						responseStream.Close()
 					End If
-					response.Close()
+					End Using
 				End If
 			Else
 				Throw New Exception("URL is null.")
