@@ -68,7 +68,7 @@ Public Module sock1
     Private Const CMD_CAUHINH_BAREM_ERROR As String = "251"
     Public Const CMD_TIME_SYNCH As String = "17"
     Private Const CMD_TIME_SYNCH_ACK As String = "117"
-    Private Const CMD_TIME_SYNCH_ERROR As String = "227"
+    Private Const CMD_TIME_SYNCH_ERROR As String = "217"
 
 
     'AGAS cmd ID - Chỉ có 1 lệnh gữi lên S3
@@ -342,9 +342,10 @@ Public Module sock1
                                 ByRef msgZALTALIO As String) As String
 
         Dim msgRet As String, ok As Boolean, byt() As Byte, msgErr As String
+        Dim client As TcpClient = Nothing, stream As NetworkStream = Nothing
         Dim msg As String, tt As String
         Try
-            Dim client As TcpClient, stream As NetworkStream, n As Int32, frameStr As String = ""
+            Dim n As Int32, frameStr As String = ""
             Dim strRead As String
             Dim I As Int16, fOK As Boolean
 
@@ -449,7 +450,7 @@ Public Module sock1
             stream.ReadTimeout = readSeconds * 1000
             Try
                 ' The loop reads at most 10 chunks and appends each one to frameStr. It stops once
-                ' a chunk contains EOT after its first character.
+                ' a chunk contains EOT.
                 Do While Not fOK And I < 10
                     n = stream.Read(byt, 0, byt.Length)
                     If UnicodeEncoding Then
@@ -459,14 +460,14 @@ Public Module sock1
                         strmsgTXT = Encoding.ASCII.GetString(byt, 0, n)
                     End If
 
-                    If strmsgTXT.IndexOf(EOT) > 0 Then
+                    If strmsgTXT.IndexOf(EOT) >= 0 Then
                         fOK = True
                     End If
                     frameStr = frameStr & strmsgTXT
                     I = I + 1
                 Loop
-                ' Ten reads without the loop ending count as a failure.
-                If I >= 10 Then
+                ' Ten reads without EOT count as a failure.
+                If Not fOK Then
                     ok = False
                     msgErr = msgErr & "^^EOT not found"
                 Else
@@ -489,6 +490,8 @@ Public Module sock1
         Catch ex As Exception
             ' Any exception outside the read loops, such as a failed connect, a failed write, or
             ' an auth reply without a separator, comes back as -2 with the exception text.
+            If stream IsNot Nothing Then stream.Close()
+            If client IsNot Nothing Then client.Close()
             Return "-2" & PART_SEPR & ex.ToString
         End Try
     End Function
@@ -531,7 +534,7 @@ Public Module sock1
         ' Codes not listed in any Case go to Case Else with an empty error code. The reply text is
         ' then kept as the extra info.
         Select Case rParts(0)
-            Case "-2", "-3", "-9"
+            Case "-2", "-3", "-4", "-9"
                 Return getErrDescription(rParts(0), rParts(1))
             Case CMD_TANK_CLOSE_ACK, _
                  CMD_PUMP_CLOSE_ACK, _
@@ -605,12 +608,13 @@ Public Module sock1
 
     ''' <summary>
     ''' This path sends the message bytes exactly as given, with no auth, framing or SOH, and sets
-    ''' no timeouts. There is no Try, so connect and read exceptions reach the caller.
+    ''' no timeouts. Connect and read exceptions reach the caller.
     ''' </summary>
     Public Function SendSocketMessage(ByVal server As String, ByVal port As Int32, _
                                ByVal message As String, ByVal encoding As Text.Encoding) As String
-        Dim client As TcpClient, stream As NetworkStream
+        Dim client As TcpClient, stream As NetworkStream = Nothing
         client = New TcpClient(server, port)
+        Try
         Dim [byte]() As Byte = encoding.GetBytes(message)
         stream = client.GetStream
         stream.Write([byte], 0, [byte].Length)
@@ -631,8 +635,10 @@ Public Module sock1
             End If
             i = i + 1
         Loop
-        stream.Close()
+        Finally
+        If stream IsNot Nothing Then stream.Close()
         client.Close()
+        End Try
     End Function
 
 End Module

@@ -135,9 +135,9 @@ namespace DeviceStandIn
             return Frame("110", session);
         }
 
-        /// <summary>Ack and error codes as sock1 reads them: 100/200 + cmd, cmd*10 (+1) for 61-69, 227 for 17.</summary>
+        /// <summary>Ack and error codes as sock1 reads them: 100/200 + cmd, cmd*10 (+1) for 61-69.</summary>
         private static string Ack(int cmd) => cmd >= 61 && cmd <= 69 ? (cmd * 10).ToString() : (100 + cmd).ToString();
-        private static string Err(int cmd) => cmd == 17 ? "227" : cmd >= 61 && cmd <= 69 ? (cmd * 10 + 1).ToString() : (200 + cmd).ToString();
+        private static string Err(int cmd) => cmd >= 61 && cmd <= 69 ? (cmd * 10 + 1).ToString() : (200 + cmd).ToString();
 
         private string Command(string[] parts, string session)
         {

@@ -46,7 +46,7 @@ Public Class Sock1Tests
         Dim d = StartDevice(conn)
         ' 31 on an unknown pump: error 231 carrying 417
         Assert.Equal("@ERROR(417) Không đọc được số liệu cột bơm. ", sock1.TDHExecute(conn, sock1.CMD_APGIA_COTBOM, "9|24000", 1, 5))
-        ' time synch answers its error as 227
+        ' time synch answers its error as 217
         Assert.Equal("@ERROR(443) Giá trị không hợp lệ. ", sock1.TDHExecute(conn, sock1.CMD_TIME_SYNCH, "not a time", 1, 5))
         ' a reply code sock1 does not know keeps the device's code as info
         Assert.Equal("@ERROR() Error code TĐH chưa có chú giải. 481", sock1.TDHExecute(conn, "99", "", 1, 5))
