@@ -36,7 +36,7 @@ Public Module SecurityUtility
 
         If String.IsNullOrEmpty(secretKey) Then
             ' Without a key the trailing separator is dropped, so {"a":"x","b":1} hashes "x|1".
-            sb = sb.Substring(0, sb.Length - separator.Length)
+            sb = sb.Substring(0, Math.Max(0, sb.Length - separator.Length))
         Else
             sb &= secretKey
         End If
@@ -136,7 +136,7 @@ Public Module SecurityUtility
         ' value.
         obj.Property(propName).Value = digest
 
-        Return generatedChecksum.ToLower.Equals(digest.ToLower)
+        Return digest IsNot Nothing AndAlso generatedChecksum.ToLower.Equals(digest.ToLower)
 
     End Function
 
