@@ -57,7 +57,7 @@ Public Module WebServiceUtility
                     ' with "?a=1" and Data "b=2" gives "a=1&b=2".
                     If UriBuilder.Query <> "" AndAlso UriBuilder.Query.Length > 1 AndAlso Not String.IsNullOrEmpty(Data) Then
                         UriBuilder.Query = UriBuilder.Query.Substring(1) & "&" & Data
-                    Else
+                    ElseIf Not String.IsNullOrEmpty(Data) Then
                         UriBuilder.Query = Data
                     End If
 
@@ -105,7 +105,7 @@ Public Module WebServiceUtility
                     End If
 
                     ' Error statuses throw a WebException here and are handled below.
-                    Dim TheResponse As WebResponse = WebRequest.GetResponse
+                    Using TheResponse As WebResponse = WebRequest.GetResponse
                     Dim ResponseStream As IO.Stream = TheResponse.GetResponseStream
 
                     If ResponseStream IsNot Nothing Then
@@ -116,6 +116,7 @@ Public Module WebServiceUtility
                     End If
 
                     TheResponse.Close()
+                    End Using
                 End If
 
             Else
