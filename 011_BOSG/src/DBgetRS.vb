@@ -180,7 +180,7 @@ Public Class DBReaderBase
             RC.rpturl = URLNow
 
 
-            RPTSQLCache.Add(Hashkey, RC)
+            RPTSQLCache(Hashkey) = RC
 
         End If
 
