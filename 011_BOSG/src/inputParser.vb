@@ -135,7 +135,7 @@ Public Module inputParser
         Do While indx1 > 0
             EndPOs = InStr(indx1 + 3, qry, ")", CompareMethod.Text)
             stmp = Mid(qry, indx1 + 3, EndPOs - indx1 - 3)
-            qry = Replace(qry, "#D(" & stmp & ")", LocalSetting.DateParse(LocalSetting.AyDate(DateAdd("d", CInt(stmp), Today))))
+            qry = Replace(qry, "#D(" & stmp & ")", LocalSetting.DateParse(LocalSetting.AyDate(DateAdd("d", CInt(stmp), today1))))
             indx1 = InStr(indx1 + 5, qry, "#D(")
         Loop
 
@@ -427,7 +427,7 @@ Public Module inputParser
                         retstr = "'" & Replace(retstr, "'", "''") & "'"
                     End If
                 Case "$"
-                    retstr = "'" & parseQry(fVal) & "'"
+                    retstr = "'" & Replace(parseQry(fVal), "'", "''") & "'"
 
                 Case "%"
                     retstr = "'" & GetSQLExpr(Conn, RS1, fVal) & "'"
