@@ -39,17 +39,20 @@ Public Module mdef
         If mdefURLLogFormData Then tracker.FormData = Current.Request.Form.ToString
         tracker.IPAddress = Current.Request.ServerVariables("REMOTE_ADDR")
         tracker.HTTPS = Current.Request.ServerVariables("HTTPS")
+        SyncLock mdefURLTrackers.SyncRoot
         If mdefURLTrackers.ContainsKey(thisID) Then
             mdefURLTrackers.Item(thisID) = tracker
         Else
             mdefURLTrackers.Add(thisID, tracker)
         End If
+        End SyncLock
     End Sub
     Public Sub mdefURLLogClean()
         Dim kk As Integer, ii As Integer
         Dim rmlist() As Object = New Object(10000) {}
         Dim dentry As DictionaryEntry
         Dim chk As mdefURLLog
+        SyncLock mdefURLTrackers.SyncRoot
         Dim mdefURLTracker As IDictionaryEnumerator = mdefURLTrackers.GetEnumerator
         While mdefURLTracker.MoveNext
             dentry = mdefURLTracker.Current
@@ -66,6 +69,7 @@ Public Module mdef
             Catch
             End Try
         Next
+        End SyncLock
     End Sub
 
     Private Function CycleNumber(ByRef s As String, ByRef numstr As String) As String
@@ -1101,6 +1105,7 @@ Public Module mdef
         ULocationRec.SessionHash = SessionHash
         ULocationRec.LastAccessTime = ULocationRec.LoginTime
         ULocationRec.SessionSeed = SessionSeed
+        SyncLock ULocations.SyncRoot
         If ULocations.ContainsKey(UID) Then
             i = (ULocations.Item(UID).SessionCurrent Mod SessionSeed) + 1
             ULocationRec.SessionCurrent = i
@@ -1109,15 +1114,18 @@ Public Module mdef
             ULocationRec.SessionCurrent = 1
             ULocations.Add(UID, ULocationRec)
         End If
+        End SyncLock
     End Sub
     Public Sub ULocationEnd(ByRef UID As Long, ByRef logoutTime As Long)
         Dim ULocationRec As ULocationRecord = Nothing
+        SyncLock ULocations.SyncRoot
         If ULocations.ContainsKey(UID) Then
             ULocationRec = ULocations.Item(UID)
             ULocationRec.LogoutTime = logoutTime
             If ULocationRec.SessionCurrent > 1 Then ULocationRec.SessionCurrent = ULocationRec.SessionCurrent - 1
             ULocations.Item(UID) = ULocationRec
         End If
+        End SyncLock
     End Sub
 
     Public Function checkLogin() As String
@@ -1129,6 +1137,7 @@ Public Module mdef
             End If
         Else
             'check Location status
+            SyncLock ULocations.SyncRoot
             If ULocations.ContainsKey(Current.Session("U_ID")) Then
                 Dim ULocationRec As ULocationRecord = ULocations.Item(Current.Session("U_ID"))
                 If ULocationRec.SessionSeed > 1 Then
@@ -1145,6 +1154,7 @@ Public Module mdef
                 checkLogin = "../login.aspx?errcode=3000"
                 Current.Session.Abandon()
             End If
+            End SyncLock
         End If
 CheckUrlLog:
         'Check URL log
