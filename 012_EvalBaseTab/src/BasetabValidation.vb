@@ -38,7 +38,7 @@ Public Class FollowUpEval
                 If oldEditID <> "" Then
                     RS.Open(localsetting.QryCheckRW("Select I From " & dbtab & " Where EXPIRES<=" & localsetting.SQLgetDate & " And CARDSTATUS<1 And I=" & oldEditID))
                     If Not RS.EOF Then
-                        validate = "Thẻ đã hết hạn sử dụng. Không được phép thay đổi thông tin!"
+                        validate = followupSQL
                     End If
                     RS.Close()
                 End If
