@@ -138,7 +138,7 @@ Public Class PreEval
                     End If
                     RS.Close()
                     If validate = "" Then
-                        RS.Open(JALBEZA.localsetting.QryCheckRW("Select Wshift.I From Wshift Inner Join Staff On Wshift.Wman=Staff.I Where WStatus=0 And Staff.I='" + frmitem("WMan") + "'"))
+                        RS.Open(JALBEZA.localsetting.QryCheckRW("Select Wshift.I From Wshift Inner Join Staff On Wshift.Wman=Staff.I Where WStatus=0 And Staff.I='" & Replace(CStr(frmitem("WMan")), "'", "''") & "'"))
                         If Not RS.EOF Then
                             validate = "Không được thêm ca cho cùng 1 trưởng ca! Cần đóng các ca trước!"
                         End If
@@ -228,7 +228,7 @@ Public Class PreEval
                 If Not BOSG.mdef.isUserRole("A") Then validate = "No Permissions to do status change!"
             Case "MD.USERPROFILE"
                 If CStr(frmitem("isDefault")) = "1" Then
-                    RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From MD.UserProfile Where U='" & frmitem("U") & "' And IsDefault='1'" & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                    RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From MD.UserProfile Where U='" & Replace(CStr(frmitem("U")), "'", "''") & "' And IsDefault='1'" & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                     If Not RS.EOF Then validate = ("Default Profile can be set with only one profile item")
                     RS.Close()
                 End If
@@ -237,7 +237,7 @@ Public Class PreEval
                 If Not String.IsNullOrEmpty(TaxCode) AndAlso Not (utils1.CheckTaxcode(TaxCode)) Then
                     validate = "TAXCODE_NOT_VALID^Mã số thuế sai hoặc không đúng định dạng! Định dạng đúng bao gồm 10 hoặc 14 ký tự hoặc để trống;"
                 End If
-                RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " + dbtab + " Where ShortN='" & frmitem("ShortN") & "'" & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " + dbtab + " Where ShortN='" & Replace(CStr(frmitem("ShortN")), "'", "''") & "'" & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                 If Not RS.EOF Then
                     validate = "Tên tắt " & frmitem("ShortN") & " đã tồn tại."
                 End If
@@ -303,7 +303,7 @@ Public Class PreEval
                 If dateT < dateF Then
                     validate = "Đến ngày < Từ ngày"
                 Else
-                    RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " + dbtab + " Where CUST=" & BOSG.mdef.ExtractQueryParam(frmitem("backqrystr"), "FKVal0") & " And POS=" & POS & " And Role=" & CRole & " And RiskCategory=" & FKVal & " And (" & dateF & ">=dateFrom And " & dateF & "<=dateTo" & " Or " & dateT & ">=dateFrom And " & dateT & "<=dateTo" & " Or dateFrom>=" & dateF & " And dateFrom<=" & dateT & ")" & IIf(isCopy, " And I<>" & oldEditID, "")))
+                    RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " + dbtab + " Where CUST='" & Replace(CStr(BOSG.mdef.ExtractQueryParam(frmitem("backqrystr"), "FKVal0")), "'", "''") & "' And POS='" & Replace(CStr(POS), "'", "''") & "' And Role='" & Replace(CStr(CRole), "'", "''") & "' And RiskCategory='" & Replace(CStr(FKVal), "'", "''") & "' And (" & dateF & ">=dateFrom And " & dateF & "<=dateTo" & " Or " & dateT & ">=dateFrom And " & dateT & "<=dateTo" & " Or dateFrom>=" & dateF & " And dateFrom<=" & dateT & ")" & IIf(isCopy, " And I<>" & oldEditID, "")))
                     If Not RS.EOF Then
                         validate = "Ngày tháng chồng nhau!"
                     End If
@@ -677,7 +677,7 @@ Public Class PreEval
                 RS.Close()
             Case "HQ.USR2CC"
                 If frmitem("USR") <> "" And frmitem("CCSELL") <> "" Then
-                    RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT USR,CCSELL FROM HQ.USR2CC Where USR=" + frmitem("USR") + " AND CCSELL !=" + frmitem("CCSELL") + " " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                    RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT USR,CCSELL FROM HQ.USR2CC Where USR='" & Replace(CStr(frmitem("USR")), "'", "''") & "' AND CCSELL !='" & Replace(CStr(frmitem("CCSELL")), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                     If Not RS.EOF Then
                         validate = "1 User chỉ tương ứng với 1 đơn vị bán hàng. Vui lòng nhập lại!"
                     End If
@@ -848,6 +848,7 @@ Public Class PreEval
                         RS.Close()
                         For Each DBName In DBNames
                             Try
+                                CountExec = False
                                 RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " & DBName & ".AlertRules2CC Where FKey=" & oldEditID))
                                 CountExec = True
                             Catch
@@ -986,6 +987,7 @@ Public Class PreEval
                     RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From T" & HttpContext.Current.Session("DBYEAR") & " Where WShift=" & RecID(i)))
                     If Not RS.EOF Then
                         validateDelete = "Không cho phép xóa ca đã phát sinh giao dịch"
+                        RS.Close()
                         Exit For
                     End If
                     RS.Close()
@@ -995,6 +997,7 @@ Public Class PreEval
                     RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From T" & HttpContext.Current.Session("DBYEAR") & " Where WaterID=" & RecID(i) & " And " & JALBEZA.databasesys.SQLLeft("WaterClass", 3) & " In ('511', '156', '152')"))
                     If Not RS.EOF Then
                         validateDelete = "Không cho phép xóa hàng hóa đã phát sinh giao dịch (RecID=" & RecID(i) & ")"
+                        RS.Close()
                         Exit For
                     End If
                     RS.Close()
@@ -1004,6 +1007,7 @@ Public Class PreEval
                     RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From T" & HttpContext.Current.Session("DBYEAR") & " Where SrcID=" & RecID(i) & " And " & JALBEZA.databasesys.SQLLeft("SrcClass", 3) & " In ('131', '331')"))
                     If Not RS.EOF Then
                         validateDelete = "Không cho phép xóa đối tượng đã phát sinh giao dịch"
+                        RS.Close()
                         Exit For
                     End If
                     RS.Close()
@@ -1014,6 +1018,7 @@ Public Class PreEval
                         RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT T1.I FROM MD.Users T1 INNER JOIN HQ.POS T2 ON T1.POS=T2.I WHERE T2.POS = " + RecID(i)))
                         If Not RS.EOF Then
                             validateDelete = "Không cho phép xóa khách hàng đã được gán user."
+                            RS.Close()
                             Exit For
                         End If
                         RS.Close()
@@ -1025,6 +1030,7 @@ Public Class PreEval
                     RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT T1.I FROM HQ.RECEIVER T1 INNER JOIN POS2RECEIVER T2 ON T1.I=T2.RECEIVER WHERE T1.I = " + RecID(i)))
                     If Not RS.EOF Then
                         validateDelete = "Không cho phép xóa Người nhận hàng đã được gán khách hàng."
+                        RS.Close()
                         Exit For
                     End If
                     RS.Close()
@@ -1034,6 +1040,7 @@ Public Class PreEval
                     RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT T1.I FROM HQ.UTRANS T1 INNER JOIN POS2UTRANS T2 ON T1.I=T2.UTRANS WHERE T1.I = " + RecID(i)))
                     If Not RS.EOF Then
                         validateDelete = "Không cho phép xóa Phương tiện vận tải đã được gán khách hàng."
+                        RS.Close()
                         Exit For
                     End If
                     RS.Close()
@@ -1043,6 +1050,7 @@ Public Class PreEval
                     RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT T1.I FROM HQ.USR2CC T1 INNER JOIN HQ.CUS2CC T2 ON T1.CCSELL=T2.CCSELL WHERE T1.I = " + RecID(i)))
                     If Not RS.EOF Then
                         validateDelete = "Không cho phép xóa/sửa bản này do đã MAP khách với đơn vị bán hàng."
+                        RS.Close()
                         Exit For
                     End If
                     RS.Close()
@@ -1068,7 +1076,7 @@ Public Class PreEval
                 Dim POSEND As Long
                 Dim WSDATE As Long
                 If RecIDs = "" Then Exit Function
-                RS.Open(JALBEZA.localsetting.QryCheckRW("Select WDATE From WShift Where I In (Select FK From WShiftStaff Where I=" & RecIDs & ") And POS=" & HttpContext.Current.Session("U_POS")))
+                RS.Open(JALBEZA.localsetting.QryCheckRW("Select WDATE From WShift Where I In (Select FK From WShiftStaff Where I In (" & RecIDs & ")) And POS=" & HttpContext.Current.Session("U_POS")))
                 If Not RS.EOF Then
                     WSDATE = RS.Fields(0).Value
                 End If
@@ -1102,6 +1110,7 @@ Public Class PreEval
                     For Each DBName In DBNames
                         For i = 0 To UBound(RecID, 1)
                             Try
+                                CountExec = False
                                 RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " & DBName & ".AlertRules2CC Where FKey=" & RecID(i)))
                                 CountExec = True
                             Catch
