@@ -161,7 +161,7 @@ Partial Public Module EvalTR
                     If WaterItemsKM <> "" Then
                         StrQtyParent = Split(WaterItemsKM, ",")
                         For colIdx = 0 To StrQtyParent.Length - 1
-                            If InStr(WaterItems, StrQtyParent(colIdx)) <= 0 Then
+                            If StrQtyParent(colIdx) <> "" And InStr("," & WaterItems, "," & StrQtyParent(colIdx) & ",") <= 0 Then
                                 WaterEval = "Error^Hàng hóa KM không có trong hàng hóa xuất tương ứng;"
                                 Exit For
                             End If
@@ -192,7 +192,7 @@ Partial Public Module EvalTR
                         accWater = StrQtyParent(0)
                         If StrQtyParent.Length > 1 Then
                             For colIdx = 1 To StrQtyParent.Length - 1
-                                If InStr(accWater, StrQtyParent(colIdx)) < 1 Then
+                                If StrQtyParent(colIdx) <> "" And InStr("," & accWater & ",", "," & StrQtyParent(colIdx) & ",") < 1 Then
                                     accWater = accWater & "," & StrQtyParent(colIdx)
                                 End If
                             Next
@@ -415,7 +415,7 @@ Partial Public Module EvalTR
                 With RS
                     .Open(QryCheckRW("Select v_Pa.C from v_Pa Inner Join v_Pgrp On v_Pa.GRP1=v_Pgrp.I where v_Pa.I=" & waterID & " and v_Pgrp.PARENT=11"))
                     If Not RS.EOF Then
-                        If Qty < 0.01 And CalledBy = 0.01 Then
+                        If Qty < 0.01 And CalledBy = 1 Then
                             WaterEval = "490|491^" & elmName & " at line number: " & lineNumber & " (Lượng hàng xuất không được nhỏ hơn: 0.01);"
                         End If
                     End If
