@@ -60,7 +60,7 @@ Partial Public Module EvalTR
                         For i = 1 To CInt(frmitem("waterMaxLines" & mSheetIndex))
                             tmpS = mdef.ExtractCodePart(frmcell(mSheetIndex, 0, i))
                             If tmpS <> "" Then
-                                followupSQL &= "Update SeriNumber Set Seri='" & tmpS & "', num=" & frmcellNum(mSheetIndex, 2, i) & " Where POS=" & HttpContext.Current.Session("U_POS") & " And '" & tmpS & "' In (Select C From InvMaster Where SEType=1)" & "Œ¿"
+                                followupSQL &= "Update SeriNumber Set Seri='" & Replace(tmpS, "'", "''") & "', num=" & frmcellNum(mSheetIndex, 2, i) & " Where POS=" & HttpContext.Current.Session("U_POS") & " And '" & Replace(tmpS, "'", "''") & "' In (Select C From InvMaster Where SEType=1)" & "Œ¿"
                                 Exit For
                             End If
                         Next
@@ -107,7 +107,7 @@ Partial Public Module EvalTR
                 Next
 
                 For mline = 1 To mCount
-                    RS.Open(localsetting.QryCheckRW("Select TR.I,WShift From " & trtab & " TR Inner Join v_Pa On waterID=v_Pa.I Where TR.N='" & frmitem("src" & frmitem("elmCode1")) & "' And v_Pa.C='" & x2S(mline) & "' And i6=" & y2D(mline)))
+                    RS.Open(localsetting.QryCheckRW("Select TR.I,WShift From " & trtab & " TR Inner Join v_Pa On waterID=v_Pa.I Where TR.N='" & Replace(frmitem("src" & frmitem("elmCode1")), "'", "''") & "' And v_Pa.C='" & Replace(x2S(mline), "'", "''") & "' And i6=" & y2D(mline)))
                     If RS.EOF Then
                         mErrorS = "@;Mã hàng hóa " & x2S(mline) & " không khớp với chứng từ chốt tạm!"
                         RS.Close() 'Ok
@@ -121,7 +121,7 @@ Partial Public Module EvalTR
                 If mErrorS = "" Then
                     RS.Open("Select I From BOS.TT Where C='412'")
                     followupSQL = "Update " & trtab & " Set B=-I,SrcID=i8,src=i8,T='412',TT=" & RS.Fields(0).Value & ",E=412,Wshift=" & ar_wshift & " Where B=[=BATCH]" & "Œ¿"
-                    followupSQL &= "Delete From " & trtab & " Where N='" & frmitem("src" & frmitem("elmCode1")) & "' And DstID=" & HttpContext.Current.Session("U_POS") & "Œ¿"
+                    followupSQL &= "Delete From " & trtab & " Where N='" & Replace(frmitem("src" & frmitem("elmCode1")), "'", "''") & "' And DstID=" & HttpContext.Current.Session("U_POS") & "Œ¿"
                     RS.Close()
                 End If
             Case "G101", "Z002"
@@ -144,7 +144,7 @@ Partial Public Module EvalTR
                     If frmcell(mSheetIndex, 0, mline) <> "" Then
                         RS.Open("Select CAcct, v_Customer.C From " & IIf(UCase(trTypeCode) = "Y011", "MD.", "") & "CustContract " & _
                                 "Inner Join v_Customer On Cust=v_Customer.I " & _
-                                "Inner Join MD.CreditArea On Role=CreditArea.I Where CustContract.I='" & frmcell(mSheetIndex, 11, mline) & "'")
+                                "Inner Join MD.CreditArea On Role=CreditArea.I Where CustContract.I='" & Replace(frmcell(mSheetIndex, 11, mline), "'", "''") & "'")
 
                         If Not RS.EOF Then
                             If mdef.ExtractCodePart(frmitem("waterClass" & mSheetIndex & "_" & mline)) <> mdef.StrNull(RS.Fields(0).Value) Then
@@ -171,7 +171,7 @@ Partial Public Module EvalTR
                     x2S = Split(frmitem("linkrefs"), ";")
                     For k = 0 To UBound(x2S)
                         y2S = Split(x2S(k), ":")
-                        followupSQL &= "Insert Into IVXLinks(TRXI,IVB,Amt,AmtVat) Values(" & y2S(0) & ",[=BATCH]," & y2S(1) & "," & y2S(2) & ")" & "Œ¿"
+                        followupSQL &= "Insert Into IVXLinks(TRXI,IVB,Amt,AmtVat) Values(" & CLng(y2S(0)) & ",[=BATCH]," & Double.Parse(y2S(1), System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & Double.Parse(y2S(2), System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture) & ")" & "Œ¿"
                     Next
                 Else
                     If IsEdit Then
@@ -270,7 +270,7 @@ Partial Public Module EvalTR
         ' For KM01, or KM02 (debit like having limit)
         If UCase(trTypeCode) = "KM01" Or UCase(trTypeCode) = "KM02" Then
             mStr1 = HttpContext.Current.Session("U_POS")
-            tmpS = mdef.ExtractCodePart(frmitem("src" & frmitem("elmCode1")))
+            tmpS = Replace(mdef.ExtractCodePart(frmitem("src" & frmitem("elmCode1"))), "'", "''")
             mList = "Select CLimit,CLimitGrace,CPeriodGrace,Stopper From Cust2POS " & _
                     "Inner Join v_Customer On Cust2POS.Cust=v_Customer.I Where DateFrom<=" & TrDate & _
                     " And DateTo+86399>=" & TrDate & " And Cust2POS.Role=2 And Cust2POS.POS=" & mStr1 & " And v_Customer.C='" & tmpS & "' ORDER BY RISKCATEGORY DESC"
@@ -332,7 +332,7 @@ Partial Public Module EvalTR
                         If String.IsNullOrEmpty(sqls(i)) Then Continue For
 
                         subsqls = Split(sqls(i), "^")
-                        ZaltalioTxnId = subsqls(0)
+                        ZaltalioTxnId = CStr(CDec(subsqls(0)))
                         paymode = subsqls(1)
                         itemNo = subsqls(2)
                         orgWaterId = mdef.ExtractCodePart(subsqls(3))
@@ -401,7 +401,7 @@ Partial Public Module EvalTR
                                             Dim vatPctAmt As String = mdef.RemNumSepr(frmcell(mSheetIndex, 3, mline))
                                             Dim etaxAmt As String = mdef.RemNumSepr(frmcell(mSheetIndex, 4, mline))
                                             Dim proAmt As String = mdef.RemNumSepr(frmcell(mSheetIndex, 7, mline))
-                                            If CDbl(vatPctAmt) < 1 Then
+                                            If CDbl(vatPctAmt) < 1 AndAlso CDbl(vatPctAmt) <> -1 Then
                                                 vatPctAmt = 100 * CDbl(vatPctAmt)
                                             End If
                                             If CDbl(vatPctAmt) = -1 Then
@@ -452,7 +452,7 @@ Partial Public Module EvalTR
                             If InStr(sql, "[~@]") > 0 Then
 
                                 RS.Open("Insert Into SaleLog_Seq values(GetDate())") 'Tao tran AutoIncrement khong bi rollback
-                                RS.Open("Select SCOPE_IDENTITY()")
+                                RS.Open("Select @@IDENTITY")
                                 logSeq = RS.Fields(0).Value
                                 RS.Close() 'Ok
                                 sql = Replace(sql, "[~@]", logSeq & ", ", 1, 1)
@@ -488,7 +488,7 @@ Partial Public Module EvalTR
                         Dim elmI_InvLevel As String = ""
                         Dim elmI_ElmName As String = ""
 
-                        RS.Open("Select T2E.InvLevel, Coalesce(T2E.N, TTE.N) As ElmName From BOS.TT Inner Join BOS.T2E On TT.I=T2E.T Inner Join BOS.TTE On TTE.I=T2E.E WHere TT.C='" & UCase(trTypeCode) & "' And TTE.C='" & mSheetIndex & "'")
+                        RS.Open("Select T2E.InvLevel, Coalesce(T2E.N, TTE.N) As ElmName From BOS.TT Inner Join BOS.T2E On TT.I=T2E.T Inner Join BOS.TTE On TTE.I=T2E.E WHere TT.C='" & UCase(trTypeCode) & "' And TTE.C='" & Replace(mSheetIndex, "'", "''") & "'")
                         If Not RS.EOF Then
                             elmI_InvLevel = mdef.StrNull(RS.Fields("InvLevel").Value)
                             elmI_ElmName = mdef.StrNull(RS.Fields("ElmName").Value)
@@ -500,7 +500,7 @@ Partial Public Module EvalTR
                         For mline = 1 To CInt(frmitem("waterMaxLines" & mSheetIndex) - 1)
                             If frmcell(mSheetIndex, 0, mline) <> "" Then
                                 Dim lineItem = mdef.ExtractCodePart(frmcell(mSheetIndex, 0, mline))
-                                RS.Open("Select C From v_Pa Where C='" & lineItem & "' And Dispenser = 1")
+                                RS.Open("Select C From v_Pa Where C='" & Replace(lineItem, "'", "''") & "' And Dispenser = 1")
                                 If Not RS.EOF Then
                                     moHasDispenser = True
                                 End If
