@@ -81,7 +81,7 @@ Partial Public Module EvalTR
                         If RS.EOF Then
                             DeleteEval = "SALELOG_NOT_EXIST^Không tìm thấy log trong bảng chung (SaleLog);"
                         Else
-                            followupSQL = String.Format("Delete From SaleLog Where ZaltalioRefId = {0} And CC = '{1}' And Pos = {2}Œ¿", batch, System.Web.HttpContext.Current.Session("U_Company"), System.Web.HttpContext.Current.Session("U_POS"))
+                            followupSQL &= String.Format("Delete From SaleLog Where ZaltalioRefId = {0} And CC = '{1}' And Pos = {2}Œ¿", batch, System.Web.HttpContext.Current.Session("U_Company"), System.Web.HttpContext.Current.Session("U_POS"))
                         End If
                         If RS.State <> 0 Then
                             RS.Close()
@@ -147,18 +147,32 @@ Partial Public Module EvalTR
         request.Timeout = TimeOut_ms
 
         p_stream = request.GetRequestStream()
-        p_stream.Write(buffer, 0, buffer.Length)
-        p_stream.Close()
+        Try
+            p_stream.Write(buffer, 0, buffer.Length)
+        Finally
+            p_stream.Close()
+        End Try
 
-        response = request.GetResponse()
+        Try
+            response = request.GetResponse()
+        Catch ex As System.Net.WebException
+            If ex.Response IsNot Nothing Then ex.Response.Close()
+            Throw
+        End Try
 
-        r_stream = response.GetResponseStream()
-        t_reader = New System.IO.StreamReader(r_stream)
-        retstr = t_reader.ReadToEnd()
-        t_reader.Close()
+        Try
+            r_stream = response.GetResponseStream()
+            t_reader = New System.IO.StreamReader(r_stream)
+            Try
+                retstr = t_reader.ReadToEnd()
+            Finally
+                t_reader.Close()
+            End Try
 
-        r_stream.Close()
-        response.Close()
+            r_stream.Close()
+        Finally
+            response.Close()
+        End Try
 
         request = Nothing
         response = Nothing
@@ -318,11 +332,15 @@ Partial Public Module EvalTR
         Params = "&OPNAME=T&OPTYPE=" & OpType
         TC = RS.Fields("T").Value
         [CDate] = RS.Fields("D").Value
-        Params = Params & "&TranB=" & Batch & "&TranD=" & [CDate] & "&TCode=" & TC & _
-            "&TranTT=" & RS.Fields("TT").Value & "&TranN=" & RS.Fields("N").Value & "&SysV=" & RS.Fields("SysV").Value & "&SysD=" & RS.Fields("SysD").Value & _
+        Params = Params & "&TranB=" & Batch & "&TranD=" & HttpUtility.UrlEncode([CDate]) & "&TCode=" & HttpUtility.UrlEncode(TC) & _
+            "&TranTT=" & HttpUtility.UrlEncode("" & RS.Fields("TT").Value) & "&TranN=" & HttpUtility.UrlEncode("" & RS.Fields("N").Value) & "&SysV=" & HttpUtility.UrlEncode("" & RS.Fields("SysV").Value) & "&SysD=" & HttpUtility.UrlEncode("" & RS.Fields("SysD").Value) & _
             "&TranLines="
         Do Until RS.EOF
             j2 = j2 + 1
+            If j2 > UBound(Cust) Then
+                ReDim Preserve Cust(j2 * 2)
+                ReDim Preserve CArea(j2 * 2)
+            End If
             Cust(j2) = RS.Fields("Cust").Value
             CArea(j2) = mdef.CDblNull(RS.Fields("CArea").Value)
 
