@@ -91,7 +91,7 @@ Partial Public Module EvalTR
 
             If Not isErr Then
                 strURL = readSysParamOrCached(RS, "PORTAL_URL_CHECKQUOTA", useCache)
-                log &= "<br><textarea>" & strURL & " - " & token & " : " & jObjReq.ToString() & "</textarea>"
+                log &= "<br><textarea>" & strURL & " - *** : " & jObjReq.ToString() & "</textarea>"
                 res = WebServiceUtility.WebServiceRequest(WebServiceUtility.WebRequestMethods.Post, strURL, jObjReq.ToString(), WebServiceUtility.AuthenticationSchemes.Bearer, token, "application/json", timeout, Nothing)
                 log &= "<br><textarea>" & res & "</textarea>"
                 oRes = JObject.Parse(res)
@@ -223,9 +223,10 @@ Partial Public Module EvalTR
                                              , CDec(CDblNull(RemNumSepr(frmcell(frm, 16, i).Trim))) _
                                              , hashQuota(ExtractCodePart(frmcell(frm, 0, i).Trim))))
                 Catch ex As Exception
-                    ' The first row that fails to convert ends the loop. Rows read before it are
-                    ' still sent.
-                    Exit For
+                    ' A row that was not posted ends the loop. Any other row that fails to convert
+                    ' stops the send, and the error is reported through isErr and msg.
+                    If frmcell(frm, 0, i) Is Nothing Then Exit For
+                    Throw
                 End Try
             Next
 
