@@ -445,10 +445,15 @@ Public Class clsCustCredit
 
                                     If CustLim2POS_G_Cnt > 0 Then
                                         RS.Open("Select v_Pa.Grp1, PGrp1.N From v_Pa Inner Join MD.PGrp1 On v_Pa.Grp1=PGrp1.I Where v_Pa.C='" & SqlStr(Products(iP)) & "'")
-                                        CreditAdd_I = RS.Fields(0).Value
-                                        CreditAdd_G = RS.Fields(1).Value
+                                        If Not RS.EOF Then
+                                            CreditAdd_I = RS.Fields(0).Value
+                                            CreditAdd_G = RS.Fields(1).Value
+                                        Else
+                                            CreditAdd_I = ""
+                                            CreditAdd_G = ""
+                                        End If
                                         RS.Close()
-                                        GrpData_GrpAdd(DL_CIx, DL_Grp, DL_GrpN, DL_Qty, CreditAdd_I, CreditAdd_G, Qtys(iP))
+                                        If CreditAdd_I <> "" Then GrpData_GrpAdd(DL_CIx, DL_Grp, DL_GrpN, DL_Qty, CreditAdd_I, CreditAdd_G, Qtys(iP))
                                     End If
 
                                     If Not isGrp Then
