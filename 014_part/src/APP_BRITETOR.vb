@@ -102,7 +102,7 @@ Public Module APP_BRITETOR
             Return ex.Message
         End Try
 
-        Return ""
+        Return errMsg
     End Function
 
     ''' <summary>
@@ -254,7 +254,7 @@ Public Module APP_BRITETOR
         Dim BRITETOR_APP_TIMEOUT As Integer = CInt(readsysparam(RS, "BRITETOR_APP_TIMEOUT"))
 
         ' Load access token
-        Dim data As String = String.Format("client_id={0}&username={1}&password={2}&grant_type={3}", BRITETOR_APP_CLIENT_ID, BRITETOR_APP_USR, BRITETOR_APP_PWD, BRITETOR_APP_GRANT_TYPE)
+        Dim data As String = String.Format("client_id={0}&username={1}&password={2}&grant_type={3}", Net.WebUtility.UrlEncode(BRITETOR_APP_CLIENT_ID), Net.WebUtility.UrlEncode(BRITETOR_APP_USR), Net.WebUtility.UrlEncode(BRITETOR_APP_PWD), Net.WebUtility.UrlEncode(BRITETOR_APP_GRANT_TYPE))
         ' ServicePointManager is process-wide, so this forces TLS 1.2 for every later request in
         ' the process, not only this one.
         Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
