@@ -409,10 +409,12 @@ Public Module PLXID
     ''' <returns></returns>
     Public Function InitPaymentAndUpdatePayState(ByRef RS As Recordset, ByVal britetorPayment As BritetorPayment, ByRef sbLog As Text.StringBuilder, Optional ByVal paymentType As String = "") As Boolean
         Dim ConnAgas As ADODB.Connection = Nothing
+        Dim paid As Boolean = False
         Try
             OpenDBAgasFromZaltalio(RS, ConnAgas)
 
             If InitPayment(RS, britetorPayment, sbLog, paymentType) Then
+                paid = True
                 ' The pay state is "00" with the given payment type on success, and "-1" with an
                 ' empty type on failure. No state is written if opening the AGAS connection
                 ' throws.
@@ -423,6 +425,12 @@ Public Module PLXID
                 PayLogRepository.UpdatePayState(ConnAgas, "-1", britetorPayment.TxnId, "")
             End If
         Catch ex As Exception
+            sbLog.AppendLine($"{"InitPaymentAndUpdatePayState"} - Error: {ex.Message}")
+            If paid Then Return True
+        Finally
+            If ConnAgas IsNot Nothing AndAlso ConnAgas.State = ADODB.ObjectStateEnum.adStateOpen Then
+                mdef.CloseDB(ConnAgas)
+            End If
         End Try
         Return False
     End Function
