@@ -311,6 +311,9 @@ Public Module APP_BRITETOR
             End If
             rs.Close()
         Catch ex As Exception
+            If rs IsNot Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then
+                rs.Close()
+            End If
             ' Never throws: on error the result is the query text in debug mode, otherwise an
             ' error markup string, so callers cannot tell a failure from a value by emptiness.
             If System.Web.HttpContext.Current.Session("debugmode") = "1" Then
