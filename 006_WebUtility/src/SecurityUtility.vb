@@ -7,8 +7,7 @@ Public Module SecurityUtility
 	''' <summary>
 	''' Hashes the values of all other properties in their current order, each followed by the
 	''' separator, then the key. For {"a":"x","b":1} with key "k" the input is "x|1|k"; with no key
-	''' it is "x|1". Strings are taken raw, other values as compact JSON. With no key, the object
-	''' needs at least one other property, or the Substring call throws.
+	''' it is "x|1". Strings are taken raw, other values as compact JSON.
 	''' </summary>
 	Public Sub GenerateChecksum(ByRef obj As JObject, ByRef propName As String, ByRef secretKey As String, Optional ByVal separator As String = "|", Optional ByVal lowerCase As Boolean = True)
 		Dim strchk = ""
@@ -17,7 +16,7 @@ Public Module SecurityUtility
 			strchk += If(v.Type = JTokenType.String, v.ToString, v.ToString(Formatting.None)) & separator
 		Next
 		If String.IsNullOrEmpty(secretKey) Then
-			strchk = strchk.Substring(0, strchk.Length - separator.Length)
+			strchk = strchk.Substring(0, Math.Max(0, strchk.Length - separator.Length))
 		Else
 			strchk += secretKey
 		End If
@@ -35,7 +34,7 @@ Public Module SecurityUtility
 		GenerateChecksum(obj, propName, secretKey, separator)
 		Dim chk = CStr(obj.Property(propName).Value)
 		obj.Property(propName).Value = storedChecksum
-		Return FixedTimeEquals(chk.ToLower, storedChecksum.ToLower)
+		Return storedChecksum IsNot Nothing AndAlso FixedTimeEquals(chk.ToLower, storedChecksum.ToLower)
 	End Function
 
 	Private Function FixedTimeEquals(a As String, b As String) As Boolean
