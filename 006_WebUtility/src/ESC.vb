@@ -135,8 +135,8 @@ Public Module ESC
         D = RS.Fields("D").Value
         T = RS.Fields("T").Value
         MID = "&OPNAME=T&OPTYPE=" & OpType
-        MID = MID & "&TranB=" & Batch & "&TranD=" & D & "&TCode=" & T & "&TranTT=" & RS.Fields("TT").Value _
-                 & "&TranN=" & RS.Fields("N").Value & "&SysV=" & RS.Fields("SysV").Value & "&SysD=" & RS.Fields("SysD").Value & "&TranLines="
+        MID = MID & "&TranB=" & Batch & "&TranD=" & System.Web.HttpUtility.UrlEncode(D) & "&TCode=" & System.Web.HttpUtility.UrlEncode(T) & "&TranTT=" & System.Web.HttpUtility.UrlEncode("" & RS.Fields("TT").Value) _
+                 & "&TranN=" & System.Web.HttpUtility.UrlEncode("" & RS.Fields("N").Value) & "&SysV=" & System.Web.HttpUtility.UrlEncode("" & RS.Fields("SysV").Value) & "&SysD=" & System.Web.HttpUtility.UrlEncode("" & RS.Fields("SysD").Value) & "&TranLines="
 
         While Not RS.EOF
             ' This is overwritten on every row, so the contract id sent for code 411 is column i5
