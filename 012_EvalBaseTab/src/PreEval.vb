@@ -683,7 +683,7 @@ Public Class PreEval
                     End If
                     RS.Close()
                     If frmitem("CCRELEASE") <> "" Then
-                        RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT USR,CCSELL,CCRELEASE FROM HQ.USR2CC Where USR=" + frmitem("USR") + " AND CCSELL =" + frmitem("CCSELL") + " AND CCRELEASE =" + frmitem("CCRELEASE") + " " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                        RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT USR,CCSELL,CCRELEASE FROM HQ.USR2CC Where USR='" & Replace(CStr(frmitem("USR")), "'", "''") & "' AND CCSELL ='" & Replace(CStr(frmitem("CCSELL")), "'", "''") & "' AND CCRELEASE ='" & Replace(CStr(frmitem("CCRELEASE")), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                         If Not RS.EOF Then
                             validate = "User, đơn vị bán hàng, đơn vị xuất hàng trùng với bản ghi đã có. Vui lòng nhập lại!"
                         End If
@@ -699,7 +699,7 @@ Public Class PreEval
                 End If
             Case "HQ.CUS2CC"
                 If frmitem("CCSELL") <> "" And frmitem("CUSID") <> "" Then
-                    RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT CCSELL,CUSID FROM HQ.CUS2CC Where CCSELL =" + frmitem("CCSELL") + " AND CUSID =" + frmitem("CUSID") + " " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                    RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT CCSELL,CUSID FROM HQ.CUS2CC Where CCSELL ='" & Replace(CStr(frmitem("CCSELL")), "'", "''") & "' AND CUSID ='" & Replace(CStr(frmitem("CUSID")), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                     If Not RS.EOF Then
                         validate = "Đơn vị bán hàng, khách hàng trùng với bản ghi đã có. Vui lòng nhập lại!"
                     End If
