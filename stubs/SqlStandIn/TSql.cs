@@ -1,6 +1,6 @@
 // Stand-in for SQL Server: turns the T-SQL that the product's statements use into SQLite SQL.
 // Only what the jobs' statements need: N'..' literals, TOP n, OUTPUT inserted.X of a sequence table (RETURNING rowid), '+' joining strings, ISNULL,
-// SCOPE_IDENTITY(), a UNION's ORDER BY of result columns, Left( and Right( (join words in SQLite; cast to TEXT so that, as SQL Server
+// SCOPE_IDENTITY() and @@IDENTITY, a UNION's ORDER BY of result columns, Left( and Right( (join words in SQLite; cast to TEXT so that, as SQL Server
 // converts the text, a comparison with a number such as Left(Acct,5)=131 matches), the prefixes dbo. and CHXD. (the station login's
 // default schema, so its tables are the database's own), WITH (NOLOCK), SET NOCOUNT ON (dropped), INFORMATION_SCHEMA.TABLES (the
 // database's tables, in schema CHXD) and IF NOT EXISTS (…) BEGIN INSERT … VALUES (…) END (an INSERT … SELECT … WHERE NOT EXISTS); GetDate, Len, Left, Right and Charindex are
@@ -62,6 +62,7 @@ namespace SqlStandIn
                     continue;
                 }
                 if (t.Kind == Kind.Word && t.Is("SCOPE_IDENTITY")) t.Text = "last_insert_rowid";
+                if (t.Kind == Kind.Word && t.Is("@@IDENTITY")) t.Text = "last_insert_rowid()";
                 if (t.Kind == Kind.Word && t.Is("ISNULL")) t.Text = "IFNULL";
                 if (t.Kind == Kind.Word && (t.Is("Left") || t.Is("Right")) && i + 1 < tokens.Count && tokens[i + 1].Text == "(")
                 {

@@ -103,7 +103,7 @@ namespace JALBEZA
             if (Strings.InStr(stmt, "[~@]") > 0)
             {
                 OpenRecordset(RS, "Insert into " + seqName + " values(GetDate())");
-                OpenRecordset(RS, "Select SCOPE_IDENTITY()");
+                OpenRecordset(RS, "Select @@IDENTITY");
                 IDRet = Conversions.ToLong(RS.Fields[0].Value);
                 RS.Close();
                 stmt = Strings.Replace(stmt, "[~@]", Conversions.ToString(IDRet) + ", ", 1, 1);
@@ -178,7 +178,7 @@ namespace JALBEZA
                 if (batchInOut == 0L)
                 {
                     OpenRecordset(RS, "Insert into T_Batch values(GetDate())");
-                    OpenRecordset(RS, "Select SCOPE_IDENTITY()");
+                    OpenRecordset(RS, "Select @@IDENTITY");
                     batchInOut = Conversions.ToLong(RS.Fields[0].Value);
                     RS.Close();
                 }
