@@ -249,18 +249,14 @@ Public Module ESC
             request.ContentType = "application/x-www-form-urlencoded"
             request.ContentLength = byteArray.Length
             request.Timeout = TimeOut_ms
-            Dim dataStream As Stream = request.GetRequestStream()
-            dataStream.Write(byteArray, 0, byteArray.Length)
-            dataStream.Close()
-            Dim response As WebResponse = request.GetResponse()
-
-            dataStream = response.GetResponseStream()
-            Dim reader As New StreamReader(dataStream)
-            CallBOS = reader.ReadToEnd()
-
-            reader.Close()
-            dataStream.Close()
-            response.Close()
+            Using dataStream As Stream = request.GetRequestStream()
+                dataStream.Write(byteArray, 0, byteArray.Length)
+            End Using
+            Using response As WebResponse = request.GetResponse()
+                Using reader As New StreamReader(response.GetResponseStream())
+                    CallBOS = reader.ReadToEnd()
+                End Using
+            End Using
         Catch ex As Exception
             isError = True
             CallBOS = ex.ToString()
