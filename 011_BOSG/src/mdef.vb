@@ -704,19 +704,18 @@ Public Module mdef
         req.Timeout = TOut
 
         reqst = req.GetRequestStream()
-        reqst.Write(bytePostData, 0, bytePostData.Length)
-        reqst.Close()
+        Try
+            reqst.Write(bytePostData, 0, bytePostData.Length)
+        Finally
+            reqst.Close()
+        End Try
 
-        Dim res As System.Net.WebResponse = req.GetResponse()
-        reqst = res.GetResponseStream()
-        Dim sr As New System.IO.StreamReader(reqst)
-
-        Result = sr.ReadToEnd
-        sr.Close()
-        reqst.Close()
-        res.Close()
+        Using res As System.Net.WebResponse = req.GetResponse()
+            Using sr As New System.IO.StreamReader(res.GetResponseStream())
+                Result = sr.ReadToEnd
+            End Using
+        End Using
         req = Nothing
-        res = Nothing
         Return Result
     End Function
 
