@@ -28,6 +28,7 @@ Public Class AppBritetorTests
         Assert.Equal("F-OK", order.fuelOrderId)
         Assert.Equal(21, order.transType)
         Assert.Contains("""licensePlate"":""51A12345""", log.ToString())
+        Assert.Equal("Không tìm thấy đơn hàng nào phù hợp với yêu cầu.", APP_BRITETOR.GetOrderCredit(RS, "C1", "POS1", id, "1", "0900000001", "51A12345", "P91", order, log))
     End Sub
 
     <Fact>

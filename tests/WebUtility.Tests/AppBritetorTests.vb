@@ -17,6 +17,7 @@ Public Class AppBritetorTests
         Dim order As APP_BRITETOR.BritetorOrderFuel = Nothing
         Assert.Equal("", APP_BRITETOR.GetOrderCredit(RS, "C1", "POS1", "0" & id, "1", "0900000001", "51A12345", "P95", order, New StringBuilder))
         Assert.Equal("F-OK", order.fuelOrderId)
+        Assert.Equal("Không tìm thấy đơn hàng nào phù hợp với yêu cầu.", APP_BRITETOR.GetOrderCredit(RS, "C1", "POS1", id, "1", "0900000001", "51A12345", "P91", order, New StringBuilder))
     End Sub
 
     Private Shared Function Notify() As APP_BRITETOR.BritetorOrderFuelNotify
