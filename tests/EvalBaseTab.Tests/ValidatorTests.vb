@@ -45,6 +45,8 @@ Public Class ValidatorTests
         Assert.Equal("", New PreEval().validate(RS, "Customer", "", -1))
         HttpContext.Current.Request.Form("ShortN") = "bình minh"
         Assert.Equal("Tên tắt bình minh đã tồn tại.", New PreEval().validate(RS, "Customer", "", -1))
+        HttpContext.Current.Request.Form("ShortN") = "An's"
+        Assert.Equal("", New PreEval().validate(RS, "Customer", "", -1))
         HttpContext.Current.Request.Form("ShortN") = "An"
         HttpContext.Current.Request.Form("C") = "kh09"
         Assert.Equal("Mã khách kh09 đã được sử dụng tại danh mục toàn ngành!", New PreEval().validate(RS, "Customer", "", -1))
@@ -60,6 +62,11 @@ Public Class ValidatorTests
         Assert.Equal("Không cho phép xóa ca đã phát sinh giao dịch", New PreEval().validateDelete(RS, "WSHIFT", "2,3"))
         Assert.Equal("", New PreEval().validateDelete(New ADODB.Recordset With {.ActiveConnection = RS.ActiveConnection}, "WSHIFT", "2"))
         Assert.Equal("This is system built-in record. Cannot be deleted", New PreEval().validateDelete(RS, "POS", "1000,999"))
+        HttpContext.Current.Session("U_POS") = "1"
+        RS.Open("Insert into WShift (I, POS, WDate) values (3, 1, 1000)")
+        RS.Open("Insert into WShiftStaff (I, FK) values (1, 3)")
+        RS.Open("Insert into WShiftStaff (I, FK) values (2, 3)")
+        Assert.Equal("", New PreEval().validateDelete(RS, "WSHIFTSTAFF", "1,2"))
     End Sub
 
     <Fact>
