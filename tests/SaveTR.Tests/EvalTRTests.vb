@@ -151,6 +151,12 @@ Public Class EvalTRTests
         Assert.Equal("Update WShift Set WStatus=0 Where I='3'Œ¿", followup)
         Assert.Equal("605^491 (line number : 0);", EvalTR.DeleteEval(RS, "T2011", "491", "3", "6", followup))
         Assert.Equal("490^8;", EvalTR.DeleteEval(RS, "T2011", "491", "3", "8", followup))
+        ' A closing with pump sales on a stock-level element reopens the shift and drops its sale log.
+        Insert(RS, "Insert into BOS.TT (I, C) values (491, '491')", "Insert into BOS.TTE (I, C) values (1, '1')", "Insert into BOS.T2E (T, E, InvLevel) values (491, 1, 3)",
+            "Insert into T2011 (I, B, T, ET, E, WShift, waterID, U4) values (4, 10, '491', 1, '1', 3, 100, 1)", "Insert into SaleLog (ZaltalioRefId, CC, Pos) values ('10', 'CC1', 1)")
+        followup = ""
+        Assert.Equal("", EvalTR.DeleteEval(RS, "T2011", "491", "3", "10", followup))
+        Assert.Equal("Update WShift Set WStatus=0 Where I='3'Œ¿Delete From SaleLog Where ZaltalioRefId = 10 And CC = 'CC1' And Pos = 1Œ¿", followup)
     End Sub
 
     <Fact>
