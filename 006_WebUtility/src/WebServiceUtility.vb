@@ -57,13 +57,13 @@ Public Module WebServiceUtility
 					' Replies with a 4xx or 5xx status make GetResponse throw a WebException,
 					' which is handled below.
 					Using response As Net.WebResponse = request.GetResponse()
-					Dim responseStream As IO.Stream = response.GetResponseStream()
-					If responseStream IsNot Nothing Then
-						Dim streamReader As New IO.StreamReader(responseStream)
-						Result = streamReader.ReadToEnd()
-						streamReader.Close()
-						responseStream.Close()
-					End If
+						Dim responseStream As IO.Stream = response.GetResponseStream()
+						If responseStream IsNot Nothing Then
+							Dim streamReader As New IO.StreamReader(responseStream)
+							Result = streamReader.ReadToEnd()
+							streamReader.Close()
+							responseStream.Close()
+						End If
 					End Using
 				End If
 			Else

@@ -615,29 +615,29 @@ Public Module sock1
         Dim client As TcpClient, stream As NetworkStream = Nothing
         client = New TcpClient(server, port)
         Try
-        Dim [byte]() As Byte = encoding.GetBytes(message)
-        stream = client.GetStream
-        stream.Write([byte], 0, [byte].Length)
-        ' The upper bound 2048 gives a 2049-byte buffer for each read.
-        ReDim [byte](2048)
-        SendSocketMessage = String.Empty
-        Dim i As Int16, fOK As Boolean
-        fOK = False
-        i = 0
-        Do While Not fOK And i < 10
-            Dim n As Int32
-            n = stream.Read([byte], 0, [byte].Length)
-            ' The returned text includes the EOT. Each chunk is decoded separately, so a multibyte
-            ' character split across two reads is decoded in two pieces.
-            SendSocketMessage = SendSocketMessage & encoding.GetString([byte], 0, n)
-            If SendSocketMessage.IndexOf(EOT) > 0 Then
-                fOK = True
-            End If
-            i = i + 1
-        Loop
+            Dim [byte]() As Byte = encoding.GetBytes(message)
+            stream = client.GetStream
+            stream.Write([byte], 0, [byte].Length)
+            ' The upper bound 2048 gives a 2049-byte buffer for each read.
+            ReDim [byte](2048)
+            SendSocketMessage = String.Empty
+            Dim i As Int16, fOK As Boolean
+            fOK = False
+            i = 0
+            Do While Not fOK And i < 10
+                Dim n As Int32
+                n = stream.Read([byte], 0, [byte].Length)
+                ' The returned text includes the EOT. Each chunk is decoded separately, so a multibyte
+                ' character split across two reads is decoded in two pieces.
+                SendSocketMessage = SendSocketMessage & encoding.GetString([byte], 0, n)
+                If SendSocketMessage.IndexOf(EOT) > 0 Then
+                    fOK = True
+                End If
+                i = i + 1
+            Loop
         Finally
-        If stream IsNot Nothing Then stream.Close()
-        client.Close()
+            If stream IsNot Nothing Then stream.Close()
+            client.Close()
         End Try
     End Function
 

@@ -40,11 +40,11 @@ Public Module mdef
         tracker.IPAddress = Current.Request.ServerVariables("REMOTE_ADDR")
         tracker.HTTPS = Current.Request.ServerVariables("HTTPS")
         SyncLock mdefURLTrackers.SyncRoot
-        If mdefURLTrackers.ContainsKey(thisID) Then
-            mdefURLTrackers.Item(thisID) = tracker
-        Else
-            mdefURLTrackers.Add(thisID, tracker)
-        End If
+            If mdefURLTrackers.ContainsKey(thisID) Then
+                mdefURLTrackers.Item(thisID) = tracker
+            Else
+                mdefURLTrackers.Add(thisID, tracker)
+            End If
         End SyncLock
     End Sub
     Public Sub mdefURLLogClean()
@@ -53,22 +53,22 @@ Public Module mdef
         Dim dentry As DictionaryEntry
         Dim chk As mdefURLLog
         SyncLock mdefURLTrackers.SyncRoot
-        Dim mdefURLTracker As IDictionaryEnumerator = mdefURLTrackers.GetEnumerator
-        While mdefURLTracker.MoveNext
-            dentry = mdefURLTracker.Current
-            chk = dentry.Value
-            If JALBEZA.localsetting.SQLgetDate - chk.AccessTime > 864000 Then
-                rmlist(kk) = dentry.Key
-                kk += 1
-                If kk > 10000 Then Exit While
-            End If
-        End While
-        For ii = 0 To kk - 1
-            Try
-                mdefURLTrackers.Remove(rmlist(ii))
-            Catch
-            End Try
-        Next
+            Dim mdefURLTracker As IDictionaryEnumerator = mdefURLTrackers.GetEnumerator
+            While mdefURLTracker.MoveNext
+                dentry = mdefURLTracker.Current
+                chk = dentry.Value
+                If JALBEZA.localsetting.SQLgetDate - chk.AccessTime > 864000 Then
+                    rmlist(kk) = dentry.Key
+                    kk += 1
+                    If kk > 10000 Then Exit While
+                End If
+            End While
+            For ii = 0 To kk - 1
+                Try
+                    mdefURLTrackers.Remove(rmlist(ii))
+                Catch
+                End Try
+            Next
         End SyncLock
     End Sub
 
@@ -1105,25 +1105,25 @@ Public Module mdef
         ULocationRec.LastAccessTime = ULocationRec.LoginTime
         ULocationRec.SessionSeed = SessionSeed
         SyncLock ULocations.SyncRoot
-        If ULocations.ContainsKey(UID) Then
-            i = (ULocations.Item(UID).SessionCurrent Mod SessionSeed) + 1
-            ULocationRec.SessionCurrent = i
-            ULocations(UID) = ULocationRec
-        Else
-            ULocationRec.SessionCurrent = 1
-            ULocations.Add(UID, ULocationRec)
-        End If
+            If ULocations.ContainsKey(UID) Then
+                i = (ULocations.Item(UID).SessionCurrent Mod SessionSeed) + 1
+                ULocationRec.SessionCurrent = i
+                ULocations(UID) = ULocationRec
+            Else
+                ULocationRec.SessionCurrent = 1
+                ULocations.Add(UID, ULocationRec)
+            End If
         End SyncLock
     End Sub
     Public Sub ULocationEnd(ByRef UID As Long, ByRef logoutTime As Long)
         Dim ULocationRec As ULocationRecord = Nothing
         SyncLock ULocations.SyncRoot
-        If ULocations.ContainsKey(UID) Then
-            ULocationRec = ULocations.Item(UID)
-            ULocationRec.LogoutTime = logoutTime
-            If ULocationRec.SessionCurrent > 1 Then ULocationRec.SessionCurrent = ULocationRec.SessionCurrent - 1
-            ULocations.Item(UID) = ULocationRec
-        End If
+            If ULocations.ContainsKey(UID) Then
+                ULocationRec = ULocations.Item(UID)
+                ULocationRec.LogoutTime = logoutTime
+                If ULocationRec.SessionCurrent > 1 Then ULocationRec.SessionCurrent = ULocationRec.SessionCurrent - 1
+                ULocations.Item(UID) = ULocationRec
+            End If
         End SyncLock
     End Sub
 
@@ -1137,22 +1137,22 @@ Public Module mdef
         Else
             'check Location status
             SyncLock ULocations.SyncRoot
-            If ULocations.ContainsKey(Current.Session("U_ID")) Then
-                Dim ULocationRec As ULocationRecord = ULocations.Item(Current.Session("U_ID"))
-                If ULocationRec.SessionSeed > 1 Then
-                Else
-                    If ULocationRec.SessionHash <> BosBase.BUtils.HashKey(Current.Session.SessionID) Then
-                        checkLogin = "../login.aspx?errcode=3001"
-                        Current.Session.Abandon()
-                        GoTo CheckUrlLog
+                If ULocations.ContainsKey(Current.Session("U_ID")) Then
+                    Dim ULocationRec As ULocationRecord = ULocations.Item(Current.Session("U_ID"))
+                    If ULocationRec.SessionSeed > 1 Then
+                    Else
+                        If ULocationRec.SessionHash <> BosBase.BUtils.HashKey(Current.Session.SessionID) Then
+                            checkLogin = "../login.aspx?errcode=3001"
+                            Current.Session.Abandon()
+                            GoTo CheckUrlLog
+                        End If
                     End If
+                    ULocationRec.LastAccessTime = JALBEZA.localsetting.SQLgetDate
+                    ULocations.Item(Current.Session("U_ID")) = ULocationRec
+                Else
+                    checkLogin = "../login.aspx?errcode=3000"
+                    Current.Session.Abandon()
                 End If
-                ULocationRec.LastAccessTime = JALBEZA.localsetting.SQLgetDate
-                ULocations.Item(Current.Session("U_ID")) = ULocationRec
-            Else
-                checkLogin = "../login.aspx?errcode=3000"
-                Current.Session.Abandon()
-            End If
             End SyncLock
         End If
 CheckUrlLog:
