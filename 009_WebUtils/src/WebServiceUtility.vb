@@ -106,16 +106,14 @@ Public Module WebServiceUtility
 
                     ' Error statuses throw a WebException here and are handled below.
                     Using TheResponse As WebResponse = WebRequest.GetResponse
-                    Dim ResponseStream As IO.Stream = TheResponse.GetResponseStream
+                        Dim ResponseStream As IO.Stream = TheResponse.GetResponseStream
 
-                    If ResponseStream IsNot Nothing Then
-                        Dim ResponseStreamReader As New StreamReader(ResponseStream)
-                        Response = ResponseStreamReader.ReadToEnd
-                        ResponseStreamReader.Close()
-                        ResponseStream.Close()
-                    End If
-
-                    TheResponse.Close()
+                        If ResponseStream IsNot Nothing Then
+                            Dim ResponseStreamReader As New StreamReader(ResponseStream)
+                            Response = ResponseStreamReader.ReadToEnd
+                            ResponseStreamReader.Close()
+                            ResponseStream.Close()
+                        End If
                     End Using
                 End If
 
