@@ -138,7 +138,7 @@ Public Class PreEval
                     End If
                     RS.Close()
                     If validate = "" Then
-                        RS.Open(JALBEZA.localsetting.QryCheckRW("Select Wshift.I From Wshift Inner Join Staff On Wshift.Wman=Staff.I Where WStatus=0 And Staff.I='" & Replace(CStr(frmitem("WMan")), "'", "''") & "'"))
+                        RS.Open(JALBEZA.localsetting.QryCheckRW("Select Wshift.I From Wshift Inner Join Staff On Wshift.Wman=Staff.I Where WStatus=0 And Staff.I='" & Replace(frmitem("WMan"), "'", "''") & "'"))
                         If Not RS.EOF Then
                             validate = "Không được thêm ca cho cùng 1 trưởng ca! Cần đóng các ca trước!"
                         End If
@@ -228,7 +228,7 @@ Public Class PreEval
                 If Not BOSG.mdef.isUserRole("A") Then validate = "No Permissions to do status change!"
             Case "MD.USERPROFILE"
                 If CStr(frmitem("isDefault")) = "1" Then
-                    RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From MD.UserProfile Where U='" & Replace(CStr(frmitem("U")), "'", "''") & "' And IsDefault='1'" & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                    RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From MD.UserProfile Where U='" & Replace(frmitem("U"), "'", "''") & "' And IsDefault='1'" & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                     If Not RS.EOF Then validate = ("Default Profile can be set with only one profile item")
                     RS.Close()
                 End If
@@ -237,7 +237,7 @@ Public Class PreEval
                 If Not String.IsNullOrEmpty(TaxCode) AndAlso Not (utils1.CheckTaxcode(TaxCode)) Then
                     validate = "TAXCODE_NOT_VALID^Mã số thuế sai hoặc không đúng định dạng! Định dạng đúng bao gồm 10 hoặc 14 ký tự hoặc để trống;"
                 End If
-                RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " + dbtab + " Where ShortN='" & Replace(CStr(frmitem("ShortN")), "'", "''") & "'" & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " + dbtab + " Where ShortN='" & Replace(frmitem("ShortN"), "'", "''") & "'" & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                 If Not RS.EOF Then
                     validate = "Tên tắt " & frmitem("ShortN") & " đã tồn tại."
                 End If
@@ -303,7 +303,7 @@ Public Class PreEval
                 If dateT < dateF Then
                     validate = "Đến ngày < Từ ngày"
                 Else
-                    RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " + dbtab + " Where CUST='" & Replace(CStr(BOSG.mdef.ExtractQueryParam(frmitem("backqrystr"), "FKVal0")), "'", "''") & "' And POS='" & Replace(CStr(POS), "'", "''") & "' And Role='" & Replace(CStr(CRole), "'", "''") & "' And RiskCategory='" & Replace(CStr(FKVal), "'", "''") & "' And (" & dateF & ">=dateFrom And " & dateF & "<=dateTo" & " Or " & dateT & ">=dateFrom And " & dateT & "<=dateTo" & " Or dateFrom>=" & dateF & " And dateFrom<=" & dateT & ")" & IIf(isCopy, " And I<>" & oldEditID, "")))
+                    RS.Open(JALBEZA.localsetting.QryCheckRW("Select I From " + dbtab + " Where CUST='" & Replace(BOSG.mdef.ExtractQueryParam(frmitem("backqrystr"), "FKVal0"), "'", "''") & "' And POS='" & Replace(POS, "'", "''") & "' And Role='" & Replace(CRole, "'", "''") & "' And RiskCategory='" & Replace(FKVal, "'", "''") & "' And (" & dateF & ">=dateFrom And " & dateF & "<=dateTo" & " Or " & dateT & ">=dateFrom And " & dateT & "<=dateTo" & " Or dateFrom>=" & dateF & " And dateFrom<=" & dateT & ")" & IIf(isCopy, " And I<>" & oldEditID, "")))
                     If Not RS.EOF Then
                         validate = "Ngày tháng chồng nhau!"
                     End If
@@ -677,13 +677,13 @@ Public Class PreEval
                 RS.Close()
             Case "HQ.USR2CC"
                 If frmitem("USR") <> "" And frmitem("CCSELL") <> "" Then
-                    RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT USR,CCSELL FROM HQ.USR2CC Where USR='" & Replace(CStr(frmitem("USR")), "'", "''") & "' AND CCSELL !='" & Replace(CStr(frmitem("CCSELL")), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                    RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT USR,CCSELL FROM HQ.USR2CC Where USR='" & Replace(frmitem("USR"), "'", "''") & "' AND CCSELL !='" & Replace(frmitem("CCSELL"), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                     If Not RS.EOF Then
                         validate = "1 User chỉ tương ứng với 1 đơn vị bán hàng. Vui lòng nhập lại!"
                     End If
                     RS.Close()
                     If frmitem("CCRELEASE") <> "" Then
-                        RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT USR,CCSELL,CCRELEASE FROM HQ.USR2CC Where USR='" & Replace(CStr(frmitem("USR")), "'", "''") & "' AND CCSELL ='" & Replace(CStr(frmitem("CCSELL")), "'", "''") & "' AND CCRELEASE ='" & Replace(CStr(frmitem("CCRELEASE")), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                        RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT USR,CCSELL,CCRELEASE FROM HQ.USR2CC Where USR='" & Replace(frmitem("USR"), "'", "''") & "' AND CCSELL ='" & Replace(frmitem("CCSELL"), "'", "''") & "' AND CCRELEASE ='" & Replace(frmitem("CCRELEASE"), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                         If Not RS.EOF Then
                             validate = "User, đơn vị bán hàng, đơn vị xuất hàng trùng với bản ghi đã có. Vui lòng nhập lại!"
                         End If
@@ -699,7 +699,7 @@ Public Class PreEval
                 End If
             Case "HQ.CUS2CC"
                 If frmitem("CCSELL") <> "" And frmitem("CUSID") <> "" Then
-                    RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT CCSELL,CUSID FROM HQ.CUS2CC Where CCSELL ='" & Replace(CStr(frmitem("CCSELL")), "'", "''") & "' AND CUSID ='" & Replace(CStr(frmitem("CUSID")), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
+                    RS.Open(JALBEZA.localsetting.QryCheckRW("SELECT CCSELL,CUSID FROM HQ.CUS2CC Where CCSELL ='" & Replace(frmitem("CCSELL"), "'", "''") & "' AND CUSID ='" & Replace(frmitem("CUSID"), "'", "''") & "' " & IIf(isCopy, " And I<>'" & oldEditID & "'", "")))
                     If Not RS.EOF Then
                         validate = "Đơn vị bán hàng, khách hàng trùng với bản ghi đã có. Vui lòng nhập lại!"
                     End If
