@@ -242,21 +242,7 @@ Public Module ESC
     ''' </summary>
     Private Function CallBOS(ByRef url As String, ByRef params As String, ByRef TimeOut_ms As Integer, ByRef isError As Boolean) As String
         Try
-            Dim request As WebRequest = WebRequest.Create(url)
-            Dim byteArray As Byte() = Encoding.UTF8.GetBytes(params)
-
-            request.Method = "POST"
-            request.ContentType = "application/x-www-form-urlencoded"
-            request.ContentLength = byteArray.Length
-            request.Timeout = TimeOut_ms
-            Using dataStream As Stream = request.GetRequestStream()
-                dataStream.Write(byteArray, 0, byteArray.Length)
-            End Using
-            Using response As WebResponse = request.GetResponse()
-                Using reader As New StreamReader(response.GetResponseStream())
-                    CallBOS = reader.ReadToEnd()
-                End Using
-            End Using
+            CallBOS = ESC_FuncClient(url, params, TimeOut_ms)
         Catch ex As Exception
             isError = True
             CallBOS = ex.ToString()
