@@ -97,6 +97,11 @@ public class PaymentTests
         Assert.Equal(Response.Success.Code, station.Send(station.Pos1, "CheckOrder", "4005").Code);
         Assert.Equal("00", station.Scalar<string>(station.Agas, "Select PayState from PayLog where TxnId = '4005' and PayRefNo = '" + ftCode + "' and PayAmt = 42000"));
         Assert.Equal(ftCode, StationLog("4005").FtCode);
+
+        // A log whose QR the bank never issued gets the bank's own answer for it.
+        station.PumpLog("4006", 2, 42000, 2);
+        Assert.True(Station.Eventually(() => StationLog("4006") != null));
+        Assert.Equal("[Lỗi ngân hàng: 01] : Không tìm thấy giao dịch", station.Send(station.Pos1, "CheckOrder", "4006").Message);
     }
 
     [Fact]

@@ -245,12 +245,13 @@ namespace EvvaVio.Utils
 
         /// <summary>
         /// Keys here are not all three digits. "01" is padded to the same code as "001", so only
-        /// one of them is kept after registration.
+        /// one of them is kept after registration: "01", the code the bank answers when it has no
+        /// such transaction, comes first so that it is the one kept.
         /// </summary>
         private static readonly Dictionary<string, string> MbBankErrors = new Dictionary<string, string>
         {
-            { "001", "Không thể kết nối đến máy chủ" },
             { "01", "Không tìm thấy giao dịch" },
+            { "001", "Không thể kết nối đến máy chủ" },
             { "101", "Không có quyền truy cập" },
             { "404", "QR đã được tạo trước đó" },
             { "410", "Phiên làm việc hết hạn" },
@@ -285,8 +286,8 @@ namespace EvvaVio.Utils
             foreach (var entry in errors)
             {
                 // Keys shorter than three characters are left-padded, so "01" becomes "001". In
-                // the MB table that is the same code as the "001" entry, so only one of the two
-                // survives the ContainsKey check.
+                // the MB table that is the same code as the "001" entry, so only the first of the
+                // two ("01") survives the ContainsKey check.
                 string yyy = NormalizeYyy(entry.Key);
                 string code = $"{apiPrefix}-{yyy}-01";
                 string message = $"[Lỗi ngân hàng: {entry.Key}] : {entry.Value}";
