@@ -754,7 +754,7 @@ namespace EvvaVio.Repository
                 // have the latest date D not after @date. If two rows share that latest date, both
                 // are returned. A product with no such price is missing from the result.
                 var result = await connection.QueryAsync<PriceInfo>(
-                    @"SELECT TP.I priceId, TP.WATERID, TP.I1 DONGIATT, TP.I3 PERVAT, TP.I4 TBVMT, TP.I4 DONGIA
+                    @"SELECT TP.I priceId, TP.WATERID ProductId, TP.I1 PricePreVat, TP.I3 PreVat, TP.I4 EnvironmentalTax, TP.I7 Price
                                    FROM TPrice TP 
                                    INNER JOIN (
 										SELECT Distinct waterID, Max(D) MD 
