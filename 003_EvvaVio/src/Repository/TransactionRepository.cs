@@ -63,9 +63,9 @@ namespace EvvaVio.Repository
         }
 
         /// <summary>
-        /// Copies one batch from the POS views into GL2011 and PETW; each insert is tried on its
-        /// own, so a failure in the first does not stop the second, and a failed insert is neither
-        /// logged to SQLLog nor rethrown.
+        /// Copies one batch from the POS views into GL2011 and then PETW. A failed insert is not
+        /// logged to SQLLog; its error is printed and rethrown, so a failure in the first stops
+        /// the second and the caller learns of it.
         /// </summary>
         public async Task InsertTransactionData(string batch)
         {
@@ -93,6 +93,7 @@ namespace EvvaVio.Repository
             catch (Exception)
             {
                 Console.WriteLine("Lỗi đồng bộ vào bảng GL");
+                throw;
             }
 
             try
@@ -103,6 +104,7 @@ namespace EvvaVio.Repository
             catch (Exception)
             {
                 Console.WriteLine("Lỗi đồng bộ vào bảng PETW");
+                throw;
             }
         }
 
