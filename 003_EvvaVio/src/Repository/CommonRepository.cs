@@ -154,79 +154,86 @@ namespace EvvaVio.Repository
             var row = 0;
             long prCreditCustId;
 
-            // A separate ADODB connection is opened for the Utils lookups; the SQL itself runs
-            // later through Dapper.
+            // A separate ADODB connection is opened for the Utils lookups and closed once the batch
+            // is built, also when building fails; the SQL itself runs later through Dapper.
             var ADOOil = new ADODB.ConnectionClass();
             ADOOil.Open("Provider=SQLOledb;" + Container.GetConfiguration<string>("ZaltalioSqlCon"), "", "", -1);
             ADODB.Recordset ADOrs = new ADODB.RecordsetClass();
             ADOrs.ActiveConnection = ADOOil;
 
-            foreach (PrZaltalio prZaltalio in listPrZaltalio)
+            try
             {
-                prCreditCustId = prZaltalio.creditCustId;
-                // txnId is parsed as a decimal here, so an empty or non-numeric txnId throws at
-                // this point even though it was allowed as NULL above.
-                if (string.IsNullOrEmpty(VALLENEX.Utilities.Utils.getTransByTxnid(ADOrs, Decimal.Parse(txnId), tranType)))
+                foreach (PrZaltalio prZaltalio in listPrZaltalio)
                 {
-                    // Per-row parameters get the row index as a suffix, e.g. LogID0, LogID1, so
-                    // several inserts share one parameter set; shared values like @CC are added
-                    // once.
-                    parameters.Add("LogID" + row, prZaltalio.LogID);
-                    parameters.Add("ProductId" + row, prZaltalio.productId);
-                    parameters.Add("MerchantID" + row, prZaltalio.MerchantID);
-                    parameters.Add("TerminalID" + row, prZaltalio.TerminalID);
-                    parameters.Add("PayRefNo" + row, prZaltalio.PayRefNo);
-                    parameters.Add("LicenseId" + row, prZaltalio.licenseId);
-                    parameters.Add("PayMethod" + row, prZaltalio.PayMethod);
-                    parameters.Add("PumpId" + row, prZaltalio.PumpId);
-                    parameters.Add("SalePrice" + row, prZaltalio.SalePrice);
-                    parameters.Add("PreTaxPrice" + row, prZaltalio.giaTrThue);
-                    // perVAT is a fraction and VATRate is stored as a percentage, e.g. 0.1 becomes
-                    // 10.
-                    parameters.Add("VATRate" + row, prZaltalio.perVAT * 100);
-                    parameters.Add("VATAmt" + row, prZaltalio.tienThue);
-                    parameters.Add("ETax" + row, prZaltalio.thueBVMT);
-                    // ProductAmt is the dispensed amount minus the VAT amount, e.g. 110000 - 10000
-                    // = 100000.
-                    parameters.Add("ProductAmt" + row, prZaltalio.dispamt - prZaltalio.tienThue);
-                    parameters.Add("RetTime" + row, prZaltalio.RetTime);
-                    parameters.Add("RetAmt" + row, prZaltalio.RetAmt);
-                    parameters.Add("RetQty" + row, prZaltalio.RetQty);
-                    parameters.Add("LogTime" + row, prZaltalio.LogTime);
-                    parameters.Add("StartTime" + row, prZaltalio.StartTime);
-                    parameters.Add("EndTime" + row, prZaltalio.EndTime);
-                    parameters.Add("LogType" + row, prZaltalio.LogType);
-                    parameters.Add("PumpTranType" + row, prZaltalio.PumpTranType);
-                    parameters.Add("PayAmt" + row, prZaltalio.dispamt);
-                    parameters.Add("SendBRITETORAmt" + row, prZaltalio.SendBRITETORAmt);
-                    parameters.Add("PayQty" + row, prZaltalio.soluong);
-                    parameters.Add("PayPrice" + row, prZaltalio.donGia);
-                    parameters.Add("RemainingAmt" + row, prZaltalio.RemainingAmt);
-                    parameters.Add("PayType" + row, prZaltalio.PayType);
-                    parameters.Add("ReturnAmt" + row, prZaltalio.ReturnAmt);
-                    parameters.Add("CreditCustId" + row, prCreditCustId);
-                    parameters.Add("TimeTran" + row, prZaltalio.TimeTran);
-                    parameters.Add("CustQuotaId" + row, prZaltalio.custQuotaId);
-                    sql += insertSql.Replace("[=LOGID]", "@LogID" + row).Replace("[=PAYMETHOD]", "@PayMethod" + row);
-                    // The sequence value comes from Utils.getSeqSaleLog and is put into the SQL as
-                    // literal text rather than as a parameter, once per row as the batch is built.
-                    sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, ", VALLENEX.Utilities.Utils.getSeqSaleLog(ref ADOrs), "@LogID" + row, "@TxnId", "@CC", "@POS", "@PumpId" + row,
-                        "@ProductId" + row);
-                    sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, {7}, {8}, {9}, ", "@SalePrice" + row, "@PreTaxPrice" + row, "@VATRate" + row, "@VATAmt" + row,
-                        "@ETax" + row, "@ProductAmt" + row, "@WsId", "@RetTime" + row, "@RetAmt" + row, "@RetQty" + row);
-                    sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, ", "@LogTime" + row, "@StartTime" + row, "@EndTime" + row,
-                        "@LogType" + row, "@PumpTranType" + row, "@MerchantID" + row, "@TerminalID" + row);
-                    sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, ", "@PayRefNo" + row, "@PayAmt" + row, "@SendBRITETORAmt" + row,
-                        "@PayQty" + row, "@PayPrice" + row, "@PayMethod" + row);
-                    sql += String.Format("{0}, {1}, {2}, {3}, ", "@BritetorId", "@RemainingAmt" + row, "@PayType" + row, "@ReturnAmt" + row);
-                    // The SQL text from JALBEZA.localsetting.SQLgetDate() is put in verbatim for
-                    // SysD; the other literals fill the fixed columns up to Module, and the last
-                    // seven values map to C1, C2, C3, C5, N1, N2 and N3.
-                    sql += $" @LicenseId{row}, 0, @TrType, " +
-                           $"null, {JALBEZA.localsetting.SQLgetDate()}, 1, null, 2, @CustName, @TaxNumber, @Address, @Phone, @CreditCustId{row}, @TimeTran{row}, @CustQuotaId{row})";
-                    sql += " END";
-                    row++;
+                    prCreditCustId = prZaltalio.creditCustId;
+                    // txnId is parsed as a decimal here, so an empty or non-numeric txnId throws at
+                    // this point even though it was allowed as NULL above.
+                    if (string.IsNullOrEmpty(VALLENEX.Utilities.Utils.getTransByTxnid(ADOrs, Decimal.Parse(txnId), tranType)))
+                    {
+                        // Per-row parameters get the row index as a suffix, e.g. LogID0, LogID1, so
+                        // several inserts share one parameter set; shared values like @CC are added
+                        // once.
+                        parameters.Add("LogID" + row, prZaltalio.LogID);
+                        parameters.Add("ProductId" + row, prZaltalio.productId);
+                        parameters.Add("MerchantID" + row, prZaltalio.MerchantID);
+                        parameters.Add("TerminalID" + row, prZaltalio.TerminalID);
+                        parameters.Add("PayRefNo" + row, prZaltalio.PayRefNo);
+                        parameters.Add("LicenseId" + row, prZaltalio.licenseId);
+                        parameters.Add("PayMethod" + row, prZaltalio.PayMethod);
+                        parameters.Add("PumpId" + row, prZaltalio.PumpId);
+                        parameters.Add("SalePrice" + row, prZaltalio.SalePrice);
+                        parameters.Add("PreTaxPrice" + row, prZaltalio.giaTrThue);
+                        // perVAT is a fraction and VATRate is stored as a percentage, e.g. 0.1 becomes
+                        // 10.
+                        parameters.Add("VATRate" + row, prZaltalio.perVAT * 100);
+                        parameters.Add("VATAmt" + row, prZaltalio.tienThue);
+                        parameters.Add("ETax" + row, prZaltalio.thueBVMT);
+                        // ProductAmt is the dispensed amount minus the VAT amount, e.g. 110000 - 10000
+                        // = 100000.
+                        parameters.Add("ProductAmt" + row, prZaltalio.dispamt - prZaltalio.tienThue);
+                        parameters.Add("RetTime" + row, prZaltalio.RetTime);
+                        parameters.Add("RetAmt" + row, prZaltalio.RetAmt);
+                        parameters.Add("RetQty" + row, prZaltalio.RetQty);
+                        parameters.Add("LogTime" + row, prZaltalio.LogTime);
+                        parameters.Add("StartTime" + row, prZaltalio.StartTime);
+                        parameters.Add("EndTime" + row, prZaltalio.EndTime);
+                        parameters.Add("LogType" + row, prZaltalio.LogType);
+                        parameters.Add("PumpTranType" + row, prZaltalio.PumpTranType);
+                        parameters.Add("PayAmt" + row, prZaltalio.dispamt);
+                        parameters.Add("SendBRITETORAmt" + row, prZaltalio.SendBRITETORAmt);
+                        parameters.Add("PayQty" + row, prZaltalio.soluong);
+                        parameters.Add("PayPrice" + row, prZaltalio.donGia);
+                        parameters.Add("RemainingAmt" + row, prZaltalio.RemainingAmt);
+                        parameters.Add("PayType" + row, prZaltalio.PayType);
+                        parameters.Add("ReturnAmt" + row, prZaltalio.ReturnAmt);
+                        parameters.Add("CreditCustId" + row, prCreditCustId);
+                        parameters.Add("TimeTran" + row, prZaltalio.TimeTran);
+                        parameters.Add("CustQuotaId" + row, prZaltalio.custQuotaId);
+                        sql += insertSql.Replace("[=LOGID]", "@LogID" + row).Replace("[=PAYMETHOD]", "@PayMethod" + row);
+                        // The sequence value comes from Utils.getSeqSaleLog and is put into the SQL as
+                        // literal text rather than as a parameter, once per row as the batch is built.
+                        sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, ", VALLENEX.Utilities.Utils.getSeqSaleLog(ref ADOrs), "@LogID" + row, "@TxnId", "@CC", "@POS", "@PumpId" + row,
+                            "@ProductId" + row);
+                        sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, {7}, {8}, {9}, ", "@SalePrice" + row, "@PreTaxPrice" + row, "@VATRate" + row, "@VATAmt" + row,
+                            "@ETax" + row, "@ProductAmt" + row, "@WsId", "@RetTime" + row, "@RetAmt" + row, "@RetQty" + row);
+                        sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}, ", "@LogTime" + row, "@StartTime" + row, "@EndTime" + row,
+                            "@LogType" + row, "@PumpTranType" + row, "@MerchantID" + row, "@TerminalID" + row);
+                        sql += String.Format("{0}, {1}, {2}, {3}, {4}, {5}, ", "@PayRefNo" + row, "@PayAmt" + row, "@SendBRITETORAmt" + row,
+                            "@PayQty" + row, "@PayPrice" + row, "@PayMethod" + row);
+                        sql += String.Format("{0}, {1}, {2}, {3}, ", "@BritetorId", "@RemainingAmt" + row, "@PayType" + row, "@ReturnAmt" + row);
+                        // The SQL text from JALBEZA.localsetting.SQLgetDate() is put in verbatim for
+                        // SysD; the other literals fill the fixed columns up to Module, and the last
+                        // seven values map to C1, C2, C3, C5, N1, N2 and N3.
+                        sql += $" @LicenseId{row}, 0, @TrType, " +
+                               $"null, {JALBEZA.localsetting.SQLgetDate()}, 1, null, 2, @CustName, @TaxNumber, @Address, @Phone, @CreditCustId{row}, @TimeTran{row}, @CustQuotaId{row})";
+                        sql += " END";
+                        row++;
+                    }
                 }
+            }
+            finally
+            {
+                ADOOil.Close();
             }
 
             Console.WriteLine(sql);
