@@ -53,7 +53,7 @@ namespace VALLENEX
                         throw new ArgumentException("Batch khong hop le", "batch");
                     }
 
-                    rpt = rpt.Replace("[=DBYEAR]", "2011");
+                    rpt = rpt.Replace("[=DBYEAR]", TrTab.Substring(1));
                     rpt = rpt.Replace("[=B]", batch);
                     rpt = rpt.Replace("[=POS]", POS);
                 }
