@@ -1385,7 +1385,14 @@ public class TransactionService
                     string sInfo = null;
                     string logm = null;
                     StringBuilder logs = new();
-                    PLXID.SendSingleBritetorTransAndHandel(ref rs, britetorRecord, ref iFlag, ref sInfo, ref logm, ref logs);
+                    try
+                    {
+                        PLXID.SendSingleBritetorTransAndHandel(ref rs, britetorRecord, ref iFlag, ref sInfo, ref logm, ref logs);
+                    }
+                    finally
+                    {
+                        conn.Close();
+                    }
                     await CreateEInvoice(pumpLog, createInvoiceRequest, ktmSystem, allRefCode, presetDataStore, custId, true);
                 }
             }
@@ -1443,6 +1450,10 @@ public class TransactionService
                 {
                     Console.WriteLine(ex);
                     throw;
+                }
+                finally
+                {
+                    conn.Close();
                 }
             }
 
@@ -1591,12 +1602,20 @@ public class TransactionService
         var conn = new ADODB.Connection();
         conn.Open("Provider=SQLOledb;" + Config.Container.GetConfiguration<string>("ZaltalioSqlCon"), "", "", (int)ADODB.ConnectOptionEnum.adConnectUnspecified);
 
-        var returnCode = new VALLENEX.EGASTT(Config.Container.GetConfiguration<string>(PosCode), workShiftId, conn, tranDate,
-                Convert.ToDecimal(pumpLog.TxnId))
-            .createZaltalioTransaction(trType, 1, "T2011", listPrZaltalio, britetorId, createInvoiceRequest.TaxInfo.TaxNumber, 
-                createInvoiceRequest.TaxInfo.OrgName ?? createInvoiceRequest.TaxInfo.Name,
-                createInvoiceRequest.TaxInfo.Address, createInvoiceRequest.TaxInfo.EmailAddress, zaltalioLog, tranType,
-                "2", 0, createInvoiceRequest.BritetorType, string.Empty, createInvoiceRequest.VehicleInfo);
+        string returnCode;
+        try
+        {
+            returnCode = new VALLENEX.EGASTT(Config.Container.GetConfiguration<string>(PosCode), workShiftId, conn, tranDate,
+                    Convert.ToDecimal(pumpLog.TxnId))
+                .createZaltalioTransaction(trType, 1, "T2011", listPrZaltalio, britetorId, createInvoiceRequest.TaxInfo.TaxNumber, 
+                    createInvoiceRequest.TaxInfo.OrgName ?? createInvoiceRequest.TaxInfo.Name,
+                    createInvoiceRequest.TaxInfo.Address, createInvoiceRequest.TaxInfo.EmailAddress, zaltalioLog, tranType,
+                    "2", 0, createInvoiceRequest.BritetorType, string.Empty, createInvoiceRequest.VehicleInfo);
+        }
+        finally
+        {
+            conn.Close();
+        }
         _logger.Info("[CreateZaltalioTranType]: Log: {0}", zaltalioLog);
         _logger.Trace("[CreateZaltalioTranType]: Result: {0}", returnCode);
         string[] returnCodeArr = returnCode.Split('|');
