@@ -159,7 +159,7 @@ public class VallenexTests
         Assert.True(result.StartsWith("OK|2|"), result);
 
         // A sale kept in another year's table is invoiced from that table.
-        Exec(conn, "Create Table T2012 As Select * From T2011 Where 0 = 1", "Create Table GL2012 As Select * From GL2011 Where 0 = 1");
+        Exec(conn, "Create Table T2012 As Select * From T2011 Where 0 = 1");
         result = ServiceEINVVNPT.createAllNORVOVAN("ORD", "T2012", Sale(99000), "", "1234567893", "Công ty A", "Hà Nội", "a@b.vn", "212063", "25100701",
             conn, ref sb, 0, D, "1");
         Assert.True(result.StartsWith("OK|3|"), result + "\n" + sb);
